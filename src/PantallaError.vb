@@ -8,27 +8,27 @@ Public Class PantallaError
     Private Sub PantallaError_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' As an MDI child of Inicio, this form also closes when Inicio closes.
         MdiParent = Inicio
-        Me.BackColor = TarjetaFidelizacion.variables.ColorFondo
+        Me.BackColor = variables.ColorFondo
         Me.ControlBox = False
         Me.Text = "GESTION DE ERRORES."
         Me.WindowState = FormWindowState.Maximized
         'Aplicar los colores de fondo de la configuración seleccionada a los diversos paneles de la pantalla
-        Me.PanelFormularioError.BackColor = TarjetaFidelizacion.variables.ColorFondoPaneles
-        Me.LabelTituloError.ForeColor = TarjetaFidelizacion.variables.ColorTexto
-        Me.LabelTituloError.Font = TarjetaFidelizacion.variables.TipoLetra24
-        Me.TextBoxTextoError.ForeColor = TarjetaFidelizacion.variables.ColorTextoTextBox
-        Me.TextBoxTextoError.Font = TarjetaFidelizacion.variables.TipoLetra10
+        Me.PanelFormularioError.BackColor = variables.ColorFondoPaneles
+        Me.LabelTituloError.ForeColor = variables.ColorTexto
+        Me.LabelTituloError.Font = variables.TipoLetra24
+        Me.TextBoxTextoError.ForeColor = variables.ColorTextoTextBox
+        Me.TextBoxTextoError.Font = variables.TipoLetra10
 
         'Escribir el mensaje que hay en la variable, en el textbox.
         TextBoxTextoError.Text = TextoErrorFormularioError
 
         'Aplicar los colores a los botones de la pantalla
         With ButtonCerrar
-            .Font = TarjetaFidelizacion.variables.TipoLetra10
-            .ForeColor = TarjetaFidelizacion.variables.ColorTextoButton
-            .BackColor = TarjetaFidelizacion.variables.ColorFondoButton
+            .Font = variables.TipoLetra10
+            .ForeColor = variables.ColorTextoButton
+            .BackColor = variables.ColorFondoButton
             .FlatStyle = FlatStyle.Flat
-            .FlatAppearance.BorderColor = TarjetaFidelizacion.variables.ColorBordeButtonRaton
+            .FlatAppearance.BorderColor = variables.ColorBordeButtonRaton
             .FlatAppearance.BorderSize = 2
             .FlatAppearance.MouseOverBackColor = Color.FromArgb(192, 192, 255)
         End With

@@ -170,10 +170,10 @@ Partial Public Class principal
                         ' Only article codes starting with these six digits keep a product code.
                         ' For example, 8470001234567 gives Right 7 = 1234567, then Left 6 =
                         ' 123456.
-                        Empresa = Left(TarjetaFarmanager, 6)
+                        Empresa = Strings.Left(TarjetaFarmanager, 6)
                         If Empresa = "847000" Then
-                            CodigoProducto = Right(TarjetaFarmanager, 7)
-                            CodigoProducto = Left(CodigoProducto, 6)
+                            CodigoProducto = Strings.Right(TarjetaFarmanager, 7)
+                            CodigoProducto = Strings.Left(CodigoProducto, 6)
                         Else
                             'Si la tarjeta no es de zalrotor
                             CodigoProducto = "000000"
@@ -211,7 +211,7 @@ Partial Public Class principal
                             ' = 0.62. The last value is RelacionPuntosEuros times the same product
                             ' taken to 4 decimals. Only bpvp has its decimal comma replaced by a
                             ' dot.
-                            GrabarLineaVenta(drLectura("idempleado"), "", drLectura("idoperacion"), 0, fechahora, IdFarmacia, Tarjeta, I, CodigoProducto, Left(QuitarSignos(drLectura("cnombre")), 80), drLectura("iunidades"), Replace(FormatNumber(drLectura("bpvp"), 2), ",", "."), FormatNumber(drLectura("iunidades") * drLectura("bpvp"), 2), FormatNumber(drLectura("bdtolinea"), 2), FormatNumber(drLectura("bimporte"), 2), FormatNumber(Puntos * Importe, 2), RelacionPuntosEuros * FormatNumber(Puntos * Importe, 4), 1)
+                            GrabarLineaVenta(drLectura("idempleado"), "", drLectura("idoperacion"), 0, fechahora, IdFarmacia, Tarjeta, I, CodigoProducto, Strings.Left(QuitarSignos(drLectura("cnombre")), 80), drLectura("iunidades"), Replace(FormatNumber(drLectura("bpvp"), 2), ",", "."), FormatNumber(drLectura("iunidades") * drLectura("bpvp"), 2), FormatNumber(drLectura("bdtolinea"), 2), FormatNumber(drLectura("bimporte"), 2), FormatNumber(Puntos * Importe, 2), RelacionPuntosEuros * FormatNumber(Puntos * Importe, 4), 1)
                         Else
                             ' Only a single returned unit (-1) of the configured redemption code
                             ' is a redemption. Other blocked codes are written as PRODUC with zero
@@ -241,7 +241,7 @@ Partial Public Class principal
             ' Rest lines are written only after every sale line has been read and the reader
             ' closed.
             Dim H As Integer
-            For H = 0 To Cont
+            For H = 0 To Cont - 1
                 'Marcamos líneas de restos
 
                 Call MenuTarjeta.GrabarAplicarRestoLineas(ImporteLinea(H), IdOper(H), Puntos1(H), Tarleido(H))

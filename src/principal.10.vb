@@ -164,7 +164,7 @@ Partial Public Class principal
                     End If
                 End If
             Next
-            For Número = 0 To TotalVectorLineaTicket
+            For Número = 0 To TotalVectorLineaTicket - 1
                 Call MenuTarjeta.GrabarAplicarRestoLineas(VectorLineaVenta(Número), VectorLineaTicket(Número), VectorPuntosPan(Número), VectorTarjeta(Número))
             Next
         End If

@@ -258,7 +258,7 @@ Partial Public Class principal
                             TareaIdnLinea(NumeroRegistrosActualizar - 1) = TexteNumeroTarjeta 'Parámetro Proc.
                             TareaCodigo(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("IdNLinea")
                             TareaDescripcion(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("Codigo")
-                            TareaCantidad(NumeroRegistrosActualizar - 1) = Left(QuitarSignos(TarjetasFidelizacionReader.Item("Descripcion")), 80)
+                            TareaCantidad(NumeroRegistrosActualizar - 1) = Strings.Left(QuitarSignos(TarjetasFidelizacionReader.Item("Descripcion")), 80)
                             TareaPVP(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("Cantidad")
                             ' Only the PVP field has its comma replaced by a period. The other
                             ' amounts keep the current culture's decimal separator.
@@ -315,7 +315,7 @@ Partial Public Class principal
                 'Grabar el resto de campos.
                 GrabarLineaVenta(TareaOrdenTarea(i1), "", TareaIdVenta(i1), TareaNumeroTarjeta(i1), TareaIdCliente(i1), variables.IdFarmacia, TareaIdnLinea(i1), TareaCodigo(i1), TareaDescripcion(i1), TareaCantidad(i1), TareaPVP(i1), TareaImporteBruto(i1), TareaDescuentoLinea(i1), TareaImporteNeto(i1), TareaEuros(i1), TareaEurosxRelacion(i1), TareaNumeroTratado(i1), TareaActiva(i1))
             Next i1
-            For i2 = 0 To NumeroRegistrosActualizarAplicarRestoLineas Step 1
+            For i2 = 0 To NumeroRegistrosActualizarAplicarRestoLineas - 1 Step 1
                 My.Forms.MenuTarjeta.GrabarAplicarRestoLineas(IdVentaAplicarRestoLineas(i2), TotalAPuntosLinea(i2), SaldoRestoLineasPuntos(i2), NumeroTarjetaAplicarRestoLineas(i2))
             Next
         End Using

@@ -207,7 +207,7 @@ Partial Public Class principal
                             ' By position, ArrayQuantity holds the description cut to 80
                             ' characters and ArrayRealAmount holds the quantity. This matches the
                             ' argument order of GrabarLineaVenta.
-                            ArrayQuantity(NumeroLineasVenta - 1) = Left(QuitarSignos(Rs3.Item("Denominacion")), 80)
+                            ArrayQuantity(NumeroLineasVenta - 1) = Strings.Left(QuitarSignos(Rs3.Item("Denominacion")), 80)
                             ArrayRealAmount(NumeroLineasVenta - 1) = Rs3.Item("Cantidad")
                             ' FormatNumber uses the current culture and no digit grouping, so
                             ' 1234.5 becomes "1234,50" on a comma-decimal system. The Replace then
@@ -277,7 +277,7 @@ Partial Public Class principal
             Next
 
             'GRABAR EL RESTO DE LAS LINEAS DE VENTAS QUE APLICAN AL RESTO *******************
-            For i As Integer = 0 To contRestoLineas
+            For i As Integer = 0 To contRestoLineas - 1
                 MenuTarjeta.GrabarAplicarRestoLineas(ArrayVentasRestoLinea(i), ArrayVentasCnNoValido(i), ArrayImporteRestoLinea(i), ArrayTarjetasRestoLinea(i))
             Next
         End Using

@@ -344,7 +344,7 @@ Partial Public Class principal
         For index = 0 To CounterExportadas - 1
             GrabarLineaVenta(NumeroTarjeta(index), "", IdVenta(index), Descripcion(index), Fecha(index), variables.IdFarmacia, Descripcion2(index), Vendedor(index), IdArticulo(index), PrecioVenta(index), Cantidad(index), PrecioCompra(index), DescuentoPorcentaje(index), DescuentoEuros(index), Importe(index), PuntosConseguidos(index), ClienteValido(index), LineasValidas(index))
         Next
-        For IndexAux = 0 To VentasProcesadas
+        For IndexAux = 0 To VentasProcesadas - 1
             MenuTarjeta.GrabarAplicarRestoLineas(ArrayRestoUltimoTicketIdDISC(IndexAux), ArrayRestoUltimoTicket(IndexAux), ArrayRestoUltimoTicketPuntos(IndexAux), ArrayRestoUltimoTicketTarjeta(IndexAux))
         Next
         ' The marker moves to the Id_Venta of the last row read, including sales that had no card.

@@ -97,13 +97,13 @@ Partial Public Class principal
                 Dim comando3 As OleDb.OleDbCommand = New OleDb.OleDbCommand(MysqlCadena, ConexionSQLUnycoop3)
                 Dim lector3 As OleDb.OleDbDataReader = comando3.ExecuteReader()
                 If lector3.Read() Then
-                    If Len(lector3.Item(variables.CampoTarjetaUnycoop)) = variables.LongitudTarjeta And variables.InicioTarjetas = Left(lector3.Item(variables.CampoTarjetaUnycoop), Len(variables.InicioTarjetas)) Then
+                    If Len(lector3.Item(variables.CampoTarjetaUnycoop)) = variables.LongitudTarjeta And variables.InicioTarjetas = Strings.Left(lector3.Item(variables.CampoTarjetaUnycoop), Len(variables.InicioTarjetas)) Then
                         NumeroTarjeta = lector3.Item(variables.CampoTarjetaUnycoop)
                     Else
-                        If Len(lector3.Item(variables.CampoTarjetaUnycoop2)) = variables.LongitudTarjeta And variables.InicioTarjetas = Left(lector3.Item(variables.CampoTarjetaUnycoop2), Len(variables.InicioTarjetas)) Then
+                        If Len(lector3.Item(variables.CampoTarjetaUnycoop2)) = variables.LongitudTarjeta And variables.InicioTarjetas = Strings.Left(lector3.Item(variables.CampoTarjetaUnycoop2), Len(variables.InicioTarjetas)) Then
                             NumeroTarjeta = lector3.Item(variables.CampoTarjetaUnycoop2)
                         Else
-                            If Len(lector3.Item(variables.CampoTarjetaUnycoop3)) = variables.LongitudTarjeta And variables.InicioTarjetas = Left(lector3.Item(variables.CampoTarjetaUnycoop3), Len(variables.InicioTarjetas)) Then
+                            If Len(lector3.Item(variables.CampoTarjetaUnycoop3)) = variables.LongitudTarjeta And variables.InicioTarjetas = Strings.Left(lector3.Item(variables.CampoTarjetaUnycoop3), Len(variables.InicioTarjetas)) Then
                                 NumeroTarjeta = lector3.Item(variables.CampoTarjetaUnycoop3)
                             Else
                                 ' The fourth field is taken without the length and prefix checks.
@@ -156,7 +156,7 @@ Partial Public Class principal
             End If
             ' A sale is recorded only if the service confirmed the card and the card number has
             ' the configured length and prefix.
-            If ClienteExiste = 1 And Len(NumeroTarjeta) = variables.LongitudTarjeta And Left(NumeroTarjeta, Len(variables.InicioTarjetas)) = variables.InicioTarjetas Then
+            If ClienteExiste = 1 And Len(NumeroTarjeta) = variables.LongitudTarjeta And Strings.Left(NumeroTarjeta, Len(variables.InicioTarjetas)) = variables.InicioTarjetas Then
 
                 'Calculamos puntaje de la venta
                 Dim ValorPuntos As Decimal = 1
@@ -197,7 +197,7 @@ Partial Public Class principal
                     ' Points are ValorPuntos times the amount, and their euro value is
                     ' RelacionPuntosEuros times those points rounded to 4 decimals. For example, 2
                     ' × 10.00 = 20 points, and with a ratio of 0.01 that is 0.20.
-                    GrabarLineaVenta(lectorMDB("Vendedor"), "", lectorMDB("Id_Venta"), 0, FechaVenta, variables.IdFarmacia, NumeroTarjeta, Linea, Ajustar6(lectorMDB("Id_Farmaco")), Left(QuitarSignos(DenominacionFarmaco), 80), lectorMDB("Cantidad"), FormatNumber(lectorMDB("PVP") / 100, , , , False), FormatNumber(lectorMDB("Importe") / 100, , , , False), FormatNumber(lectorMDB("DescLin") / 100, , , , False), FormatNumber((lectorMDB("Importe") - lectorMDB("DescLin")) / 100, , , , False), FormatNumber(ValorPuntos * cantidadCanjeo, , , , False), Convert.ToDouble(variables.RelacionPuntosEuros) * FormatNumber(ValorPuntos * cantidadCanjeo, 4, , , False), 1)
+                    GrabarLineaVenta(lectorMDB("Vendedor"), "", lectorMDB("Id_Venta"), 0, FechaVenta, variables.IdFarmacia, NumeroTarjeta, Linea, Ajustar6(lectorMDB("Id_Farmaco")), Strings.Left(QuitarSignos(DenominacionFarmaco), 80), lectorMDB("Cantidad"), FormatNumber(lectorMDB("PVP") / 100, , , , False), FormatNumber(lectorMDB("Importe") / 100, , , , False), FormatNumber(lectorMDB("DescLin") / 100, , , , False), FormatNumber((lectorMDB("Importe") - lectorMDB("DescLin")) / 100, , , , False), FormatNumber(ValorPuntos * cantidadCanjeo, , , , False), Convert.ToDouble(variables.RelacionPuntosEuros) * FormatNumber(ValorPuntos * cantidadCanjeo, 4, , , False), 1)
                 Else
                     Dim LineaCodigoComercial As String = Ajustar6(lectorMDB("Id_Farmaco"))
                     Dim Cantidad As String = lectorMDB("Cantidad")
