@@ -41,6 +41,13 @@ Public Class PantallaError
 
     End Sub
 
+    Private Sub TimerVolverComprobar_Tick(sender As Object, e As EventArgs) Handles TimerVolverComprobar.Tick
+        ' Volver a comprobar: se cierra esta pantalla y principal repite su comprobación de inicio.
+        TimerVolverComprobar.Enabled = False
+        Close()
+        principal.TimerInicio.Enabled = True
+    End Sub
+
     Private Sub ButtonCerrar_Click(sender As Object, e As EventArgs) Handles ButtonCerrar.Click
         Try
             '"ForzarCerradoAplicacion" Sirve para indicar que se realizará siempre en este punto el cierre de la pantalla principal, antes del cierre de las ventanas hijas.

@@ -74,6 +74,7 @@ Partial Public Class principal
         Me.CerrarAplicacionNotifyIcon = New System.Windows.Forms.ToolStripMenuItem()
         Me.BW_Actualizacion = New System.ComponentModel.BackgroundWorker()
         Me.TimerCerrarConsultaRapida = New System.Windows.Forms.Timer(Me.components)
+        Me.NotifyIconTarjeta = New System.Windows.Forms.NotifyIcon(Me.components)
         Me.ContextMenuNotify.SuspendLayout()
         Me.SuspendLayout()
         '
@@ -182,6 +183,13 @@ Partial Public Class principal
         '
         Me.TimerCerrarConsultaRapida.Interval = 30000
         '
+        'NotifyIconTarjeta
+        '
+        Me.NotifyIconTarjeta.ContextMenuStrip = Me.ContextMenuNotify
+        Me.NotifyIconTarjeta.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
+        Me.NotifyIconTarjeta.Text = "Sistema de Fidelización"
+        Me.NotifyIconTarjeta.Visible = True
+        '
         'principal
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
@@ -223,6 +231,7 @@ Partial Public Class principal
     Friend WithEvents CerrarAplicacionNotifyIcon As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents BW_Actualizacion As System.ComponentModel.BackgroundWorker
     Friend WithEvents TimerCerrarConsultaRapida As System.Windows.Forms.Timer
+    Friend WithEvents NotifyIconTarjeta As System.Windows.Forms.NotifyIcon
 
     Public Sub LoginAntes()
         Inicio.HerramientasToolStripMenuItem.Enabled = True

@@ -90,7 +90,7 @@ Partial Public Class principal
 
         ' The web version only shows the message when Cerrar is 1. It sends no report and does not
         ' open the error screen.
-        If variables.UsoVersionWeb = True Then
+        If variables.UsoVersionWeb = 1 Then
             If Cerrar = 1 Then
                 MsgBox(Texto, MsgBoxStyle.Information)
             End If

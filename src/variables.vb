@@ -36,8 +36,7 @@ Module variables
     Public PeriodosExportacion As Integer
     Public UsoTarjetaVirtual As Integer
     ''' <summary>
-    ''' ErrorGeneral compares this with True, which VB converts to -1. Only -1 takes the web branch;
-    ''' a value of 1 does not.
+    ''' 1 is the web version: RutinaInicial opens NavegadorTarjeta and ErrorGeneral only shows a message.
     ''' </summary>
     Public UsoVersionWeb As Integer
 
@@ -153,7 +152,7 @@ Module variables
     Public PalabraSha As String = "<PALABRA_SHA_SECRETA>"
     Public TextoFormularioMenuTarjeta As String = " Menu Tarjeta"
 
-    Public DominioServidor As String = "https://api.fidelizacion.example"
+    Public DominioServidor As String = My.Settings.DominioServidor
     ''' <summary>
     ''' ErrorGeneral puts "ErrorGeneral.asp" straight after this value. It must therefore hold the
     ''' full base address, separator included, before any error is reported.

@@ -42,6 +42,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://api.fidelizacion.example")> _
+        Public ReadOnly Property DominioServidor() As String
+            Get
+                Return CType(Me("DominioServidor"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 

@@ -1,0 +1,28 @@
+Imports System.IO
+
+Public Class IdentificacionTests
+    Implements IDisposable
+    Private ReadOnly E As New Entorno()
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        E.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub SinArchivoDeIdentificacionPrincipalSeCierraYSeMuestraMenuTarjeta()
+        Entorno.EnUi(Sub() Entorno.Forms.Inicio.Show())
+        Assert.True(Entorno.Esperar(Function() Application.OpenForms.OfType(Of MenuTarjeta)().Any(Function(m) m.Visible)))
+        Assert.Empty(Entorno.Abiertos(Of principal)())
+        Assert.Equal(variables.TextoFormulario & variables.TextoFormularioMenuTarjeta, Entorno.EnUi(Function() Entorno.Forms.MenuTarjeta.Text))
+    End Sub
+
+    <Fact>
+    Public Sub UnArchivoNoValidoSeReescribeYSeRechaza()
+        File.WriteAllText(Entorno.ArchivoIdentificacion, "VPN100001123456" & "11")
+        Entorno.EnUi(Sub() Entorno.Forms.Inicio.Show())
+        Assert.True(Entorno.Esperar(Function() Application.OpenForms.OfType(Of MenuTarjeta)().Any(Function(m) m.Visible)))
+        Assert.Empty(Entorno.Abiertos(Of principal)())
+        Assert.StartsWith("xxxxxxxxxx", File.ReadAllText(Entorno.ArchivoIdentificacion))
+        Assert.Equal(0, variables.RutinasCargadas)
+    End Sub
+End Class
