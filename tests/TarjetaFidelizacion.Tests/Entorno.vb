@@ -14,6 +14,7 @@ Public Class Entorno
     Implements IDisposable
 
     Private Shared Ancla As Control
+    Private Shared ReadOnly ErroresUi As New List(Of Exception)
     Public ReadOnly Api As ServidorApi
     ''' <summary>The program's default form instances; they belong to the thread that asks, so use it inside EnUi.</summary>
     Friend Shared ReadOnly Property Forms As Global.TarjetaFidelizacion.My.MyProject.MyForms
@@ -32,6 +33,11 @@ Public Class Entorno
         If Ancla Is Nothing Then
             Dim Listo As New ManualResetEvent(False)
             Dim Hilo As New Thread(Sub()
+                                       ' A paint that reaches a form a test has already disposed is no fault of the program.
+                                       Application.SetUnhandledExceptionMode(UnhandledExceptionMode.CatchException)
+                                       AddHandler Application.ThreadException, Sub(o, a)
+                                                                                  If Not TypeOf a.Exception Is ObjectDisposedException Then ErroresUi.Add(a.Exception)
+                                                                              End Sub
                                        Ancla = New Control()
                                        Ancla.CreateControl()
                                        Dim h = Ancla.Handle
@@ -75,6 +81,15 @@ Public Class Entorno
         Return True
     End Function
 
+    ''' <summary>
+    ''' Starts the program as My.Application does (Inicio) and waits until the start has settled:
+    ''' behind the identification check, with no valid IdFarmacia.txt, MenuTarjeta shows.
+    ''' </summary>
+    Public Shared Sub Arrancar()
+        EnUi(Sub() Forms.Inicio.Show())
+        Assert.True(Esperar(Function() Application.OpenForms.OfType(Of MenuTarjeta)().Any(Function(m) m.Visible)))
+    End Sub
+
     Public Shared Function Abiertos(Of T As Form)() As List(Of T)
         Return EnUi(Function() Application.OpenForms.OfType(Of T)().ToList())
     End Function
@@ -84,6 +99,7 @@ Public Class Entorno
     ''' and loads the pharmacy's configuration through the program's own routine.
     ''' </summary>
     Public Sub CargarFarmacia(IdFarmacia As String, Optional TipoError As Integer = 0)
+        If Not Abiertos(Of Inicio)().Any() Then Arrancar()
         variables.IdFarmacia = IdFarmacia
         variables.TerminalExportacion = 1
         variables.TerminalUsoAutomatico = 1
@@ -94,11 +110,17 @@ Public Class Entorno
         EnUi(Sub()
                  Forms.Inicio.ForzarCerradoAplicacion = 1
                  For Each F In Application.OpenForms.OfType(Of Form)().ToList()
-                     F.Close()
+                     Try
+                         F.Close()
+                     Catch ex As ObjectDisposedException
+                     End Try
                  Next
-                 For Each F In {Forms.Inicio, Forms.principal, Forms.MenuTarjeta, Forms.PantallaError, Forms.NavegadorTarjeta}
-                     F.Dispose()
-                 Next
+                 ' Setting a default instance to Nothing disposes it; the next use makes a new one.
+                 Forms.Inicio = Nothing
+                 Forms.principal = Nothing
+                 Forms.MenuTarjeta = Nothing
+                 Forms.PantallaError = Nothing
+                 Forms.NavegadorTarjeta = Nothing
              End Sub)
         variables.BasesChequeadas = 0
         variables.RutinasCargadas = 0
@@ -113,5 +135,30 @@ Public Class Entorno
     Public Sub Dispose() Implements IDisposable.Dispose
         Limpiar()
         Api.Parar()
+        Dim Errores = ErroresUi.ToList()
+        ErroresUi.Clear()
+        Assert.Empty(Errores)
     End Sub
 End Class
+
+Public Module Mensajes
+    ''' <summary>
+    ''' Runs Accion on the UI thread without waiting, waits for the message box it opens and answers it.
+    ''' Returns the message box's text.
+    ''' </summary>
+    Public Function ResponderMensaje(Accion As Action, Respuesta As DialogResult) As String
+        Entorno.EnUi(Sub() Application.OpenForms.OfType(Of Form)().First().BeginInvoke(Accion))
+        Dim Caja As Form = Nothing
+        Entorno.Esperar(Function()
+                            Caja = Application.OpenForms.OfType(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm")
+                            Return Caja IsNot Nothing
+                        End Function)
+        Assert.NotNull(Caja)
+        Return Entorno.EnUi(Function()
+                                ' Mono's message box draws its text itself and keeps it in a field of its own.
+                                Dim Texto = CStr(Caja.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Caja))
+                                Caja.DialogResult = Respuesta
+                                Return Texto
+                            End Function)
+    End Function
+End Module
