@@ -1,12 +1,7 @@
 Imports Microsoft.Win32
 
 Public Class ApiTests
-    Implements IDisposable
-    Private ReadOnly E As New Entorno()
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        E.Dispose()
-    End Sub
+    Inherits PruebaConEntorno
 
     <Fact>
     Public Sub ComprobarVersionTomaLaDireccionDeLaApiYSigueConLaIdentificacion()

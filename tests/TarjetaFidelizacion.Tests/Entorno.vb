@@ -141,6 +141,16 @@ Public Class Entorno
     End Sub
 End Class
 
+''' <summary>Every test class starts from a fresh Entorno and leaves it clean.</summary>
+Public MustInherit Class PruebaConEntorno
+    Implements IDisposable
+    Protected ReadOnly E As New Entorno()
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        E.Dispose()
+    End Sub
+End Class
+
 Public Module Mensajes
     ''' <summary>
     ''' Runs Accion on the UI thread without waiting, waits for the message box it opens and answers it.

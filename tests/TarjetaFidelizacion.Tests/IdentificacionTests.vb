@@ -1,12 +1,7 @@
 Imports System.IO
 
 Public Class IdentificacionTests
-    Implements IDisposable
-    Private ReadOnly E As New Entorno()
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        E.Dispose()
-    End Sub
+    Inherits PruebaConEntorno
 
     <Fact>
     Public Sub SinArchivoDeIdentificacionPrincipalSeCierraYSeMuestraMenuTarjeta()

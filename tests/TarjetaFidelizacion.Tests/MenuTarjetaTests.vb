@@ -1,10 +1,5 @@
 Public Class MenuTarjetaTests
-    Implements IDisposable
-    Private ReadOnly E As New Entorno()
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        E.Dispose()
-    End Sub
+    Inherits PruebaConEntorno
 
     <Fact>
     Public Sub CNNoValidoNiegaPuntosALosCodigosDeLaListaYAlCodigoVacio()
