@@ -104,6 +104,26 @@ Public Class Entorno
         variables.TerminalExportacion = 1
         variables.TerminalUsoAutomatico = 1
         EnUi(Sub() Forms.principal.ConfiguracionInicialFarmacia(TipoError))
+        ' RutinaInicial joins the API's general and pharmacy lists of codes that earn no points.
+        variables.CadenaCodigosNoValidos = "999999;777777;" & "888888;"
+    End Sub
+
+    ''' <summary>Runs a background worker of principal as its timer does, and waits for it to finish.</summary>
+    Public Shared Sub Ejecutar(Trabajador As Func(Of principal, ComponentModel.BackgroundWorker))
+        EnUi(Sub() Trabajador(Forms.principal).RunWorkerAsync())
+        Assert.True(Esperar(Function() Not Trabajador(Forms.principal).IsBusy, 60))
+    End Sub
+
+    ''' <summary>Runs statements on a database of the MariaDB server that the test command starts.</summary>
+    Public Shared Sub Sql(Cadena As String, ParamArray Sentencias As String())
+        Using Conexion As New MySql.Data.MySqlClient.MySqlConnection(Cadena)
+            Conexion.Open()
+            For Each Sentencia In Sentencias
+                Using Comando As New MySql.Data.MySqlClient.MySqlCommand(Sentencia, Conexion)
+                    Comando.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
     End Sub
 
     Private Shared Sub Limpiar()
