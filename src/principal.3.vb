@@ -277,6 +277,8 @@ Partial Public Class principal
                             ' code matches the configured one and the quantity is exactly -1. The
                             ' net amount is passed as the redeemed value.
                             If variables.CanjeoAutomatico = 1 And variables.CodigoCanjeoAutomatico = TarjetasFidelizacionReader.Item("codigo") And TarjetasFidelizacionReader.Item("Cantidad") = -1 Then
+                                ' A redemption records no line, so it gives its slot back.
+                                NumeroRegistrosActualizar = NumeroRegistrosActualizar - 1
                                 GrabarCanjeo(variables.IdFarmacia, TarjetasFidelizacionReader.Item("IdVenta"), FormatNumber(TarjetasFidelizacionReader.Item("ImporteNeto"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False), TexteNumeroTarjeta, TarjetasFidelizacionReader.Item("XVend_IdVendedor"))
                             Else
                                 'Hay una linea de venta cuyo PVP vende código que no está contemplado en la tabla articulospuntos:

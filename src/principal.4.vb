@@ -227,6 +227,8 @@ Partial Public Class principal
                         Else
                             'PARA COMPROBAR SI ES EL CODIgO DE CANJEO AUTOMATICO
                             If CanjeoAutomatico = 1 And CodigoCanjeoAutomatico = ArticleCode2 And Rs3.Item("Cantidad") = -1 Then
+                                ' A redemption records no line, so it gives its slot back.
+                                NumeroLineasVenta = NumeroLineasVenta - 1
                                 GrabarCanjeo(IdFarmacia, Rs3.Item("IdVenta"), FormatNumber(Rs3.Item("Importe"), 2, -2, -2, 0), variables2, Rs3.Item("IdVendedor"))
                             Else
                                 'LO USAMOS PARA USAR EN 2017

@@ -114,6 +114,16 @@ Public Class Entorno
         Assert.True(Esperar(Function() Not Trabajador(Forms.principal).IsBusy, 60))
     End Sub
 
+    Private Shared Tds As SqlServer.ServidorTds
+
+    ''' <summary>The SQL Server stand-in on the port the API's Farmatic and Next pharmacies name.</summary>
+    Public Shared Sub IniciarSqlServer()
+        If Tds Is Nothing Then
+            Tds = New SqlServer.ServidorTds("Server=127.0.0.1;Port=13306")
+            Tds.Iniciar(14330)
+        End If
+    End Sub
+
     ''' <summary>Runs statements on a database of the MariaDB server that the test command starts.</summary>
     Public Shared Sub Sql(Cadena As String, ParamArray Sentencias As String())
         Using Conexion As New MySql.Data.MySqlClient.MySqlConnection(Cadena)
