@@ -310,6 +310,8 @@ Partial Public Class principal
                     ' quantity -1 is saved as a redemption and not as a sale line. The amount is
                     ' Cantidad × PVP / 100, so -1 × 500 gives -5.
                     If variables.CanjeoAutomatico = 1 And variables.CodigoCanjeoAutomatico = CodigoAjustado And CantidadItem = "-1" Then
+                        ' A redemption records no line, so it gives its slot back.
+                        CounterExportadas = CounterExportadas - 1
                         GrabarCanjeo(variables.IdFarmacia, DataAdapterOdbc.Item("Id_Venta"), FormatNumber((DataAdapterOdbc.Item("Cantidad") * DataAdapterOdbc.Item("PVP")) / 100, -1, TriState.UseDefault, TriState.UseDefault, TriState.False), NumeroTarjetaCliente, DataAdapterOdbc.Item("Vendedor"))
                     Else
                         NumeroTarjeta(CounterExportadas - 1) = DataAdapterOdbc.Item("Vendedor")

@@ -231,7 +231,11 @@ Public Class ServidorApi
                 Articulos.Add(Q)
             Case "ventas/UltimoIdVenta.asp", "ventas/UltimoIdVentaUnycop.asp"
                 Dim Ultimo = DeFarmacia(LineasVentaExportadas, Id).Select(Function(l) Numero(l("IdVenta"))).DefaultIfEmpty(0).Max()
-                Return Respuesta("OK", If(Direccion.EndsWith("Unycop.asp"), "IdUltimaVentaUnycop", "IdUltimaVenta"), Ultimo.ToString(CultureInfo.InvariantCulture))
+                If Direccion.EndsWith("Unycop.asp") Then
+                    ' Unycop's sale ids are the year and six digits; with none exported yet, this year's start.
+                    Return Respuesta("OK", "IdUltimaVentaUnycop", If(Ultimo = 0, Date.Now.Year & "000000", Ultimo.ToString(CultureInfo.InvariantCulture)))
+                End If
+                Return Respuesta("OK", "IdUltimaVenta", Ultimo.ToString(CultureInfo.InvariantCulture))
             Case "ventas/ActualizarIdLineaVenta.asp"
                 LineasVentaExportadas.Add(Q)
         End Select

@@ -114,14 +114,18 @@ Public Class Entorno
         Assert.True(Esperar(Function() Not Trabajador(Forms.principal).IsBusy, 60))
     End Sub
 
-    Private Shared Tds As SqlServer.ServidorTds
+    Private Shared GestionIniciada As Boolean
 
-    ''' <summary>The SQL Server stand-in on the port the API's Farmatic and Next pharmacies name.</summary>
-    Public Shared Sub IniciarSqlServer()
-        If Tds Is Nothing Then
-            Tds = New SqlServer.ServidorTds("Server=127.0.0.1;Port=13306")
-            Tds.Iniciar(14330)
-        End If
+    ''' <summary>
+    ''' The stand-ins of the management programs' servers, on the addresses the API's pharmacies name:
+    ''' SQL Server, the Unycop ODBC proxy and Novophar's ODBC web service.
+    ''' </summary>
+    Public Shared Sub IniciarGestion()
+        If GestionIniciada Then Return
+        Call New Gestion.ServidorTds("Server=127.0.0.1;Port=13306").Iniciar(14330)
+        Call New Gestion.ProxyUnycop(13306, "unycop", "clave").Iniciar(13307)
+        Call New Gestion.ServicioNovophar("Server=127.0.0.1;Port=13306;Database=novophar;Uid=novophar;Pwd=clave").Iniciar(18081)
+        GestionIniciada = True
     End Sub
 
     ''' <summary>Runs statements on a database of the MariaDB server that the test command starts.</summary>

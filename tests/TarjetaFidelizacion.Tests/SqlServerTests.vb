@@ -6,7 +6,7 @@ Public Class SqlServerTests
     Private Const Consejo = "Server=127.0.0.1;Port=13306;Database=Consejo;Uid=sa;Pwd=clave"
 
     Private Sub PrepararFarmatic(ParamArray Sentencias As String())
-        Entorno.IniciarSqlServer()
+        Entorno.IniciarGestion()
         E.CargarFarmacia("100001")
         Entorno.Sql(Farmatic, {"DELETE FROM Venta", "DELETE FROM LineaVenta", "DELETE FROM Cliente", "DELETE FROM Articu", "DELETE FROM Sinonimo"}.Concat(Sentencias).ToArray())
     End Sub
@@ -43,7 +43,7 @@ Public Class SqlServerTests
 
     <Fact>
     Public Sub NextArrancaDesdeLaUltimaVentaLocalYLuegoRegistraLasLineasConTarjeta()
-        Entorno.IniciarSqlServer()
+        Entorno.IniciarGestion()
         E.CargarFarmacia("100002")
         Entorno.Sql(NextBd, "DELETE FROM Ventas", "DELETE FROM LineasVenta", "DELETE FROM ClientesCodigosIdentFidelizacion", "DELETE FROM Articulos", "DELETE FROM CodigoBarrasAuxiliares",
                     "INSERT INTO Ventas VALUES (600, 1, '2026-12-01 09:00:00', 'V1', 'P1', 5, 0, 5)")
@@ -94,7 +94,7 @@ Public Class SqlServerTests
 
     <Fact>
     Public Sub NextExportaArticulosYLineasYGuardaElCursor()
-        Entorno.IniciarSqlServer()
+        Entorno.IniciarGestion()
         E.CargarFarmacia("100002")
         Entorno.Sql(NextBd, "DELETE FROM Ventas", "DELETE FROM LineasVenta", "DELETE FROM ClientesCodigosIdentFidelizacion", "DELETE FROM Articulos", "DELETE FROM CodigoBarrasAuxiliares",
                     "INSERT INTO Articulos VALUES (123456, 'Crema solar', 5.5, 3.2, 20, 2, 1), (200000, 'Sin trabajar', 1, 1, 0, 0, 0), (234567, 'Jarabe', 4.75, 2, 5, 1, 0)",

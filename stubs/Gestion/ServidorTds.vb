@@ -42,17 +42,9 @@ Public Class ServidorTds
 
     ''' <summary>T-SQL to MariaDB: only the forms the program's statements use.</summary>
     Public Shared Function Reescribir(Sql As String) As String
-        Sql = Sql.Trim().TrimEnd(";"c).Trim()
-        Dim Limite As String = Nothing
-        Dim Top = Regex.Match(Sql, "^SELECT\s+TOP\s*(?:\(\s*(@\w+)\s*\)|(\d+))\s+", RegexOptions.IgnoreCase)
-        If Top.Success Then
-            Limite = If(Top.Groups(1).Success, Top.Groups(1).Value, Top.Groups(2).Value)
-            Sql = "SELECT " & Sql.Substring(Top.Length)
-        End If
         Sql = Regex.Replace(Sql, "(@\w+)\s*\+\s*'%'", "CONCAT($1, '%')")
         Sql = Regex.Replace(Sql, "'(\d{4})(\d{2})(\d{2}) (\d{1,2}:\d{2}:\d{2})'", "'$1-$2-$3 $4'")
-        If Limite IsNot Nothing Then Sql &= " LIMIT " & Limite
-        Return Sql
+        Return Traduccion.TopALimit(Sql)
     End Function
 
     Private Sub Atender(Cliente As TcpClient)
