@@ -11,33 +11,13 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 
 Public Class ProxyUnycop
+    Inherits ServidorTcp
     Private ReadOnly PuertoMariaDb As Integer, Usuario As String, Clave As String
-    Private Escucha As TcpListener
 
     Public Sub New(PuertoMariaDb As Integer, Usuario As String, Clave As String)
         Me.PuertoMariaDb = PuertoMariaDb
         Me.Usuario = Usuario
         Me.Clave = Clave
-    End Sub
-
-    Public Sub Iniciar(Puerto As Integer)
-        Escucha = New TcpListener(IPAddress.Loopback, Puerto)
-        Escucha.Start()
-        Dim Hilo As New Threading.Thread(Sub()
-                                             Try
-                                                 Do
-                                                     Dim Cliente = Escucha.AcceptTcpClient()
-                                                     Dim Sesion As New Threading.Thread(Sub() Atender(Cliente)) With {.IsBackground = True}
-                                                     Sesion.Start()
-                                                 Loop
-                                             Catch ex As SocketException
-                                             End Try
-                                         End Sub) With {.IsBackground = True}
-        Hilo.Start()
-    End Sub
-
-    Public Sub Parar()
-        Escucha.Stop()
     End Sub
 
     ''' <summary>Access SQL to MariaDB: only the forms the program's statements use.</summary>
@@ -46,7 +26,7 @@ Public Class ProxyUnycop
         Return Traduccion.TopALimit(Sql)
     End Function
 
-    Private Sub Atender(Cliente As TcpClient)
+    Protected Overrides Sub Atender(Cliente As TcpClient)
         Dim Servidor As New TcpClient()
         Try
             Servidor.Connect(IPAddress.Loopback, PuertoMariaDb)
@@ -122,17 +102,6 @@ Public Class ProxyUnycop
         If Cabecera Is Nothing Then Return Nothing
         Secuencia = Cabecera(3)
         Return LeerExacto(Flujo, Cabecera(0) Or (CInt(Cabecera(1)) << 8) Or (CInt(Cabecera(2)) << 16))
-    End Function
-
-    Private Shared Function LeerExacto(Flujo As Stream, Cuantos As Integer) As Byte()
-        Dim Buffer(Cuantos - 1) As Byte
-        Dim Leidos = 0
-        Do While Leidos < Cuantos
-            Dim N = Flujo.Read(Buffer, Leidos, Cuantos - Leidos)
-            If N = 0 Then Return Nothing
-            Leidos += N
-        Loop
-        Return Buffer
     End Function
 
     Private Shared Sub EscribirPaquete(Flujo As Stream, Datos As Byte(), Secuencia As Byte)

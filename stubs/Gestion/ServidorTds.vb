@@ -12,32 +12,12 @@ Imports System.Text.RegularExpressions
 Imports MySql.Data.MySqlClient
 
 Public Class ServidorTds
+    Inherits ServidorTcp
     Private ReadOnly CadenaMariaDb As String
-    Private Escucha As TcpListener
     Private Shared ReadOnly Intercalacion As Byte() = {&H9, &H4, &HD0, &H0, &H34}
 
     Public Sub New(CadenaMariaDb As String)
         Me.CadenaMariaDb = CadenaMariaDb
-    End Sub
-
-    Public Sub Iniciar(Puerto As Integer)
-        Escucha = New TcpListener(IPAddress.Loopback, Puerto)
-        Escucha.Start()
-        Dim Hilo As New Threading.Thread(Sub()
-                                             Try
-                                                 Do
-                                                     Dim Cliente = Escucha.AcceptTcpClient()
-                                                     Dim Sesion As New Threading.Thread(Sub() Atender(Cliente)) With {.IsBackground = True}
-                                                     Sesion.Start()
-                                                 Loop
-                                             Catch ex As SocketException
-                                             End Try
-                                         End Sub) With {.IsBackground = True}
-        Hilo.Start()
-    End Sub
-
-    Public Sub Parar()
-        Escucha.Stop()
     End Sub
 
     ''' <summary>T-SQL to MariaDB: only the forms the program's statements use.</summary>
@@ -47,7 +27,7 @@ Public Class ServidorTds
         Return Traduccion.TopALimit(Sql)
     End Function
 
-    Private Sub Atender(Cliente As TcpClient)
+    Protected Overrides Sub Atender(Cliente As TcpClient)
         Dim Flujo = Cliente.GetStream()
         Dim MariaDb As MySqlConnection = Nothing
         Try
@@ -176,17 +156,6 @@ Public Class ServidorTds
             Mensaje.Write(Cuerpo, 0, Cuerpo.Length)
             If (Cabecera(1) And 1) = 1 Then Return Mensaje.ToArray()
         Loop
-    End Function
-
-    Private Shared Function LeerExacto(Flujo As Stream, Cuantos As Integer) As Byte()
-        Dim Buffer(Cuantos - 1) As Byte
-        Dim Leidos = 0
-        Do While Leidos < Cuantos
-            Dim N = Flujo.Read(Buffer, Leidos, Cuantos - Leidos)
-            If N = 0 Then Return Nothing
-            Leidos += N
-        Loop
-        Return Buffer
     End Function
 
     Private Shared Sub Enviar(Flujo As Stream, Datos As Byte())
