@@ -1,3 +1,4 @@
+' Part of the management-program stand-ins (see Programa.vb).
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets

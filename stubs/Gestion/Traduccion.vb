@@ -1,3 +1,4 @@
+' Part of the management-program stand-ins (see Programa.vb).
 Imports System.Text.RegularExpressions
 
 ''' <summary>What the three stand-ins share: T-SQL, Access and FoxPro all write the row limit as a Top.</summary>

@@ -108,10 +108,16 @@ Public Class Entorno
         variables.CadenaCodigosNoValidos = "999999;777777;" & "888888;"
     End Sub
 
-    ''' <summary>Runs a background worker of principal as its timer does, and waits for it to finish.</summary>
-    Public Shared Sub Ejecutar(Trabajador As Func(Of principal, ComponentModel.BackgroundWorker))
-        EnUi(Sub() Trabajador(Forms.principal).RunWorkerAsync())
-        Assert.True(Esperar(Function() Not Trabajador(Forms.principal).IsBusy, 60))
+    ''' <summary>The points update as TimerActualizacion runs it (ActualizarPuntosSubProceso), waiting for its worker.</summary>
+    Public Shared Sub ActualizarPuntos()
+        EnUi(Sub() Forms.principal.ActualizarPuntosSubProceso())
+        Assert.True(Esperar(Function() Not Forms.principal.BW_Actualizacion.IsBusy, 60))
+    End Sub
+
+    ''' <summary>The export as TimerExportacion starts it (its worker BW_Exportacion), waiting for it.</summary>
+    Public Shared Sub Exportar()
+        EnUi(Sub() Forms.principal.BW_Exportacion.RunWorkerAsync())
+        Assert.True(Esperar(Function() Not Forms.principal.BW_Exportacion.IsBusy, 60))
     End Sub
 
     Private Shared GestionIniciada As Boolean

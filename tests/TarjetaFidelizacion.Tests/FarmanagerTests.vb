@@ -9,7 +9,7 @@ Public Class FarmanagerTests
     <Fact>
     Public Sub SinMarcadorEnLaApiGrabaLaUltimaVentaLocalComoInicio()
         Preparar("INSERT INTO ges301 VALUES (50, 1, '2026-12-01 09:00:00', 3, 10)")
-        Entorno.Ejecutar(Function(p) p.BW_Actualizacion)
+        Entorno.ActualizarPuntos()
         Dim Inicio = Assert.Single(E.Api.Lineas)
         Assert.Equal("50", Inicio("IdVenta"))
         Assert.Equal("ZZZZZZZZZZZZZZZZZZZZZZZZ", Inicio("NumeroTarjeta"))
@@ -23,7 +23,7 @@ Public Class FarmanagerTests
                  "INSERT INTO ges302 VALUES (101, 1, '8470001234567', 'Crema solar', 2, 5, 0, 10), (101, 2, '8470009999994', 'Bolsa', 1, 2, 0, 2), (102, 1, '8470001234567', 'Crema solar', 1, 5, 0, 5), " &
                  "(103, 3, '8470007777771', 'Canje de puntos', -1, 3, 0, -3), (104, 1, '8470001234567', 'Crema solar', 1, 4, 0, 4)")
         Entorno.EnUi(Sub() Entorno.Forms.principal.GrabarMarcadorLineaVenta(100, "100007", 0))
-        Entorno.Ejecutar(Function(p) p.BW_Actualizacion)
+        Entorno.ActualizarPuntos()
 
         Assert.Equal(2, E.Api.Lineas.Count)
         Dim Puntos = E.Api.Lineas(0)
@@ -45,7 +45,7 @@ Public Class FarmanagerTests
                  "INSERT INTO ges302 VALUES (201, 1, '8470001234567', 'Crema solar', 1, 12.5, 0, 12.5), (201, 2, '8470002345678', 'Jarabe', 2, 4.75, 4.75, 4.75)")
         variables.UltimoCN = "000000"
         variables.RegistrosExportacion = 2
-        Entorno.Ejecutar(Function(p) p.BW_Exportacion)
+        Entorno.Exportar()
 
         ' One row per barcode of the article (the given join); a code outside 847000 goes as 000000.
         Assert.Equal({"123456", "123456", "234567", "000000"}, E.Api.Articulos.Select(Function(a) a("IdArticu")))
@@ -60,7 +60,7 @@ Public Class FarmanagerTests
         Assert.Equal("000003", E.Api.Exportaciones("100007")("UltimoCN"))
 
         ' Nothing after the cursor: a short batch sets it back to the start.
-        Entorno.Ejecutar(Function(p) p.BW_Exportacion)
+        Entorno.Exportar()
         Assert.Equal(2, E.Api.LineasVentaExportadas.Count)
         Assert.Equal("000000", E.Api.Exportaciones("100007")("UltimoCN"))
     End Sub

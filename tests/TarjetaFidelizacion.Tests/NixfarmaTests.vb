@@ -11,7 +11,7 @@ Public Class NixfarmaTests
     <Fact>
     Public Sub SinMarcadorEnLaApiGrabaLaUltimaVentaLocalComoInicio()
         Preparar("INSERT INTO AH_VENTAS VALUES (70, 1, '2026-12-01 09:00:00', 'U1', 'N', 'V', 5)")
-        Entorno.Ejecutar(Function(p) p.BW_Actualizacion)
+        Entorno.ActualizarPuntos()
         Dim Inicio = Assert.Single(E.Api.Lineas)
         Assert.Equal({"70", "ZZZZZZZZZZZZZZZZZZZZZZZZ"}, {Inicio("IdVenta"), Inicio("NumeroTarjeta")})
     End Sub
@@ -24,7 +24,7 @@ Public Class NixfarmaTests
                  "INSERT INTO AH_VENTA_LINEAS VALUES (301, 1, '123456', 'Crema solar', 2, 5.5, 5.5, 1), (301, 2, '999999', 'Bolsa', 1, 2, 2, 0), (302, 1, '123456', 'Crema solar', 1, 5, 5, 0), " &
                  "(303, 1, '777777', 'Canje', -1, 3, 3, 0), (304, 1, '123456', 'Crema solar', 1, 5, 5, 0), (305, 1, '123456', 'Crema solar', 1, 5, 5, 0)")
         Entorno.EnUi(Sub() Entorno.Forms.principal.GrabarMarcadorLineaVenta(300, "100004", 0))
-        Entorno.Ejecutar(Function(p) p.BW_Actualizacion)
+        Entorno.ActualizarPuntos()
 
         Assert.Equal(2, E.Api.Lineas.Count)
         Dim Puntos = E.Api.Lineas(0)
@@ -46,7 +46,7 @@ Public Class NixfarmaTests
                  "INSERT INTO AH_VENTAS VALUES (401, 1, NOW(), 'U1', 'N', 'V', 17.25)",
                  "INSERT INTO AH_VENTA_LINEAS VALUES (401, 1, '123456', 'Crema solar', 1, 12.5, 12.5, 0), (401, 2, '234567', 'Jarabe', 1, 4.75, 4.75, 0)")
         variables.UltimoCN = "000000"
-        Entorno.Ejecutar(Function(p) p.BW_Exportacion)
+        Entorno.Exportar()
 
         Assert.Equal({"123456", "234567"}, E.Api.Articulos.Select(Function(a) a("IdArticu")))
         Dim Crema = E.Api.Articulos(0)
@@ -57,7 +57,7 @@ Public Class NixfarmaTests
         Assert.Equal("234567", E.Api.Exportaciones("100004")("UltimoCN"))
 
         ' The next run finds nothing after the cursor and the API's last sale: the cursor goes back.
-        Entorno.Ejecutar(Function(p) p.BW_Exportacion)
+        Entorno.Exportar()
         Assert.Equal(2, E.Api.LineasVentaExportadas.Count)
         Assert.Equal("000000", E.Api.Exportaciones("100004")("UltimoCN"))
     End Sub

@@ -14,7 +14,7 @@ Public Class SqlServerTests
     <Fact>
     Public Sub FarmaticSinMarcadorEnLaApiGrabaLaUltimaVentaLocalComoInicio()
         PrepararFarmatic("INSERT INTO Venta VALUES (60, 1, '2026-12-01 09:00:00', 'V1', 'CAJA1', 10), (61, 1, '2026-12-01 09:30:00', 'V1', 'CAJA1', 10)")
-        Entorno.Ejecutar(Function(p) p.BW_Actualizacion)
+        Entorno.ActualizarPuntos()
         Dim Inicio = Assert.Single(E.Api.Lineas)
         Assert.Equal({"61", "ZZZZZZZZZZZZZZZZZZZZZZZZ"}, {Inicio("IdVenta"), Inicio("NumeroTarjeta")})
     End Sub
@@ -27,7 +27,7 @@ Public Class SqlServerTests
                          "INSERT INTO LineaVenta VALUES (501, 1, '123456', 'Crema solar', 2, 5.5, 11, 1, 0, 10, 'V', NULL), (501, 2, '999999', 'Bolsa', 1, 2, 2, 0, 0, 2, 'V', NULL), " &
                          "(502, 1, '123456', 'Crema solar', 1, 5, 5, 0, 0, 5, 'V', NULL), (503, 1, '777777', 'Canje', -1, 3, -3, 0, 0, -3, 'V', NULL), (504, 1, '123456', 'Crema solar', 1, 5, 5, 0, 0, 5, 'V', NULL)")
         Entorno.EnUi(Sub() Entorno.Forms.principal.GrabarMarcadorLineaVenta(500, "100001", 0))
-        Entorno.Ejecutar(Function(p) p.BW_Actualizacion)
+        Entorno.ActualizarPuntos()
 
         Assert.Equal(2, E.Api.Lineas.Count)
         Dim Puntos = E.Api.Lineas(0)
@@ -47,14 +47,14 @@ Public Class SqlServerTests
         E.CargarFarmacia("100002")
         Entorno.Sql(NextBd, "DELETE FROM Ventas", "DELETE FROM LineasVenta", "DELETE FROM ClientesCodigosIdentFidelizacion", "DELETE FROM Articulos", "DELETE FROM CodigoBarrasAuxiliares",
                     "INSERT INTO Ventas VALUES (600, 1, '2026-12-01 09:00:00', 'V1', 'P1', 5, 0, 5)")
-        Entorno.Ejecutar(Function(p) p.BW_Actualizacion)
+        Entorno.ActualizarPuntos()
         Assert.Equal({"600", "ZZZZZZZZZZZZZZZZZZZZZZZZ"}, {E.Api.Lineas.Single()("IdVenta"), E.Api.Lineas.Single()("NumeroTarjeta")})
 
         Entorno.Sql(NextBd, "INSERT INTO ClientesCodigosIdentFidelizacion VALUES (1, '2700000000024'), (2, '2700000000031')",
                     "INSERT INTO Ventas VALUES (601, 1, '2026-12-10 10:00:00', 'V1', 'P1', 12, 0, 12), (602, 2, '2026-12-10 11:00:00', 'V1', 'P1', 5, 0, 5), (603, 1, '2026-12-11 12:00:00', 'V2', 'P2', -3, 0, -3)",
                     "INSERT INTO LineasVenta VALUES (601, 1, 123456, 'Crema solar', 2, 5.5, 11, 1, 3, 1), (601, 2, 999999, 'Bolsa', 1, 2, 2, 0, 3, 1), (601, 3, 123456, 'Devuelta', 1, 5, 5, 0, 3, 3), " &
                     "(602, 1, 123456, 'Crema solar', 1, 5, 5, 0, 3, 1), (603, 1, 777777, 'Canje', -1, 3, -3, 0, 3, 1)")
-        Entorno.Ejecutar(Function(p) p.BW_Actualizacion)
+        Entorno.ActualizarPuntos()
 
         Dim Lineas = E.Api.Lineas.Skip(1).ToList()
         Assert.Equal(2, Lineas.Count)
@@ -75,7 +75,7 @@ Public Class SqlServerTests
                          "(701, 3, '234567', 'Jarabe', -1, 4.75, -4.75, 0, 0, -4.75, 'R', 'C')")
         variables.UltimoCN = "000000"
         variables.RegistrosExportacion = 2
-        Entorno.Ejecutar(Function(p) p.BW_Exportacion)
+        Entorno.Exportar()
 
         Assert.Equal({"123456", "234567"}, E.Api.Articulos.Select(Function(a) a("IdArticu")))
         Assert.Equal({"5.50", "3.20", "20", "40", "2", "EAN8470001234567EAN8412345678905"},
@@ -86,7 +86,7 @@ Public Class SqlServerTests
                      {Linea("IdVenta"), Linea("IdVendedor"), Linea("Maquina"), Linea("TotalVenta"), Linea("IdLinea"), Linea("IdArticu"), Linea("StockActual"), Linea("Eans"), Linea("pvp"), Linea("ImporteNetoLinea"), Linea("pvpbruto")})
         Assert.Equal("234567", E.Api.Exportaciones("100001")("UltimoCN"))
 
-        Entorno.Ejecutar(Function(p) p.BW_Exportacion)
+        Entorno.Exportar()
         Assert.Equal("234567", E.Api.Articulos.Last()("IdArticu"))
         Assert.Single(E.Api.LineasVentaExportadas)
         Assert.Equal("000000", E.Api.Exportaciones("100001")("UltimoCN"))
@@ -103,7 +103,7 @@ Public Class SqlServerTests
                     "INSERT INTO LineasVenta VALUES (801, 1, 123456, 'Crema solar', 2, 5.5, 10, 1, 20, 1), (801, 2, 234567, 'Jarabe', 1, 4.75, 4.75, 0, 5, 3)")
         variables.UltimoCN = "000000"
         variables.RegistrosExportacion = 2
-        Entorno.Ejecutar(Function(p) p.BW_Exportacion)
+        Entorno.Exportar()
 
         Assert.Equal({"123456", "234567"}, E.Api.Articulos.Select(Function(a) a("IdArticu")))
         Assert.Equal({"5.50", "3.20", "20", "0", "2", "EAN8470001234567"},
@@ -113,7 +113,7 @@ Public Class SqlServerTests
                      {Linea("IdVenta"), Linea("IdVendedor"), Linea("Maquina"), Linea("TotalVenta"), Linea("IdLinea"), Linea("IdArticu"), Linea("StockActual"), Linea("Eans"), Linea("Cantidad"), Linea("pvp"), Linea("ImporteNetoLinea")})
         Assert.Equal("234567", E.Api.Exportaciones("100002")("UltimoCN"))
 
-        Entorno.Ejecutar(Function(p) p.BW_Exportacion)
+        Entorno.Exportar()
         Assert.Equal(2, E.Api.Articulos.Count)
         Assert.Equal("000000", E.Api.Exportaciones("100002")("UltimoCN"))
     End Sub

@@ -16,7 +16,7 @@ Public Class UnycopNovopharTests
     <Fact>
     Public Sub UnycopSinMarcadorEnLaApiGrabaLaUltimaVentaLocalComoInicio()
         PrepararUnycop($"INSERT INTO Ventas.Ventas VALUES (80, '{Anio}-01-01 09:00:00', 'V1', 1, 'P1', 500, 1)")
-        Entorno.Ejecutar(Function(p) p.BW_Actualizacion)
+        Entorno.ActualizarPuntos()
         Dim Inicio = Assert.Single(E.Api.Lineas)
         Assert.Equal({"80", "ZZZZZZZZZZZZZZZZZZZZZZZZ", "MARCAR"}, {Inicio("IdVenta"), Inicio("NumeroTarjeta"), Inicio("Codigo")})
     End Sub
@@ -28,7 +28,7 @@ Public Class UnycopNovopharTests
                        $"(903, '{Anio}-01-01 12:00:00', 'V2', 1, 'P2', -300, 1), (904, '{Anio}-01-01 13:00:00', 'V2', 3, 'P2', 500, 1)",
                        "INSERT INTO Ventas.Lineas_Venta VALUES (901, 123456, 2, 550, 1100, 100), (901, 999999, 1, 200, 200, 0), (902, 123456, 1, 500, 500, 0), (903, 777777, -1, 300, -300, 0), (904, 123456, 1, 500, 500, 0)")
         Entorno.EnUi(Sub() Entorno.Forms.principal.GrabarMarcadorLineaVenta(900, "100006", 0))
-        Entorno.Ejecutar(Function(p) p.BW_Actualizacion)
+        Entorno.ActualizarPuntos()
 
         Assert.Equal(2, E.Api.Lineas.Count)
         Dim Puntos = E.Api.Lineas(0)
@@ -45,7 +45,7 @@ Public Class UnycopNovopharTests
         PrepararUnycop($"INSERT INTO Ventas.Ventas VALUES (951, '{Anio}-01-01 10:00:00', 'V1', 1, 'P1', 1100, 1)",
                        "INSERT INTO Ventas.Lineas_Venta VALUES (951, 123456, 2, 550, 1100, 0)")
         variables.UltimoCN = "000000"
-        Entorno.Ejecutar(Function(p) p.BW_Exportacion)
+        Entorno.Exportar()
 
         Assert.Equal({"123456", "234567"}, E.Api.Articulos.Take(2).Select(Function(a) a("IdArticu")))
         Dim Crema = E.Api.Articulos(0)
@@ -69,7 +69,7 @@ Public Class UnycopNovopharTests
                     "INSERT INTO historico VALUES (5, '123456', '2026-12-09 18:00:00', 1, 'V1', 1, 5.5, 'V'), (1, '123456', '2026-12-10 10:00:00', 1, 'V1', 2, 5.5, 'V'), " &
                     "(2, '999999', '2026-12-10 10:01:00', 1, 'V1', 1, 2, 'V'), (3, '123456', '2026-12-10 11:00:00', 2, 'V1', 1, 5, 'V'), (4, '777777', '2026-12-11 12:00:00', 1, 'V2', -1, 3, 'D')")
         Entorno.EnUi(Sub() Entorno.Forms.principal.GrabarMarcadorLineaVenta(0, "100008", #12/9/2026 8:00:00 PM#))
-        Entorno.Ejecutar(Function(p) p.BW_Actualizacion)
+        Entorno.ActualizarPuntos()
 
         Assert.Equal(2, E.Api.Lineas.Count)
         Dim Puntos = E.Api.Lineas(0)
