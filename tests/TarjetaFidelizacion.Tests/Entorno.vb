@@ -108,6 +108,16 @@ Public Class Entorno
         variables.CadenaCodigosNoValidos = "999999;777777;" & "888888;"
     End Sub
 
+    ''' <summary>
+    ''' Loads the pharmacy, with the management programs' stand-ins running, and empties its tables
+    ''' before the statements that seed them.
+    ''' </summary>
+    Public Sub Preparar(IdFarmacia As String, Cadena As String, Tablas As String(), ParamArray Sentencias As String())
+        IniciarGestion()
+        CargarFarmacia(IdFarmacia)
+        Sql(Cadena, Tablas.Select(Function(t) "DELETE FROM " & t).Concat(Sentencias).ToArray())
+    End Sub
+
     ''' <summary>The points update as TimerActualizacion runs it (ActualizarPuntosSubProceso), waiting for its worker.</summary>
     Public Shared Sub ActualizarPuntos()
         EnUi(Sub() Forms.principal.ActualizarPuntosSubProceso())

@@ -2,8 +2,7 @@ Public Class FarmanagerTests
     Inherits PruebaConEntorno
 
     Private Sub Preparar(ParamArray Sentencias As String())
-        E.CargarFarmacia("100007")
-        Entorno.Sql(variables.CadenaLocal, {"DELETE FROM ges301", "DELETE FROM ges302", "DELETE FROM ges051", "DELETE FROM ges101", "DELETE FROM ges103", "DELETE FROM ges106"}.Concat(Sentencias).ToArray())
+        E.Preparar("100007", "Server=127.0.0.1;Port=13306;Database=farmanager;Uid=farmanager;Pwd=clave", {"ges301", "ges302", "ges051", "ges101", "ges103", "ges106"}, Sentencias)
     End Sub
 
     <Fact>
@@ -26,10 +25,11 @@ Public Class FarmanagerTests
         Entorno.ActualizarPuntos()
 
         Assert.Equal(2, E.Api.Lineas.Count)
-        Dim Puntos = E.Api.Lineas(0)
+        ' The query orders by sale only, so the lines of one sale come in any order.
+        Dim Puntos = E.Api.Lineas.Single(Function(l) l("Codigo") = "123456")
         Assert.Equal({"101", "2700000000017", "123456", "Crema solar", "2", "10,00", "10"},
                      {Puntos("IdVenta"), Puntos("NumeroTarjeta"), Puntos("Codigo"), Puntos("Descripcion"), Puntos("Cantidad"), Puntos("PuntosLinea"), Puntos("CosteLinea")})
-        Dim Otros = E.Api.Lineas(1)
+        Dim Otros = E.Api.Lineas.Single(Function(l) l("Codigo") = "PRODUC")
         Assert.Equal({"101", "PRODUC", "OTROS PRODUCTOS", "0,00"}, {Otros("IdVenta"), Otros("Codigo"), Otros("Descripcion"), Otros("PuntosLinea")})
         Dim Canjeo = Assert.Single(E.Api.Canjeos)
         Assert.Equal({"103", "2700000000017"}, {Canjeo("IdVenta"), Canjeo("NumeroTarjeta")})

@@ -4,8 +4,7 @@ Public Class NixfarmaTests
     Private Const Nixfarma = "Server=127.0.0.1;Port=13306;Database=NIXFARMA;Uid=nixfarma;Pwd=clave"
 
     Private Sub Preparar(ParamArray Sentencias As String())
-        E.CargarFarmacia("100004")
-        Entorno.Sql(Nixfarma, {"DELETE FROM AH_VENTAS", "DELETE FROM AH_VENTA_LINEAS", "DELETE FROM AG_TARJETAS", "DELETE FROM AB_ARTICULOS", "DELETE FROM AC_EXISTENCIAS", "DELETE FROM AB_PRECIOS"}.Concat(Sentencias).ToArray())
+        E.Preparar("100004", Nixfarma, {"AH_VENTAS", "AH_VENTA_LINEAS", "AG_TARJETAS", "AB_ARTICULOS", "AC_EXISTENCIAS", "AB_PRECIOS"}, Sentencias)
     End Sub
 
     <Fact>

@@ -5,10 +5,10 @@ Public Class SqlServerTests
     Private Const NextBd = "Server=127.0.0.1;Port=13306;Database=Next;Uid=sa;Pwd=clave"
     Private Const Consejo = "Server=127.0.0.1;Port=13306;Database=Consejo;Uid=sa;Pwd=clave"
 
+    Private Shared ReadOnly TablasNext As String() = {"Ventas", "LineasVenta", "ClientesCodigosIdentFidelizacion", "Articulos", "CodigoBarrasAuxiliares"}
+
     Private Sub PrepararFarmatic(ParamArray Sentencias As String())
-        Entorno.IniciarGestion()
-        E.CargarFarmacia("100001")
-        Entorno.Sql(Farmatic, {"DELETE FROM Venta", "DELETE FROM LineaVenta", "DELETE FROM Cliente", "DELETE FROM Articu", "DELETE FROM Sinonimo"}.Concat(Sentencias).ToArray())
+        E.Preparar("100001", Farmatic, {"Venta", "LineaVenta", "Cliente", "Articu", "Sinonimo"}, Sentencias)
     End Sub
 
     <Fact>
@@ -43,10 +43,8 @@ Public Class SqlServerTests
 
     <Fact>
     Public Sub NextArrancaDesdeLaUltimaVentaLocalYLuegoRegistraLasLineasConTarjeta()
-        Entorno.IniciarGestion()
-        E.CargarFarmacia("100002")
-        Entorno.Sql(NextBd, "DELETE FROM Ventas", "DELETE FROM LineasVenta", "DELETE FROM ClientesCodigosIdentFidelizacion", "DELETE FROM Articulos", "DELETE FROM CodigoBarrasAuxiliares",
-                    "INSERT INTO Ventas VALUES (600, 1, '2026-12-01 09:00:00', 'V1', 'P1', 5, 0, 5)")
+        E.Preparar("100002", NextBd, TablasNext,
+                   "INSERT INTO Ventas VALUES (600, 1, '2026-12-01 09:00:00', 'V1', 'P1', 5, 0, 5)")
         Entorno.ActualizarPuntos()
         Assert.Equal({"600", "ZZZZZZZZZZZZZZZZZZZZZZZZ"}, {E.Api.Lineas.Single()("IdVenta"), E.Api.Lineas.Single()("NumeroTarjeta")})
 
@@ -94,10 +92,8 @@ Public Class SqlServerTests
 
     <Fact>
     Public Sub NextExportaArticulosYLineasYGuardaElCursor()
-        Entorno.IniciarGestion()
-        E.CargarFarmacia("100002")
-        Entorno.Sql(NextBd, "DELETE FROM Ventas", "DELETE FROM LineasVenta", "DELETE FROM ClientesCodigosIdentFidelizacion", "DELETE FROM Articulos", "DELETE FROM CodigoBarrasAuxiliares",
-                    "INSERT INTO Articulos VALUES (123456, 'Crema solar', 5.5, 3.2, 20, 2, 1), (200000, 'Sin trabajar', 1, 1, 0, 0, 0), (234567, 'Jarabe', 4.75, 2, 5, 1, 0)",
+        E.Preparar("100002", NextBd, TablasNext,
+                   "INSERT INTO Articulos VALUES (123456, 'Crema solar', 5.5, 3.2, 20, 2, 1), (200000, 'Sin trabajar', 1, 1, 0, 0, 0), (234567, 'Jarabe', 4.75, 2, 5, 1, 0)",
                     "INSERT INTO CodigoBarrasAuxiliares VALUES (123456, '8470001234567')",
                     "INSERT INTO Ventas VALUES (801, 1, NOW(), 'V1', 'P1', 11, 0, 11)",
                     "INSERT INTO LineasVenta VALUES (801, 1, 123456, 'Crema solar', 2, 5.5, 10, 1, 20, 1), (801, 2, 234567, 'Jarabe', 1, 4.75, 4.75, 0, 5, 3)")

@@ -6,11 +6,9 @@ Public Class UnycopNovopharTests
     Private Shared ReadOnly Anio As String = CStr(Now.Year)
 
     Private Sub PrepararUnycop(ParamArray Sentencias As String())
-        Entorno.IniciarGestion()
-        E.CargarFarmacia("100006")
-        Entorno.Sql(Unycop, {"DELETE FROM Ventas.Ventas", "DELETE FROM Ventas.Lineas_Venta", "DELETE FROM Clientes.Clientes", "DELETE FROM Farmacos.Farmacos", "DELETE FROM Tablas.Codigo_Barra",
-                             "INSERT INTO Farmacos.Farmacos VALUES (123456, 'Crema solar', 20, 3, 550, 400, 300, 320), (234567, 'Jarabe', 5, 1, 475, 300, 200, 0)",
-                             "INSERT INTO Tablas.Codigo_Barra VALUES (123456, '8470001234567')"}.Concat(Sentencias).ToArray())
+        E.Preparar("100006", Unycop, {"Ventas.Ventas", "Ventas.Lineas_Venta", "Clientes.Clientes", "Farmacos.Farmacos", "Tablas.Codigo_Barra"},
+                   {"INSERT INTO Farmacos.Farmacos VALUES (123456, 'Crema solar', 20, 3, 550, 400, 300, 320), (234567, 'Jarabe', 5, 1, 475, 300, 200, 0)",
+                    "INSERT INTO Tablas.Codigo_Barra VALUES (123456, '8470001234567')"}.Concat(Sentencias).ToArray())
     End Sub
 
     <Fact>
@@ -61,10 +59,8 @@ Public Class UnycopNovopharTests
 
     <Fact>
     Public Sub NovopharRegistraLasLineasDeLosClientesConTarjetaTrasLaUltimaFecha()
-        Entorno.IniciarGestion()
-        E.CargarFarmacia("100008")
-        Entorno.Sql(Novophar, "DELETE FROM historico", "DELETE FROM clientes", "DELETE FROM articulos",
-                    "INSERT INTO clientes VALUES (1, '2700000000017'), (2, '2700000000031')",
+        E.Preparar("100008", Novophar, {"historico", "clientes", "articulos"},
+                   "INSERT INTO clientes VALUES (1, '2700000000017'), (2, '2700000000031')",
                     "INSERT INTO articulos VALUES ('123456', 'Crema solar')",
                     "INSERT INTO historico VALUES (5, '123456', '2026-12-09 18:00:00', 1, 'V1', 1, 5.5, 'V'), (1, '123456', '2026-12-10 10:00:00', 1, 'V1', 2, 5.5, 'V'), " &
                     "(2, '999999', '2026-12-10 10:01:00', 1, 'V1', 1, 2, 'V'), (3, '123456', '2026-12-10 11:00:00', 2, 'V1', 1, 5, 'V'), (4, '777777', '2026-12-11 12:00:00', 1, 'V2', -1, 3, 'D')")
