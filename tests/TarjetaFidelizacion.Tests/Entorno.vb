@@ -203,8 +203,8 @@ End Class
 
 Public Module Mensajes
     ''' <summary>
-    ''' Runs Accion on the UI thread without waiting, waits for the message box it opens and answers it.
-    ''' Returns the message box's text.
+    ''' Runs Accion on the UI thread without waiting, waits for the message box it opens and answers it
+    ''' by pressing its button (Mono's box names them "OK", "Cancel"...). Returns the message box's text.
     ''' </summary>
     Public Function ResponderMensaje(Accion As Action, Respuesta As DialogResult) As String
         Entorno.EnUi(Sub() Application.OpenForms.OfType(Of Form)().First().BeginInvoke(Accion))
@@ -217,7 +217,7 @@ Public Module Mensajes
         Return Entorno.EnUi(Function()
                                 ' Mono's message box draws its text itself and keeps it in a field of its own.
                                 Dim Texto = CStr(Caja.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Caja))
-                                Caja.DialogResult = Respuesta
+                                Caja.Controls.OfType(Of Button)().Single(Function(b) b.Text = Respuesta.ToString()).PerformClick()
                                 Return Texto
                             End Function)
     End Function
