@@ -135,6 +135,8 @@ Partial Public Class principal
                 variables.ErrorConexion = 1
                 variables.BasesChequeadas = 0
                 PantallaError.TextoErrorFormularioError = Texto
+                ' Set before Show so the screen opens inside Inicio and closes alone.
+                PantallaError.MdiParent = Inicio
                 PantallaError.Show()
             Catch ex As Exception
             End Try

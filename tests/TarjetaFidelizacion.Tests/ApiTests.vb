@@ -79,11 +79,13 @@ Public Class ApiTests
         Entorno.Arrancar()
         Entorno.EnUi(Sub()
                          Entorno.Forms.principal.ErrorGeneral("SIN CONEXION", 1)
+                         IO.File.WriteAllText(Entorno.ArchivoIdentificacion, "VPN100001123456" & "11")
                          Entorno.Forms.PantallaError.TimerVolverComprobar.Interval = 200
                      End Sub)
         Assert.True(Entorno.Esperar(Function() Not Application.OpenForms.OfType(Of PantallaError)().Any()))
-        ' principal's start check runs again: with no identification file MenuTarjeta shows.
-        Assert.True(Entorno.Esperar(Function() Application.OpenForms.OfType(Of MenuTarjeta)().Any(Function(m) m.Visible)))
+        ' principal's start check runs again: it rewrites the invalid file. Closing alone, the screen
+        ' leaves no paint to a disposed form on the UI thread (Entorno fails the test on one).
+        Assert.True(Entorno.Esperar(Function() IO.File.ReadAllText(Entorno.ArchivoIdentificacion).StartsWith("xxxxxxxxxx")))
     End Sub
 
     <Fact>

@@ -33,11 +33,10 @@ Public Class Entorno
         If Ancla Is Nothing Then
             Dim Listo As New ManualResetEvent(False)
             Dim Hilo As New Thread(Sub()
-                                       ' A paint that reaches a form a test has already disposed is no fault of the program.
+                                       ' In the program, Mono answers an exception on the UI thread with Application.Exit
+                                       ' (Inicio's question); here it fails the test.
                                        Application.SetUnhandledExceptionMode(UnhandledExceptionMode.CatchException)
-                                       AddHandler Application.ThreadException, Sub(o, a)
-                                                                                  If Not TypeOf a.Exception Is ObjectDisposedException Then ErroresUi.Add(a.Exception)
-                                                                              End Sub
+                                       AddHandler Application.ThreadException, Sub(o, a) ErroresUi.Add(a.Exception)
                                        Ancla = New Control()
                                        Ancla.CreateControl()
                                        Dim h = Ancla.Handle
