@@ -283,6 +283,7 @@ Partial Public Class principal
     Private Sub ButtonComprobarVersion_Click(sender As System.Object, e As System.EventArgs) Handles ButtonComprobarVersion.Click
         TimerInicio.Interval = 1
         ButtonComprobarVersion.Visible = False
+        ComprobarVersion()
     End Sub
 
     Private Sub ButtonActualizarManual_Click(sender As System.Object, e As System.EventArgs)

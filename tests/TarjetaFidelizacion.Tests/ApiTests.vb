@@ -12,11 +12,17 @@ Public Class ApiTests
     End Sub
 
     <Fact>
-    Public Sub ComprobarVersionRechazadaMuestraElBotonDeVolverAComprobar()
+    Public Sub ComprobarVersionRechazadaMuestraElBotonQueVuelveAComprobar()
         variables.DominioServidor = E.Api.Base & "/desconocido"
+        variables.WebApiZalrotor = ""
         Entorno.EnUi(Sub() Entorno.Forms.Inicio.Show())
         Assert.True(Entorno.EnUi(Function() Entorno.Forms.principal.ButtonComprobarVersion.Visible))
         Assert.False(Entorno.EnUi(Function() Entorno.Forms.principal.TimerInicio.Enabled))
+        ' The API answers again: the button checks the version again and the start goes on.
+        variables.DominioServidor = E.Api.Base
+        Entorno.EnUi(Sub() Entorno.Forms.principal.ButtonComprobarVersion.PerformClick())
+        Assert.Equal(E.Api.Base & "/api/", variables.WebApiZalrotor)
+        Assert.True(Entorno.Esperar(Function() Application.OpenForms.OfType(Of MenuTarjeta)().Any(Function(m) m.Visible)))
     End Sub
 
     <Fact>
