@@ -6,9 +6,8 @@ Public Class ApiTests
     <Fact>
     Public Sub ComprobarVersionTomaLaDireccionDeLaApiYSigueConLaIdentificacion()
         variables.WebApiZalrotor = ""
-        Entorno.EnUi(Sub() Entorno.Forms.Inicio.Show())
-        Assert.True(Entorno.Esperar(Function() variables.WebApiZalrotor = E.Api.Base & "/api/"))
-        Assert.True(Entorno.Esperar(Function() Application.OpenForms.OfType(Of MenuTarjeta)().Any(Function(m) m.Visible)))
+        Entorno.Arrancar()
+        Assert.Equal(E.Api.Base & "/api/", variables.WebApiZalrotor)
     End Sub
 
     <Fact>
@@ -22,7 +21,7 @@ Public Class ApiTests
         variables.DominioServidor = E.Api.Base
         Entorno.EnUi(Sub() Entorno.Forms.principal.ButtonComprobarVersion.PerformClick())
         Assert.Equal(E.Api.Base & "/api/", variables.WebApiZalrotor)
-        Assert.True(Entorno.Esperar(Function() Application.OpenForms.OfType(Of MenuTarjeta)().Any(Function(m) m.Visible)))
+        Entorno.EsperarMenuTarjeta()
     End Sub
 
     <Fact>

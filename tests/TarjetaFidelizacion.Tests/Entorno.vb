@@ -86,6 +86,11 @@ Public Class Entorno
     ''' </summary>
     Public Shared Sub Arrancar()
         EnUi(Sub() Forms.Inicio.Show())
+        EsperarMenuTarjeta()
+    End Sub
+
+    ''' <summary>Waits until MenuTarjeta shows, as it does once the identification check finds no valid file.</summary>
+    Public Shared Sub EsperarMenuTarjeta()
         Assert.True(Esperar(Function() Application.OpenForms.OfType(Of MenuTarjeta)().Any(Function(m) m.Visible)))
     End Sub
 

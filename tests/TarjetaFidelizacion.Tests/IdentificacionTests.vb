@@ -5,8 +5,7 @@ Public Class IdentificacionTests
 
     <Fact>
     Public Sub SinArchivoDeIdentificacionPrincipalSeCierraYSeMuestraMenuTarjeta()
-        Entorno.EnUi(Sub() Entorno.Forms.Inicio.Show())
-        Assert.True(Entorno.Esperar(Function() Application.OpenForms.OfType(Of MenuTarjeta)().Any(Function(m) m.Visible)))
+        Entorno.Arrancar()
         Assert.Empty(Entorno.Abiertos(Of principal)())
         Assert.Equal(variables.TextoFormulario & variables.TextoFormularioMenuTarjeta, Entorno.EnUi(Function() Entorno.Forms.MenuTarjeta.Text))
     End Sub
@@ -14,8 +13,7 @@ Public Class IdentificacionTests
     <Fact>
     Public Sub UnArchivoNoValidoSeReescribeYSeRechaza()
         File.WriteAllText(Entorno.ArchivoIdentificacion, "VPN100001123456" & "11")
-        Entorno.EnUi(Sub() Entorno.Forms.Inicio.Show())
-        Assert.True(Entorno.Esperar(Function() Application.OpenForms.OfType(Of MenuTarjeta)().Any(Function(m) m.Visible)))
+        Entorno.Arrancar()
         Assert.Empty(Entorno.Abiertos(Of principal)())
         Assert.StartsWith("xxxxxxxxxx", File.ReadAllText(Entorno.ArchivoIdentificacion))
         Assert.Equal(0, variables.RutinasCargadas)
