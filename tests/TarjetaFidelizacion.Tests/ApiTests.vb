@@ -65,7 +65,7 @@ Public Class ApiTests
     Public Sub ErrorGeneralGuardaElInformeYMuestraLaPantallaDeErrorDentroDeInicio()
         Entorno.Arrancar()
         E.CargarFarmacia("100001")
-        Entorno.EnUi(Sub() Entorno.Forms.principal.ErrorGeneral("FALLO DE PRUEBA, con acentos: canción", 1))
+        Entorno.ErrorGeneral("FALLO DE PRUEBA, con acentos: canción")
         Dim Informe = Assert.Single(E.Api.Errores)
         Assert.Equal("FALLO DE PRUEBA con acentos: canción", Informe("TextoError"))
         Entorno.EnUi(Sub()
@@ -82,8 +82,8 @@ Public Class ApiTests
     <Fact>
     Public Sub LaPantallaDeErrorVuelveAComprobarAlCumplirSuTiempo()
         Entorno.Arrancar()
+        Entorno.ErrorGeneral("SIN CONEXION")
         Entorno.EnUi(Sub()
-                         Entorno.Forms.principal.ErrorGeneral("SIN CONEXION", 1)
                          IO.File.WriteAllText(Entorno.ArchivoIdentificacion, "VPN100001123456" & "11")
                          Entorno.Forms.PantallaError.TimerVolverComprobar.Interval = 200
                      End Sub)

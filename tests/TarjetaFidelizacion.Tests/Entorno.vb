@@ -89,6 +89,17 @@ Public Class Entorno
         EsperarMenuTarjeta()
     End Sub
 
+    ''' <summary>
+    ''' principal.ErrorGeneral with Cerrar 1. Behind the identification check the started principal has closed
+    ''' itself, so the call shows a new one; this waits until that one's start check has run and closed it too,
+    ''' so that none of its timers runs later in the test.
+    ''' </summary>
+    Public Shared Sub ErrorGeneral(Texto As String)
+        Dim Principal = EnUi(Function() Forms.principal)
+        EnUi(Sub() Principal.ErrorGeneral(Texto, 1))
+        Assert.True(Esperar(Function() Principal.IsDisposed))
+    End Sub
+
     ''' <summary>Waits until MenuTarjeta shows, as it does once the identification check finds no valid file.</summary>
     Public Shared Sub EsperarMenuTarjeta()
         Assert.True(Esperar(Function() Application.OpenForms.OfType(Of MenuTarjeta)().Any(Function(m) m.Visible)))
