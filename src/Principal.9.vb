@@ -29,8 +29,7 @@ Partial Public Class principal
 
         'Operaciones array retorno
         Dim Cont As Integer = 0
-        ' Each array holds entries 0 to 1000. Adding one more raises an error inside the per-row
-        ' Try, which logs it and skips that row's sale line.
+        ' Each array starts with entries 0 to 1000 and grows when full.
         Dim IdOper(1000), Puntos1(1000), Tarleido(1000)
         Dim ImporteLinea(1000)
 
@@ -199,6 +198,9 @@ Partial Public Class principal
 
                             'Sólo aplicamos puntos de resto de línea si no es una linea cero
                             If (AplicarRestoLineas = 1 And Not Puntos = 1) Then
+                                If Cont > UBound(IdOper) Then
+                                    ReDim Preserve IdOper(2 * Cont), Puntos1(2 * Cont), Tarleido(2 * Cont), ImporteLinea(2 * Cont)
+                                End If
                                 IdOper(Cont) = 0
                                 Puntos1(Cont) = Puntos
                                 Tarleido(Cont) = Tarjeta

@@ -136,6 +136,9 @@ Partial Public Class principal
                             CosteLinea = FormatNumber(SaldoExtraOfertas, 2, TriState.False, TriState.False, TriState.False)
                         End If
                         If (AplicarRestoLineas = 1) And (PuntosPan <> 1) Then
+                            If TotalVectorLineaTicket > UBound(VectorLineaTicket) Then
+                                ReDim Preserve VectorLineaVenta(2 * TotalVectorLineaTicket), VectorLineaTicket(2 * TotalVectorLineaTicket), VectorTarjeta(2 * TotalVectorLineaTicket), VectorPuntosPan(2 * TotalVectorLineaTicket)
+                            End If
                             VectorLineaTicket(TotalVectorLineaTicket) = 0
                             VectorPuntosPan(TotalVectorLineaTicket) = PuntosPan
                             VectorTarjeta(TotalVectorLineaTicket) = Tarjeta

@@ -129,6 +129,8 @@ Partial Public Class principal
             Do While variables.RegistrosExportados <= variables.RegistrosExportacion
                 variables.RegistrosExportados = variables.RegistrosExportados + 1
                 STOCK = 0
+                StockTotal = 0
+                DescripcionDestino = ""
                 PVP = 0
                 PUC = 0
                 Try
@@ -147,8 +149,6 @@ Partial Public Class principal
                         variables.UltimoCN = Ajustar6(IdOrigen)
                         If Not IsDBNull(DatosLectura5.Item("denominacion")) Then DescripcionDestino = QuitarSignos(DatosLectura5.Item("denominacion"))
                         If Not IsDBNull(DatosLectura5.Item("existencias")) Then STOCK = DatosLectura5.Item("existencias")
-                        ' StockTotal is not reset between passes, so a null "stock" keeps the
-                        ' previous product's value.
                         If Not IsDBNull(DatosLectura5.Item("stock")) Then StockTotal = DatosLectura5.Item("stock")
                         If Not IsDBNull(DatosLectura5.Item("pvp")) Then PVP = FormatNumber(DatosLectura5.Item("pvp") / 100, 2)
                         PUC = 0
@@ -162,13 +162,15 @@ Partial Public Class principal
                             End If
                         End If
                     Else
-                        variables.UltimoCN = Ajustar6(IdOrigen)
+                        ' With no product left, the batch ends without this pass's slot and the
+                        ' next run starts again from the first product.
                         IdOrigen = 0
+                        variables.UltimoCN = Ajustar6(IdOrigen)
                         DescripcionDestino = ""
                         STOCK = 0
                         PVP = 0
                         PUC = 0
-                        variables.RegistrosExportados = variables.RegistrosExportacion
+                        variables.RegistrosExportados = variables.RegistrosExportados - 1
                     End If
                     DatosLectura5.Close()
                     ConexionOrigen5.Close()
@@ -176,7 +178,10 @@ Partial Public Class principal
                     ' The values of the current product are logged so the failing row can be
                     ' found.
                     ErrorGeneral("ERROR PRINCIPAL - EXPORTAR UNYCOP DATOS DEL ARTICULO (" & Ajustar6(IdOrigen) & "). UltimoCN = " & variables.UltimoCN & ". Descripcion = " & DescripcionDestino & ". Stock= " & STOCK & ". PVP= " & PVP & ". PUC= " & PUC & "." & ex.ToString, 0)
+                    variables.RegistrosExportados = variables.RegistrosExportados - 1
+                    Exit Do
                 End Try
+                If IdOrigen = 0 Then Exit Do
                 EAN = ""
                 Try
                     Dim ConexionOrigen9 As New OleDb.OleDbConnection(CadenaUnycoop("Tablas"))
@@ -288,10 +293,6 @@ Partial Public Class principal
             Dim TotalRegistros As Integer = variables.RegistrosExportacion + 2
             Dim XImporteVenta As Decimal
             Do While DatosLectura5.Read And ContaRegistros < TotalRegistros
-                ' The slot index advances for every row read. A row whose product is not found in
-                ' Farmacos leaves its slot at default values, and that slot is still passed on
-                ' below.
-                XId_Venta = XId_Venta + 1
                 XCounts = XCounts + 1
                 XImporteVenta = 0
                 ' The sale total is taken only on the first line of each sale and is 0 on the
@@ -314,6 +315,8 @@ Partial Public Class principal
                         ComandoOrigen2 = New OleDb.OleDbCommand(SqlCodSubFam, ConexionOrigen2)
                         Dim DatosLectura2 As OleDb.OleDbDataReader = ComandoOrigen2.ExecuteReader
                         If DatosLectura2.Read Then
+                            ' Only a line whose product is found in Farmacos takes a slot.
+                            XId_Venta = XId_Venta + 1
                             XId_FarmacoCN = Ajustar6(DatosLectura5.Item("Id_Farmaco"))
                             XDescripcion = DatosLectura2.Item("Denominacion")
                             STOCK = 0

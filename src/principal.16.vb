@@ -30,6 +30,8 @@ Partial Public Class principal
         While variables.RegistrosExportados <= variables.RegistrosExportacion
             variables.RegistrosExportados += 1
             strStockReal = 0
+            strStockIdeal = 0
+            UltimaDescripcion = ""
             Dim decPVP As Decimal = 0
             Dim decPC As Decimal = 0
             Try
@@ -67,20 +69,24 @@ Partial Public Class principal
                         End If
                     End If
                 Else
-                    ' With no product above Long1, UltimoCN keeps the last code reached.
-                    variables.UltimoCN = Ajustar6(Long1)
+                    ' With no product above Long1, the batch ends without this pass's slot and the
+                    ' next run starts again from the first product.
                     Long1 = 0
+                    variables.UltimoCN = Ajustar6(Long1)
                     UltimaDescripcion = ""
                     strStockReal = 0
                     decPVP = 0
                     decPC = 0
-                    variables.RegistrosExportados = variables.RegistrosExportacion
+                    variables.RegistrosExportados = variables.RegistrosExportados - 1
                 End If
                 dr.Close()
                 cnHelp.Close()
             Catch ex As Exception
                 ErrorGeneral("ERROR PRINCIPAL - EXPORTAR UNYCOP DATOS DEL ARTICULO (" & Ajustar6(Long1) & "). UltimoCN = " & variables.UltimoCN & ". Descripcion = " & UltimaDescripcion & ". Stock= " & strStockReal & ". PVP= " & decPVP & ". PUC= " & decPC & "." & ex.ToString, 0)
+                variables.RegistrosExportados = variables.RegistrosExportados - 1
+                Exit While
             End Try
+            If Long1 = 0 Then Exit While
             UltimoCodigoBarras = ""
             Try
                 Dim cnCodBarras As OleDbConnection
@@ -172,7 +178,6 @@ Partial Public Class principal
             ' reg1 counts sales, not lines; the TOP clause separately caps lines at
             ' RegistrosExportacionLineaVenta.
             While (dr1.Read()) And (reg1 < LimiteRegistros)
-                contadorreg = contadorreg + 1
                 id1 = id1 + 1
                 Dim strLinea As Decimal = 0
                 ' UltimoIdVenta1 starts at 0, so the first row read always opens a new sale and
@@ -202,6 +207,8 @@ Partial Public Class principal
                         cmDenominacion1 = New OleDbCommand(sqlLinea1, cnDenominacion1)
                         drDenominacion1 = cmDenominacion1.ExecuteReader
                         If drDenominacion1.Read Then
+                            ' Only a line whose product is found takes a slot.
+                            contadorreg = contadorreg + 1
                             IdFarmaco = Ajustar6(dr1.Item("Id_Farmaco"))
                             denominacion = drDenominacion1.Item("Denominacion")
                             strStockReal = 0

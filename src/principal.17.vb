@@ -46,7 +46,8 @@ Partial Public Class principal
                 PVP = 0
                 Dim PCM As Decimal
                 PCM = 0
-                Dim Stock As Integer
+                Denominacion = ""
+                Dim Stock As Integer = 0
                 Try
                     Dim SqlSelect As String
                     ' Top 1 with an Id greater than the last one seen reads one product per pass,
@@ -92,16 +93,15 @@ Partial Public Class principal
                             End If
                         End If
                     Else
-                        UltimoCN = Ajustar6(UltimoId)
                         UltimoId = 0
+                        UltimoCN = Ajustar6(UltimoId)
                         Denominacion = ""
                         Obtenidos = 0
                         PVP = 0
                         PCM = 0
-                        ' With no product left, UltimoId goes back to 0 and the counter jumps to
-                        ' the limit. The loop still makes one more pass, and that pass reads from
-                        ' the lowest Id again.
-                        RegistrosExportados = RegistrosExportacion
+                        ' With no product left, the batch ends without this pass's slot, and the
+                        ' next run reads from the lowest Id again.
+                        RegistrosExportados = RegistrosExportados - 1
                     End If
                     connection.Close()
                     reader.Close()
@@ -109,7 +109,10 @@ Partial Public Class principal
                     connection.Dispose()
                 Catch ex As Exception
                     ErrorGeneral("ERROR PRINCIPAL - EXPORTAR UNYCOP ODBC DATOS DEL ARTICULO (" & Ajustar6(UltimoId) & "). UltimoCN = " & UltimoCN & ". Descripcion = " & Denominacion & ". Stock= " & Obtenidos & ". PVP= " & PVP & ". PUC= " & PCM & "." & ex.ToString, 0)
+                    RegistrosExportados = RegistrosExportados - 1
+                    Exit While
                 End Try
+                If UltimoId = 0 Then Exit While
                 Dim CodigoBarra As String
                 CodigoBarra = ""
                 Try
@@ -206,7 +209,6 @@ Partial Public Class principal
                 ' And does not short-circuit, so Read is called even on the pass where the sale
                 ' cap ends the loop.
                 While reader.Read() And NumeroVentas < TopeRegistros
-                    RegistrosExportados_SQL = RegistrosExportados_SQL + 1
                     RegistroExportado = RegistroExportado + 1
                     Dim ImporteVenta As Decimal
                     ImporteVenta = 0
@@ -233,8 +235,10 @@ Partial Public Class principal
                             Dim command1 As New OdbcCommand(Mostrar2, connection1)
                             connection1.Open()
                             Dim reader1 As OdbcDataReader = command1.ExecuteReader()
-                            ' A line whose product is not found in Farmacos is not stored.
+                            ' A line whose product is not found in Farmacos is not stored and takes
+                            ' no slot.
                             If reader1.Read() Then
+                                RegistrosExportados_SQL = RegistrosExportados_SQL + 1
                                 CN_Obtenidos = Ajustar6(reader("Id_Farmaco"))
                                 Denominacion_SQL = reader1("Denominacion")
                                 Dim Stock As Integer

@@ -209,6 +209,9 @@ Partial Public Class principal
                     ' Only a factor other than the starting value 1 is queued. It is applied
                     ' by GrabarAplicarRestoLineas after every line has been recorded.
                     If AplicarRestoLineas = 1 And Not ImportePuntos = 1 Then
+                        If contadorIndice > UBound(SQLAplicarResto) Then
+                            ReDim Preserve SQLAplicarResto(2 * contadorIndice), ValorAplicarResto(2 * contadorIndice), TarjetaAplicarResto(2 * contadorIndice), IdVentaAplicarResto(2 * contadorIndice)
+                        End If
                         SQLAplicarResto(contadorIndice) = 0
                         ValorAplicarResto(contadorIndice) = ImportePuntos
                         TarjetaAplicarResto(contadorIndice) = TarjetaTemp

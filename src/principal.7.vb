@@ -12,8 +12,8 @@ Partial Public Class principal
         Dim CuentaPuntos As Integer = 0
         Dim IdVentaActual As Decimal = 0
         Dim Contador As Integer
-        ' Parallel arrays filled at the same index, holding up to 1001 entries (indices 0 to
-        ' 1000).
+        ' Parallel arrays filled at the same index, starting with 1001 entries (indices 0 to
+        ' 1000) and growing when full.
         Dim Vector_NumeroTarjeta(1000)
         Dim Vector_PuntosCaducan(1000)
         Dim Vector_PuntosExtras(1000)
@@ -174,6 +174,9 @@ Partial Public Class principal
                     End If
                     ' Only lines whose point value is not 1 are queued for leftover-line points.
                     If variables.AplicarRestoLineas = 1 And ValorPuntos <> 1 Then 'variable configurable
+                        If Contador > UBound(Vector_PuntosExtras) Then
+                            ReDim Preserve Vector_NumeroTarjeta(2 * Contador), Vector_PuntosCaducan(2 * Contador), Vector_PuntosExtras(2 * Contador), Vector_IdVenta(2 * Contador)
+                        End If
                         Vector_PuntosExtras(Contador) = 0
                         Vector_PuntosCaducan(Contador) = ValorPuntos
                         Vector_NumeroTarjeta(Contador) = NumeroTarjeta

@@ -26,8 +26,8 @@ Partial Public Class principal
         Dim CadenaSeguridad As String
         Dim VentasConTarjeta As Integer
         Dim LineasTemporal As Integer = 0
-        ' These four arrays run in parallel, each with indexes 0 to 1000. LineasTemporal counts
-        ' how many entries are filled.
+        ' These four arrays run in parallel, starting with indexes 0 to 1000 and growing when
+        ' full. LineasTemporal counts how many entries are filled.
         Dim ArrayLineasValorAplicarResto(1000) As Object
         Dim ArrayLineasPuntos(1000) As Object
         Dim ArrayLineasOperacion(1000) As Object
@@ -166,6 +166,9 @@ Partial Public Class principal
                             ' Only lines whose Puntos differ from 1 are queued, each starting with
                             ' a value of 0.
                             If variables.AplicarRestoLineas = 1 And Puntos <> 1 Then
+                                If LineasTemporal > UBound(ArrayLineasPuntos) Then
+                                    ReDim Preserve ArrayLineasValorAplicarResto(2 * LineasTemporal), ArrayLineasPuntos(2 * LineasTemporal), ArrayLineasOperacion(2 * LineasTemporal), ArrayLineasNumeroTarjeta(2 * LineasTemporal)
+                                End If
                                 ArrayLineasValorAplicarResto(LineasTemporal) = 0
                                 ArrayLineasPuntos(LineasTemporal) = Puntos
                                 ArrayLineasNumeroTarjeta(LineasTemporal) = NumeroTarjeta
