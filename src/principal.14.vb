@@ -158,10 +158,11 @@ Partial Public Class principal
         SqlSQL = SqlSQL & "AND FECHA_VENTA >='01/01/" & Year(Now()) - 2 & "'"
 
         ' With UltId 0 there is no upper bound, so the whole date window is read in one pass.
-        ' Otherwise a window of RegistrosExportacion operation numbers is read, e.g. UltId 5000
-        ' reads 5001 to 5000 + RegistrosExportacion.
+        ' Otherwise a window of RegistrosExportacion operation numbers is read from the first sale
+        ' after UltId, e.g. with UltId 5000 and that sale 5003, 5001 to 5003 + RegistrosExportacion.
         If UltId > 0 Then
-            SqlSQL = SqlSQL & " AND " & NombreCampoNixfarmaODBC("AH_VENTAS", "OPERACION") & " <= " & UltId + RegistrosExportacion
+            SqlSQL = SqlSQL & " AND " & NombreCampoNixfarmaODBC("AH_VENTAS", "OPERACION") & " <= (SELECT MIN(OPERACION) FROM " & NombreTablaNixfarmaODBC("AH_VENTAS")
+            SqlSQL = SqlSQL & " WHERE OPERACION > ? AND SITUACION Like 'N' AND TIPO_OPERACION Like 'V') + ?"
         End If
         ' Like without wildcards matches the value exactly.
         SqlSQL = SqlSQL & " AND " & NombreCampoNixfarmaODBC("AH_VENTAS", "SITUACION") & " Like 'N'"
@@ -184,6 +185,10 @@ Partial Public Class principal
             Dim conn As New OdbcConnection(CadenaLocal)
             Dim cmd As New OdbcCommand(SqlSQL, conn)
             Dim rd As OdbcDataReader
+            If UltId > 0 Then
+                cmd.Parameters.AddWithValue("@UltId", UltId)
+                cmd.Parameters.AddWithValue("@RegistrosExportacion", RegistrosExportacion)
+            End If
 
             conn.Open()
             rd = cmd.ExecuteReader()

@@ -59,7 +59,8 @@ Partial Public Class principal
                 Dim buscar As String
                 Dim comando As OdbcCommand
 
-                buscar = "SELECT OPERACION FROM " & NombreTablaNixfarmaODBC("AH_VENTAS") & " WHERE rownum <= 1 Order by OPERACION Desc"
+                ' rownum is numbered before sorting, so the ORDER BY sits inside the subquery.
+                buscar = "SELECT * FROM (SELECT OPERACION FROM " & NombreTablaNixfarmaODBC("AH_VENTAS") & " Order by OPERACION Desc) WHERE rownum <= 1"
                 comando = New OdbcCommand(buscar, cn)
                 cn.Open()
                 da = comando.ExecuteReader

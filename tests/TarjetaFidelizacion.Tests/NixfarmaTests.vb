@@ -59,5 +59,11 @@ Public Class NixfarmaTests
         Entorno.Exportar()
         Assert.Equal(2, E.Api.LineasVentaExportadas.Count)
         Assert.Equal("000000", E.Api.Exportaciones("100004")("UltimoCN"))
+
+        ' A window of 50 operations after the last sale holding only a cancelled one does not stop the export.
+        Entorno.Sql(Nixfarma, "INSERT INTO AH_VENTAS VALUES (402, 1, NOW(), 'U1', 'A', 'V', 5), (460, 1, NOW(), 'U1', 'N', 'V', 4.75)",
+                    "INSERT INTO AH_VENTA_LINEAS VALUES (402, 1, '234567', 'Jarabe', 1, 5, 5, 0), (460, 1, '234567', 'Jarabe', 1, 4.75, 4.75, 0)")
+        Entorno.Exportar()
+        Assert.Equal("460", E.Api.LineasVentaExportadas.Last()("IdVenta"))
     End Sub
 End Class
