@@ -156,8 +156,9 @@ Partial Public Class principal
                     Dim FechaAtras As Date = Now.AddDays(DiasAtrasExportacionLineasVenta * (-1))
 
                     sqlLineaVenta = sqlLineaVenta & " And tfechahora >= '" & Year(FechaAtras) & Ajustar2(Month(FechaAtras)) & Ajustar2(FechaAtras.Day.ToString) & " 0:00:00' "
-                    ' LIMIT counts joined lines, not sales.
-                    sqlLineaVenta = sqlLineaVenta & " Order by ges301.idoperacion LIMIT 300 "
+                    ' The LIMIT counts sales, not lines, so each sale's lines are read whole.
+                    sqlLineaVenta = sqlLineaVenta & " And ges301.idoperacion IN (SELECT idoperacion FROM (SELECT idoperacion FROM ges301 WHERE idoperacion > @UltimoIdVenta ORDER BY idoperacion LIMIT 300) AS Ventas) "
+                    sqlLineaVenta = sqlLineaVenta & " Order by ges301.idoperacion "
 
 
                     Dim commandLineaVenta As MySqlCommand

@@ -63,5 +63,11 @@ Public Class FarmanagerTests
         Entorno.Exportar()
         Assert.Equal(2, E.Api.LineasVentaExportadas.Count)
         Assert.Equal("000000", E.Api.Exportaciones("100007")("UltimoCN"))
+
+        ' 301 lines pending: the second line of the last sale is read too.
+        Entorno.Sql("Server=127.0.0.1;Port=13306;Database=farmanager;Uid=farmanager;Pwd=clave", "INSERT INTO ges301 VALUES (202, 1, NOW(), 4, 299), (203, 1, NOW(), 4, 2)",
+                    "INSERT INTO ges302 SELECT 202, 1, '8470001234567', 'Crema solar', 1, 1, 0, 1 FROM seq_1_to_299", "INSERT INTO ges302 VALUES (203, 1, '8470001234567', 'Crema solar', 1, 1, 0, 1), (203, 2, '8470002345678', 'Jarabe', 1, 1, 0, 1)")
+        Entorno.Exportar()
+        Assert.Equal(2, E.Api.LineasVentaExportadas.Where(Function(l) l("IdVenta") = "203").Count())
     End Sub
 End Class
