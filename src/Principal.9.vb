@@ -135,8 +135,8 @@ Partial Public Class principal
                 Try
 
 
-                    ' This is set before the web call, so non-member rows and rows that fail still
-                    ' advance the final marker.
+                    ' This is set before the web call, so non-member rows advance the final marker;
+                    ' a row that fails sets it back before its sale.
                     IdOperacion = drLectura("idoperacion")
                     ' Every row read is counted, whether or not it belongs to a member.
                     NumeroProductos += 1
@@ -219,7 +219,7 @@ Partial Public Class principal
                             ' is a redemption. Other blocked codes are written as PRODUC with zero
                             ' points.
                             If CanjeoAutomatico = 1 And CodigoCanjeoAutomatico = CodigoProducto And drLectura("iunidades") = -1 Then
-                                GrabarCanjeo(IdFarmacia, drLectura("idoperacion"), FormatNumber(Puntos * drLectura("bimporte"), 2), Tarjeta, drLectura("idempleado"))
+                                GrabarCanjeo(IdFarmacia, drLectura("idoperacion"), FormatNumber(drLectura("bimporte"), 2), Tarjeta, drLectura("idempleado"))
                             Else
                                 GrabarLineaVenta(drLectura("idempleado"), "", drLectura("idoperacion"), 0, fechahora, IdFarmacia, Tarjeta, I, "PRODUC", "OTROS PRODUCTOS", drLectura("iunidades"), Replace(FormatNumber(drLectura("bpvp"), 2), ",", "."), FormatNumber(drLectura("iunidades") * drLectura("bpvp"), 2), FormatNumber(drLectura("bdtolinea"), 2), FormatNumber(drLectura("bimporte"), 2), FormatNumber(0, 2), FormatNumber(0, 4), 1)
 
@@ -233,6 +233,9 @@ Partial Public Class principal
 
                 Catch ex As Exception
                     ErrorGeneral("ERROR EXPORTACIONES - ACTUALIZAR PUNTOS. CLIENTE EXISTE. ENLACE API:" + Replace(EnlaceApi, ApiKey, "***"), 1)
+                    ' Reading stops and the marker stays before the failed sale, so the next run reads it again.
+                    IdOperacion = drLectura("idoperacion") - 1
+                    Exit Do
                 End Try
 
             Loop

@@ -118,9 +118,8 @@ Partial Public Class principal
             Conexion.Open()
             DatosSql = Consulta.ExecuteReader
             VentasConTarjeta = 1
-            ' After any line throws, VentasConTarjeta becomes 0 and no further rows are read.
-            ' Operacion is set before the web call, so the sale flagged at the end is the last one
-            ' read, even if its line failed.
+            ' After any line throws, VentasConTarjeta becomes 0 and no further rows are read, and
+            ' the marker stays before the failed sale, so the next run reads it again.
             While DatosSql.Read() And VentasConTarjeta = 1
                 Try
                     Operacion = DatosSql("OPERACION")
@@ -195,6 +194,7 @@ Partial Public Class principal
                 Catch ex As Exception
                     ErrorGeneral("ERROR EXPORTACIONES - ACTUALIZAR PUNTOS. CLIENTE EXISTE. ENLACE API:" & Replace(WebApi, variables.ApiKey, "****"), 0)
                     VentasConTarjeta = 0
+                    Operacion = Operacion - 1
                 End Try
             End While
             Conexion.Close()

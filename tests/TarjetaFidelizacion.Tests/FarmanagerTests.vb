@@ -18,10 +18,10 @@ Public Class FarmanagerTests
     <Fact>
     Public Sub ActualizarPuntosRegistraLasLineasDeLosClientesConTarjeta()
         Preparar("INSERT INTO ges051 VALUES (1, '2700000000017'), (2, '2700000000031'), (3, '1234')",
-                 "INSERT INTO ges301 VALUES (101, 1, '2026-12-10 10:00:00', 7, 12), (102, 2, '2026-12-10 11:00:00', 7, 5), (103, 1, '2026-12-11 12:00:00', 8, -3), (104, 3, '2026-12-11 13:00:00', 8, 4)",
+                 "INSERT INTO ges301 VALUES (101, 1, '2026-12-10 10:00:00', 7, 12), (102, 2, '2026-12-10 11:00:00', 7, 5), (100, 1, '2026-12-09 12:00:00', 8, -3), (104, 3, '2026-12-11 13:00:00', 8, 4)",
                  "INSERT INTO ges302 VALUES (101, 1, '8470001234567', 'Crema solar', 2, 5, 0, 10), (101, 2, '8470009999994', 'Bolsa', 1, 2, 0, 2), (102, 1, '8470001234567', 'Crema solar', 1, 5, 0, 5), " &
-                 "(103, 3, '8470007777771', 'Canje de puntos', -1, 3, 0, -3), (104, 1, '8470001234567', 'Crema solar', 1, 4, 0, 4)")
-        Entorno.EnUi(Sub() Entorno.Forms.principal.GrabarMarcadorLineaVenta(100, "100007", 0))
+                 "(100, 3, '8470007777771', 'Canje de puntos', -1, 3, 0, -3), (104, 1, '8470001234567', 'Crema solar', 1, 4, 0, 4)")
+        Entorno.EnUi(Sub() Entorno.Forms.principal.GrabarMarcadorLineaVenta(99, "100007", 0))
         Entorno.ActualizarPuntos()
 
         Assert.Equal(2, E.Api.Lineas.Count)
@@ -31,9 +31,17 @@ Public Class FarmanagerTests
                      {Puntos("IdVenta"), Puntos("NumeroTarjeta"), Puntos("Codigo"), Puntos("Descripcion"), Puntos("Cantidad"), Puntos("PuntosLinea"), Puntos("CosteLinea")})
         Dim Otros = E.Api.Lineas.Single(Function(l) l("Codigo") = "PRODUC")
         Assert.Equal({"101", "PRODUC", "OTROS PRODUCTOS", "0,00"}, {Otros("IdVenta"), Otros("Codigo"), Otros("Descripcion"), Otros("PuntosLinea")})
+        ' The redemption, read first, is worth its line's amount.
         Dim Canjeo = Assert.Single(E.Api.Canjeos)
-        Assert.Equal({"103", "2700000000017"}, {Canjeo("IdVenta"), Canjeo("NumeroTarjeta")})
-        Assert.Equal("103", E.Api.Marcadores.Last()("IdVenta"))
+        Assert.Equal({"100", "2700000000017", "-3,00"}, {Canjeo("IdVenta"), Canjeo("NumeroTarjeta"), Canjeo("ImporteNeto")})
+        Assert.Equal("102", E.Api.Marcadores.Last()("IdVenta"))
+
+        ' A sale whose line fails stops the run, and the marker stays before it.
+        Entorno.Sql("Server=127.0.0.1;Port=13306;Database=farmanager;Uid=farmanager;Pwd=clave", "INSERT INTO ges301 VALUES (105, 1, NOW(), 7, 5), (106, 1, NOW(), 7, 5)",
+                    "INSERT INTO ges302 VALUES (105, 1, '8470001234567', 'Crema solar', 1, NULL, 0, 5), (106, 1, '8470001234567', 'Crema solar', 1, 5, 0, 5)")
+        Entorno.ActualizarPuntos()
+        Assert.Equal(2, E.Api.Lineas.Count)
+        Assert.Equal("104", E.Api.Marcadores.Last()("IdVenta"))
     End Sub
 
     <Fact>
