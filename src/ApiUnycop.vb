@@ -52,14 +52,14 @@ Module ApiUnycop
 
                 'Descomprimimos el fichero y leemos datos
                 If (IO.File.Exists(ruta)) Then
-                    ' Deleted first so a leftover file from an earlier call is never returned, and
-                    ' so extraction does not stop on an existing file.
+                    ' Deleted first so a leftover file from an earlier call is never returned.
                     IO.File.Delete(ruta)
                 End If
 
                 Using z As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(RutaZip)
                     z.Password = PasswordLocal
-                    z.ExtractAll(rutaFichero)
+                    ' Other files left by an earlier call are overwritten instead of stopping the extraction.
+                    z.ExtractAll(rutaFichero, Ionic.Zip.ExtractExistingFileAction.OverwriteSilently)
                 End Using
                 ' Assumes the archive holds NombreFichero at its root; otherwise reading throws
                 ' and Json stays empty.

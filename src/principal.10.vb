@@ -51,10 +51,13 @@ Partial Public Class principal
                     GrabarLineaVenta(0, "", ultimaVenta, 0, FechaUltVenta, IdFarmacia, "ZZZZZZZZZZZZZZZZZZZZZZZZ", 0, "000000", "", 10, 10, 10, 10, 10, 10, 10, 1)
                 Catch ex As Exception
                     ErrorGeneral("ERROR EXPORTACIONES. GRABANDO PRIMERA VENTA." & Sql & ". Error:" & ex.ToString, 1)
+                    ' With no starting point the history is not read.
+                    Exit Sub
                 End Try
             End If
         Catch ex As Exception
             ErrorGeneral("ERROR EXPORTACIONES. BUSCANDO IDULTIMAVENTA. EnlaceApi:" & EnlaceApi, 1)
+            Exit Sub
         End Try
 
         Dim FechaNumerica As String

@@ -396,6 +396,8 @@ Partial Public Class principal
                     EnlaceApi = EnlaceApi & "&CadenaSeguridad=" & CadenaSeguridad & ""
 
                     ApiRespuesta = New XmlDocument : ApiRespuesta.Load(EnlaceApi) : Elemento = ApiRespuesta.SelectNodes("/ApiZalrotor/datos/Resultado")
+                    If Elemento.Item(0).InnerText <> "OK" Then : ErrorGeneral("ERROR PRINCIPAL. EXPORTAR GRUPO. Enlace Api: " & EnlaceParaRegistro(EnlaceApi) & ". ", 0)
+                    End If
                 Loop
                 SqlDatos.Close()
                 SqlConnect.Close()

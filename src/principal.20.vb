@@ -201,15 +201,14 @@ Partial Public Class principal
             Dim Y1 As New Decimal(0)
             If IsNumeric(GpsX1) And IsNumeric(GpsY1) Then
                 ' Dots become commas because CDbl parses with the current culture's decimal
-                ' separator. Absolute values are taken before subtracting, so points on opposite
-                ' sides of zero are measured as if mirrored.
-                X1 = Abs(CDbl(FormatNumber(Replace(GpsX1, ".", ","), 8)) * 1) - Abs(CDbl(FormatNumber(Replace(GpsX2, ".", ","), 8)) * 1)
+                ' separator.
+                X1 = CDbl(FormatNumber(Replace(GpsX1, ".", ","), 8)) - CDbl(FormatNumber(Replace(GpsX2, ".", ","), 8))
                 ' A difference of 0.0001 becomes 10000 here. With no Y difference, the square root
                 ' is 10000 and the result is about 9.43. Even 180 degrees scaled and squared
                 ' (3.24e20) stays within Decimal range.
                 X1 = X1 * D
                 X1 = X1 * X1
-                Y1 = Abs(CDbl(FormatNumber(Replace(GpsY1, ".", ","), 8)) * 1) - Abs(CDbl(FormatNumber(Replace(GpsY2, ".", ","), 8)) * 1)
+                Y1 = CDbl(FormatNumber(Replace(GpsY1, ".", ","), 8)) - CDbl(FormatNumber(Replace(GpsY2, ".", ","), 8))
                 Y1 = Y1 * D
                 Y1 = Y1 * Y1
                 A = X1 + Y1
