@@ -266,6 +266,13 @@ Partial Public Class principal
             ' after it is closed.
             Rs3.Close()
             CNX.Close()
+            ' When the TOP limit ended the read inside a sale that is not the only one read, that
+            ' sale's lines are left for the next run, and the marker stays before it.
+            If NumeroVentas = RegistrosExportacionLineaVenta And idLineaVentaGrupo < NumeroVentas Then
+                Do While NumeroLineasVenta > 0 AndAlso ArrayIdVenta(NumeroLineasVenta - 1) = idVentaGrupo : NumeroLineasVenta -= 1 : Loop
+                Do While contRestoLineas > 0 AndAlso ArrayVentasRestoLinea(contRestoLineas - 1) = idVentaGrupo : contRestoLineas -= 1 : Loop
+                idVentaGrupo = idVentaGrupo - 1
+            End If
 
             '***********************************************************************
             'CONSTRUIR INSERT 2017 -- GESTIONPRO e ZALROTOR **************
@@ -287,8 +294,9 @@ Partial Public Class principal
         ' No marker is written when the query returned no rows.
         If NumeroVentas > 0 Then
             ' The marker is the IdVenta of the last row read, which the ORDER BY makes the
-            ' highest. It is set before the card check, so sales whose card was rejected or whose
-            ' row raised an error still move the marker past them.
+            ' highest, or the one before it when the TOP limit cut that sale. It is set before the
+            ' card check, so sales whose card was rejected or whose row raised an error still move
+            ' the marker past them.
             If idVentaGrupo > 0 Then
                 GrabarMarcadorLineaVenta(idVentaGrupo, IdFarmacia, 0)
             End If

@@ -92,8 +92,9 @@ Partial Public Class principal
         SQL = SQL & " ON Ventas.Id_Venta = Lineas_Venta.Id_Venta "
         SQL = SQL & " where (Tipo = 1 OR Tipo = 2 OR Tipo = 3) "
         ' The comparison is >=, so the sale saved as the marker is read again. The date range
-        ' is built from the run date, not the sale date.
-        SQL = SQL & " And  Ventas.Id_Venta >= ? And Fecha >=#01/01/" & Ano & "# And Fecha <=#01/01/" & Ano + 1 & "# "
+        ' is built from the run date and starts a year before it, so sales of last December
+        ' still pending early in January are read.
+        SQL = SQL & " And  Ventas.Id_Venta >= ? And Fecha >=#01/01/" & Ano - 1 & "# And Fecha <=#01/01/" & Ano + 1 & "# "
         SQL = SQL & " AND Cliente > 0 "
         SQL = SQL & " Order by Ventas.Id_Venta, Lineas_Venta.ID_Farmaco, Lineas_Venta.Cantidad Desc"
 
@@ -141,11 +142,11 @@ Partial Public Class principal
                 If objDatos2.Read Then
                     ' The first of the three columns with the expected length and prefix wins.
                     ' The fourth column is the fallback.
-                    If Len(objDatos2(CampoTarjetaUnycoop)) = LongitudTarjeta And InicioTarjetas = Strings.Left(objDatos2(CampoTarjetaUnycoop), Len(InicioTarjetas)) Then
+                    If Len(objDatos2(CampoTarjetaUnycoop)) = LongitudTarjeta AndAlso InicioTarjetas = Strings.Left(objDatos2(CampoTarjetaUnycoop), Len(InicioTarjetas)) Then
                         TarjetaTemp = objDatos2(CampoTarjetaUnycoop)
-                    ElseIf Len(objDatos2(CampoTarjetaUnycoop2)) = LongitudTarjeta And InicioTarjetas = Strings.Left(objDatos2(CampoTarjetaUnycoop2), Len(InicioTarjetas)) Then
+                    ElseIf Len(objDatos2(CampoTarjetaUnycoop2)) = LongitudTarjeta AndAlso InicioTarjetas = Strings.Left(objDatos2(CampoTarjetaUnycoop2), Len(InicioTarjetas)) Then
                         TarjetaTemp = objDatos2(CampoTarjetaUnycoop2)
-                    ElseIf Len(objDatos2(CampoTarjetaUnycoop3)) = LongitudTarjeta And InicioTarjetas = Strings.Left(objDatos2(CampoTarjetaUnycoop3), Len(InicioTarjetas)) Then
+                    ElseIf Len(objDatos2(CampoTarjetaUnycoop3)) = LongitudTarjeta AndAlso InicioTarjetas = Strings.Left(objDatos2(CampoTarjetaUnycoop3), Len(InicioTarjetas)) Then
                         TarjetaTemp = objDatos2(CampoTarjetaUnycoop3)
                     Else
                         TarjetaTemp = objDatos2(CampoTarjetaUnycoop4)
