@@ -54,6 +54,7 @@ Partial Public Class principal
         Dim CounterExportadas As Integer
         Dim code As Integer
         Dim IdVenta2 As Decimal
+        Dim PrimeraVenta As Decimal
         Dim CounterProcesadas As Integer
         Dim EnlaceSql As String
 
@@ -153,6 +154,7 @@ Partial Public Class principal
             IdVenta2 = DataAdapterOdbc.Item("Id_Venta")
             ' This counts every row read, whether or not the sale had a card.
             CounterProcesadas = CounterProcesadas + 1
+            If CounterProcesadas = 1 Then PrimeraVenta = IdVenta2
             ' UltimaVentaGrabar starts at 0 and holds the current sale, so the client and card
             ' lookup runs once per sale rather than once per line.
             If Not (UltimaVentaGrabar = DataAdapterOdbc.Item("Id_Venta")) Then
@@ -342,6 +344,13 @@ Partial Public Class principal
         DataAdapterOdbc.Close()
         ComandoOdbc.Dispose()
         ConexionOdbc.Dispose()
+        ' When the Top limit ended the read inside a sale that is not the only one read, that
+        ' sale's lines are left for the next run, and the marker stays before it.
+        If CounterProcesadas = RegistrosExportacionLineaVenta And IdVenta2 <> PrimeraVenta Then
+            Do While CounterExportadas > 0 AndAlso IdVenta(CounterExportadas - 1) = IdVenta2 : CounterExportadas -= 1 : Loop
+            Do While VentasProcesadas > 0 AndAlso ArrayRestoUltimoTicketIdDISC(VentasProcesadas - 1) = IdVenta2 : VentasProcesadas -= 1 : Loop
+            IdVenta2 = IdVenta2 - 1
+        End If
         ' All lines are saved after the ODBC reader is closed, in the same order they were read.
         For index = 0 To CounterExportadas - 1
             GrabarLineaVenta(NumeroTarjeta(index), "", IdVenta(index), Descripcion(index), Fecha(index), variables.IdFarmacia, Descripcion2(index), Vendedor(index), IdArticulo(index), PrecioVenta(index), Cantidad(index), PrecioCompra(index), DescuentoPorcentaje(index), DescuentoEuros(index), Importe(index), PuntosConseguidos(index), ClienteValido(index), LineasValidas(index))
@@ -349,7 +358,8 @@ Partial Public Class principal
         For IndexAux = 0 To VentasProcesadas - 1
             MenuTarjeta.GrabarAplicarRestoLineas(ArrayRestoUltimoTicketIdDISC(IndexAux), ArrayRestoUltimoTicket(IndexAux), ArrayRestoUltimoTicketPuntos(IndexAux), ArrayRestoUltimoTicketTarjeta(IndexAux))
         Next
-        ' The marker moves to the Id_Venta of the last row read, including sales that had no card.
+        ' The marker moves to the Id_Venta of the last row read (or the one before it when the Top
+        ' limit cut that sale), including sales that had no card.
         ' It only moves when at least one row came back, so a run with no new sales leaves it
         ' unchanged.
         If CounterProcesadas > 0 Then
