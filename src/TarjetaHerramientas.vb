@@ -154,9 +154,11 @@ Public Class TarjetaHerramientas
         ' SI ES LA FARMACIA 100197, AÑADE UN 0 A LA TARJETA
         If InicioTarjetas = "000000" And Len(TextBoxNuevaTarjeta.Text) = LongitudTarjeta - 1 And Microsoft.VisualBasic.Left(TextBoxNuevaTarjeta.Text, 5) = "00000" And IdFarmacia = "100197" Then
             ' Prepending the zero raises TextChanged again, so the padded number is checked in
-            ' that nested call. If LongitudTarjeta is 13, a 12-character entry such as
-            ' "000001234567" becomes 13 characters.
+            ' that nested call, and this call leaves the button as that one set it. If
+            ' LongitudTarjeta is 13, a 12-character entry such as "000001234567" becomes 13
+            ' characters.
             TextBoxNuevaTarjeta.Text = "0" + TextBoxNuevaTarjeta.Text
+            Exit Sub
         End If
 
         If _NumeroTarjeta = 1 Then

@@ -178,6 +178,8 @@ Partial Public Class principal
                         End If
                     Catch ex As Exception
                         ErrorGeneral("ERROR EXPORTACIONES - ACTUALIZAR PUNTOS. CLIENTE EXISTE. ENLACE API:" & OcultarApiKey(EnlaceApi), 1)
+                        ' Reading stops here; the marker is this sale, which the next run reads again.
+                        Exit Do
                     End Try
                 End If
                 objDatos2.Close()
