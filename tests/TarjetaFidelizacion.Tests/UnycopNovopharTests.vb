@@ -41,20 +41,22 @@ Public Class UnycopNovopharTests
     <Fact>
     Public Sub UnycopExportaArticulosYLineasYGuardaElCursor()
         PrepararUnycop($"INSERT INTO Ventas.Ventas VALUES (951, '{Anio}-01-01 10:00:00', 'V1', 1, 'P1', 1100, 1)",
-                       "INSERT INTO Ventas.Lineas_Venta VALUES (951, 123456, 2, 550, 1100, 0)")
+                       "INSERT INTO Ventas.Lineas_Venta VALUES (951, 123456, 2, 550, 1100, 0), (951, 555555, 1, 100, 100, 0)")
         variables.UltimoCN = "000000"
         Entorno.Exportar()
 
-        Assert.Equal({"123456", "234567"}, E.Api.Articulos.Take(2).Select(Function(a) a("IdArticu")))
+        ' The batch ends with the last article: no blank record, no second pass from the first.
+        Assert.Equal({"123456", "234567"}, E.Api.Articulos.Select(Function(a) a("IdArticu")))
         Dim Crema = E.Api.Articulos(0)
         ' The last entry price is the cost when there is one.
         Assert.Equal({"Crema solar", "5.50", "3.20", "20", "EAN8470001234567"}, {Crema("Descripcion"), Crema("pvp"), Crema("puc"), Crema("StockActual"), Crema("Ean")})
         Assert.Equal("2.00", E.Api.Articulos(1)("puc"))
+        ' The line of an article missing from Farmacos is not sent.
         Dim Linea = E.Api.LineasVentaExportadas.Single()
         Assert.Equal({Anio & "000951", "V1", "P1", "11", "123456", "Crema solar", "EAN8470001234567", "2", "5.5"},
                      {Linea("IdVenta"), Linea("IdVendedor"), Linea("Maquina"), Linea("TotalVenta"), Linea("IdArticu"), Linea("Descripcion"), Linea("Eans"), Linea("Cantidad"), Linea("pvp")})
-        ' Past the last article the cursor starts over from the first.
-        Assert.Equal("123456", E.Api.Exportaciones("100006")("UltimoCN"))
+        ' Past the last article the next run starts over from the first.
+        Assert.Equal("000000", E.Api.Exportaciones("100006")("UltimoCN"))
     End Sub
 
     <Fact>
