@@ -25,8 +25,8 @@ Partial Public Class principal
         Dim Long1 As Integer
         variables.RegistrosExportados = 0
         Long1 = variables.UltimoCN
-        ' The counter is raised before it is used, so the loop makes RegistrosExportacion + 1
-        ' passes and fills indexes 0 to RegistrosExportacion, the arrays' upper bound.
+        ' The counter is raised before it is used, so the loop makes at most RegistrosExportacion
+        ' + 1 passes and fills at most indexes 0 to RegistrosExportacion, the arrays' upper bound.
         While variables.RegistrosExportados <= variables.RegistrosExportacion
             variables.RegistrosExportados += 1
             strStockReal = 0

@@ -36,8 +36,8 @@ Partial Public Class principal
             ' Reading resumes after the product recorded in UltimoCN.
             UltimoId = UltimoCN
 
-            ' The counter is incremented before use, so slots 0 through RegistrosExportacion are
-            ' filled, matching the arrays' inclusive upper bound.
+            ' The counter is incremented before use, so at most slots 0 through RegistrosExportacion
+            ' are filled, matching the arrays' inclusive upper bound.
             While RegistrosExportados <= RegistrosExportacion
                 RegistrosExportados = RegistrosExportados + 1
                 Dim Obtenidos As Integer
