@@ -142,11 +142,11 @@ Partial Public Class principal
                 If objDatos2.Read Then
                     ' The first of the three columns with the expected length and prefix wins.
                     ' The fourth column is the fallback.
-                    If Len(objDatos2(CampoTarjetaUnycoop)) = LongitudTarjeta AndAlso InicioTarjetas = Strings.Left(objDatos2(CampoTarjetaUnycoop), Len(InicioTarjetas)) Then
+                    If Len(objDatos2(CampoTarjetaUnycoop) & "") = LongitudTarjeta AndAlso InicioTarjetas = Strings.Left(objDatos2(CampoTarjetaUnycoop), Len(InicioTarjetas)) Then
                         TarjetaTemp = objDatos2(CampoTarjetaUnycoop)
-                    ElseIf Len(objDatos2(CampoTarjetaUnycoop2)) = LongitudTarjeta AndAlso InicioTarjetas = Strings.Left(objDatos2(CampoTarjetaUnycoop2), Len(InicioTarjetas)) Then
+                    ElseIf Len(objDatos2(CampoTarjetaUnycoop2) & "") = LongitudTarjeta AndAlso InicioTarjetas = Strings.Left(objDatos2(CampoTarjetaUnycoop2), Len(InicioTarjetas)) Then
                         TarjetaTemp = objDatos2(CampoTarjetaUnycoop2)
-                    ElseIf Len(objDatos2(CampoTarjetaUnycoop3)) = LongitudTarjeta AndAlso InicioTarjetas = Strings.Left(objDatos2(CampoTarjetaUnycoop3), Len(InicioTarjetas)) Then
+                    ElseIf Len(objDatos2(CampoTarjetaUnycoop3) & "") = LongitudTarjeta AndAlso InicioTarjetas = Strings.Left(objDatos2(CampoTarjetaUnycoop3), Len(InicioTarjetas)) Then
                         TarjetaTemp = objDatos2(CampoTarjetaUnycoop3)
                     Else
                         TarjetaTemp = objDatos2(CampoTarjetaUnycoop4)

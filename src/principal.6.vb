@@ -173,11 +173,11 @@ Partial Public Class principal
                     ConexionCliente.Open()
                     DataAdapterClientes = ComandoClientes.ExecuteReader()
                     If (DataAdapterClientes.Read()) Then
-                        If Len(DataAdapterClientes.Item(variables.CampoTarjetaUnycoop)) = variables.LongitudTarjeta And variables.InicioTarjetas = Strings.Left(DataAdapterClientes.Item(variables.CampoTarjetaUnycoop), Len(variables.InicioTarjetas)) Then
+                        If Len(DataAdapterClientes.Item(variables.CampoTarjetaUnycoop) & "") = variables.LongitudTarjeta AndAlso variables.InicioTarjetas = Strings.Left(DataAdapterClientes.Item(variables.CampoTarjetaUnycoop), Len(variables.InicioTarjetas)) Then
                             NumeroTarjetaCliente = DataAdapterClientes.Item(variables.CampoTarjetaUnycoop)
-                        ElseIf Len(DataAdapterClientes.Item(variables.CampoTarjetaUnycoop2)) = variables.LongitudTarjeta And variables.InicioTarjetas = Strings.Left(DataAdapterClientes.Item(variables.CampoTarjetaUnycoop2), Len(variables.InicioTarjetas)) Then
+                        ElseIf Len(DataAdapterClientes.Item(variables.CampoTarjetaUnycoop2) & "") = variables.LongitudTarjeta AndAlso variables.InicioTarjetas = Strings.Left(DataAdapterClientes.Item(variables.CampoTarjetaUnycoop2), Len(variables.InicioTarjetas)) Then
                             NumeroTarjetaCliente = DataAdapterClientes.Item(variables.CampoTarjetaUnycoop2)
-                        ElseIf Len(DataAdapterClientes.Item(variables.CampoTarjetaUnycoop3)) = variables.LongitudTarjeta And variables.InicioTarjetas = Strings.Left(DataAdapterClientes.Item(variables.CampoTarjetaUnycoop3), Len(variables.InicioTarjetas)) Then
+                        ElseIf Len(DataAdapterClientes.Item(variables.CampoTarjetaUnycoop3) & "") = variables.LongitudTarjeta AndAlso variables.InicioTarjetas = Strings.Left(DataAdapterClientes.Item(variables.CampoTarjetaUnycoop3), Len(variables.InicioTarjetas)) Then
                             NumeroTarjetaCliente = DataAdapterClientes.Item(variables.CampoTarjetaUnycoop3)
                         Else
                             NumeroTarjetaCliente = DataAdapterClientes.Item(variables.CampoTarjetaUnycoop4)

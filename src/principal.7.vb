@@ -97,13 +97,13 @@ Partial Public Class principal
                 Dim comando3 As OleDb.OleDbCommand = New OleDb.OleDbCommand(MysqlCadena, ConexionSQLUnycoop3)
                 Dim lector3 As OleDb.OleDbDataReader = comando3.ExecuteReader()
                 If lector3.Read() Then
-                    If Len(lector3.Item(variables.CampoTarjetaUnycoop)) = variables.LongitudTarjeta AndAlso variables.InicioTarjetas = Strings.Left(lector3.Item(variables.CampoTarjetaUnycoop), Len(variables.InicioTarjetas)) Then
+                    If Len(lector3.Item(variables.CampoTarjetaUnycoop) & "") = variables.LongitudTarjeta AndAlso variables.InicioTarjetas = Strings.Left(lector3.Item(variables.CampoTarjetaUnycoop), Len(variables.InicioTarjetas)) Then
                         NumeroTarjeta = lector3.Item(variables.CampoTarjetaUnycoop)
                     Else
-                        If Len(lector3.Item(variables.CampoTarjetaUnycoop2)) = variables.LongitudTarjeta AndAlso variables.InicioTarjetas = Strings.Left(lector3.Item(variables.CampoTarjetaUnycoop2), Len(variables.InicioTarjetas)) Then
+                        If Len(lector3.Item(variables.CampoTarjetaUnycoop2) & "") = variables.LongitudTarjeta AndAlso variables.InicioTarjetas = Strings.Left(lector3.Item(variables.CampoTarjetaUnycoop2), Len(variables.InicioTarjetas)) Then
                             NumeroTarjeta = lector3.Item(variables.CampoTarjetaUnycoop2)
                         Else
-                            If Len(lector3.Item(variables.CampoTarjetaUnycoop3)) = variables.LongitudTarjeta AndAlso variables.InicioTarjetas = Strings.Left(lector3.Item(variables.CampoTarjetaUnycoop3), Len(variables.InicioTarjetas)) Then
+                            If Len(lector3.Item(variables.CampoTarjetaUnycoop3) & "") = variables.LongitudTarjeta AndAlso variables.InicioTarjetas = Strings.Left(lector3.Item(variables.CampoTarjetaUnycoop3), Len(variables.InicioTarjetas)) Then
                                 NumeroTarjeta = lector3.Item(variables.CampoTarjetaUnycoop3)
                             Else
                                 ' The fourth field is taken without the length and prefix checks.

@@ -21,7 +21,7 @@ Public Class UnycopNovopharTests
 
     <Fact>
     Public Sub UnycopActualizarPuntosRegistraLasLineasDeLosClientesConTarjeta()
-        PrepararUnycop("INSERT INTO Clientes.Clientes VALUES (1, '2700000000017', '', '', ''), (2, '', '2700000000031', '', ''), (3, '1234', '', '', '')",
+        PrepararUnycop("INSERT INTO Clientes.Clientes VALUES (1, '2700000000017', '', '', ''), (2, NULL, '2700000000031', '', ''), (3, '1234', '', '', '')",
                        $"INSERT INTO Ventas.Ventas VALUES (901, '{Anio}-01-01 10:00:00', 'V1', 1, 'P1', 1200, 1), (902, '{Anio}-01-01 11:00:00', 'V1', 2, 'P1', 500, 1), " &
                        $"(903, '{Anio}-01-01 12:00:00', 'V2', 1, 'P2', -300, 1), (904, '{Anio}-01-01 13:00:00', 'V2', 3, 'P2', 500, 1)",
                        "INSERT INTO Ventas.Lineas_Venta VALUES (901, 123456, 2, 550, 1100, 100), (901, 999999, 1, 200, 200, 0), (902, 123456, 1, 500, 500, 0), (903, 777777, -1, 300, -300, 0), (904, 123456, 1, 500, 500, 0)")
