@@ -166,10 +166,6 @@ Partial Public Class principal
                         ' next run starts again from the first product.
                         IdOrigen = 0
                         variables.UltimoCN = Ajustar6(IdOrigen)
-                        DescripcionDestino = ""
-                        STOCK = 0
-                        PVP = 0
-                        PUC = 0
                         variables.RegistrosExportados = variables.RegistrosExportados - 1
                     End If
                     DatosLectura5.Close()

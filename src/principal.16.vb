@@ -73,10 +73,6 @@ Partial Public Class principal
                     ' next run starts again from the first product.
                     Long1 = 0
                     variables.UltimoCN = Ajustar6(Long1)
-                    UltimaDescripcion = ""
-                    strStockReal = 0
-                    decPVP = 0
-                    decPC = 0
                     variables.RegistrosExportados = variables.RegistrosExportados - 1
                 End If
                 dr.Close()

@@ -95,10 +95,6 @@ Partial Public Class principal
                     Else
                         UltimoId = 0
                         UltimoCN = Ajustar6(UltimoId)
-                        Denominacion = ""
-                        Obtenidos = 0
-                        PVP = 0
-                        PCM = 0
                         ' With no product left, the batch ends without this pass's slot, and the
                         ' next run reads from the lowest Id again.
                         RegistrosExportados = RegistrosExportados - 1
