@@ -28,7 +28,7 @@ Partial Public Class principal
             EnlaceApi = EnlaceApi & "&IdSuperGrupo=" & IdSuperGrupo & ""
             Dim CadenaSeguridad As String
             ' The concatenation order is part of the signature. It differs from the one used
-            ' for EsCliente at 142.
+            ' for EsCliente below.
             CadenaSeguridad = getSHA1Hash(ServidorTarjeta & CatalogoGestionPro & IdFarmacia & IdSuperGrupo & ApiKey)
             EnlaceApi = EnlaceApi & "&CadenaSeguridad=" & CadenaSeguridad & ""
             EnlaceApi = EnlaceApi & "&Unycop=" & "SI"
@@ -189,8 +189,8 @@ Partial Public Class principal
                 Pasos = 1
             End If
             ' Only lines of sales whose card the API confirmed are recorded. The length and
-            ' prefix are checked again because the fourth card column is taken unchecked at
-            ' 132.
+            ' prefix are checked again because the fourth card column is taken unchecked
+            ' above.
             If TarjetaExiste = 1 And Len(TarjetaTemp) = LongitudTarjeta And Strings.Left(TarjetaTemp, Len(InicioTarjetas)) = InicioTarjetas Then
                 ImportePuntos = 1
                 ' FechaHoy is reused here as the date of the sale line, not the run date.

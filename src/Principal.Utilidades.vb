@@ -66,7 +66,7 @@ Partial Public Class principal
     ''' Pads on the left up to Longitud: ("42", 5) gives "00042". If the text is already that long
     ''' or longer, it comes back unchanged.
     ''' </summary>
-    Public Function AjustarCerosIzquierda(ByVal Cifra As String, ByVal Longitud As Integer) As String ' Db-nextolatino-ok
+    Public Function AjustarCerosIzquierda(ByVal Cifra As String, ByVal Longitud As Integer) As String
         Dim Cadena As String
         Dim x As Integer
         Cadena = Cifra
@@ -82,7 +82,7 @@ Partial Public Class principal
         Return CInt(DateSerial(Year(Fecha), Month(Fecha) + 1, 0).Day.ToString)
     End Function
 
-    Public Sub ErrorGeneral(ByVal Texto As String, ByVal Cerrar As Integer) ' Db-nextolatino-ok
+    Public Sub ErrorGeneral(ByVal Texto As String, ByVal Cerrar As Integer)
         Dim Cadena As String
         Dim CadenaApi As String
 
@@ -154,7 +154,7 @@ Partial Public Class principal
         Inicio.LabelTituloAplicacion.Text = TextoFormulario
     End Sub
 
-    Function getSHA1Hash(ByVal strToHash As String) As String ' Db-nextolatino-ok
+    Function getSHA1Hash(ByVal strToHash As String) As String
         Dim sha1Obj As New System.Security.Cryptography.SHA1CryptoServiceProvider
         Dim bytesToHash() As Byte
         ' ASCII encoding turns any non-ASCII character into "?", so accented input hashes as if it
@@ -169,7 +169,7 @@ Partial Public Class principal
         Return Cadena
     End Function
 
-    Function getSHA256Hash(ByVal strToHash As String) As String ' Db-nextolatino-ok
+    Function getSHA256Hash(ByVal strToHash As String) As String
 
         Dim sha256Obj As New System.Security.Cryptography.SHA256Managed()
         Dim byteHash As Byte()
