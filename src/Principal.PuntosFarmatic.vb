@@ -20,11 +20,9 @@ Partial Public Class principal
         Dim i As Integer
         Dim IdVenta As Decimal
         Dim IdVentaAnterior As Decimal
-        Dim NumeroTarjeta As String
         Dim TarjetasFidelizacion As SqlCommand
         Dim TarjetasFidelizacionSql As String
         Dim TarjetasFidelizacionReader As SqlDataReader
-        Dim EsClienteWebApi As String
         Dim nodes As XmlNodeList
         Dim doc As XmlDocument
         Dim ClienteValido As Integer
@@ -35,12 +33,12 @@ Partial Public Class principal
         Dim NumeroTarjetaAplicarRestoLineas() As Object
         Dim IdVentaAplicarRestoLineas() As Object
         Dim EnlaceApi As String
-        Dim IdUltimaVenta As String
+        Dim ConsultaUltimaVenta As String
         Dim FechaVenta As DateTime
         Dim PuntosLinea As Decimal
         Dim i1 As Integer
         Dim i2 As Integer
-        Dim TexteNumeroTarjeta As String
+        Dim NumeroTarjetaCliente As String
         Dim cadenaSeguridad As String
 
         'Añadido 12/09/2017
@@ -49,7 +47,6 @@ Partial Public Class principal
         NumeroRegistrosActualizar = 0
         ' Starts at zero so the marker is not written at the end when no row is read.
         IdVenta = 0
-        NumeroTarjeta = ""
         EnlaceApi = variables.WebApiZalrotor & "articulos/IdUltimaVenta.asp?Servidor=" & variables.ServidorTarjeta & "&Catalogo=" & variables.CatalogoGestionPro & "&ApiKey=" & variables.ApiKey & ""
         Try
 
@@ -80,16 +77,16 @@ Partial Public Class principal
                 variables.IdUltimaVenta = nodes.Item(0).InnerText
             Else
                 'Error en la llamada al Api:
-                IdUltimaVenta = ""
+                ConsultaUltimaVenta = ""
                 'Lee la última venta
                 Try
 
                     ' Fallback starts from the newest local sale, so sales up to it are never
                     ' exported.
-                    IdUltimaVenta = "SELECT Top 1 IdVenta FROM Venta Order by IdVenta Desc;"
-                    Using myconection As New SqlConnection(variables.CadenaLocal)
-                        myconection.Open()
-                        TarjetasFidelizacion = New SqlCommand(IdUltimaVenta, myconection)
+                    ConsultaUltimaVenta = "SELECT Top 1 IdVenta FROM Venta Order by IdVenta Desc;"
+                    Using Conexion As New SqlConnection(variables.CadenaLocal)
+                        Conexion.Open()
+                        TarjetasFidelizacion = New SqlCommand(ConsultaUltimaVenta, Conexion)
                         TarjetasFidelizacionReader = TarjetasFidelizacion.ExecuteReader
                         If TarjetasFidelizacionReader.Read = True Then
                             variables.IdUltimaVenta = TarjetasFidelizacionReader.Item("IdVenta")
@@ -98,14 +95,14 @@ Partial Public Class principal
                             variables.IdUltimaVenta = 0
                         End If
                         TarjetasFidelizacionReader.Close()
-                        myconection.Close()
+                        Conexion.Close()
                     End Using
                     FechaVenta = Now
                     'Graba la venta inicio para que en la siguiente consulta no de error.
                     GrabarLineaVenta(0, "", variables.IdUltimaVenta, 0, FechaVenta, variables.IdFarmacia, "ZZZZZZZZZZZZZZZZZZZZZZZZ", 0, "000000", "", 10, 10, 10, 10, 10, 10, 10, 1)
                 Catch ex As Exception
 
-                    ErrorGeneral("ERROR EXPORTACIONES. GRABANDO PRIMERA VENTA." & IdUltimaVenta & ". Error:" & ex.ToString, 1)
+                    ErrorGeneral("ERROR EXPORTACIONES. GRABANDO PRIMERA VENTA." & ConsultaUltimaVenta & ". Error:" & ex.ToString, 1)
 
                 End Try
             End If
@@ -117,28 +114,28 @@ Partial Public Class principal
         'Fin añadido
 
         Dim TareaActiva(RegistrosExportacionLineaVenta) As Object
-        Dim TareaIdnLinea(RegistrosExportacionLineaVenta) As Object
-        Dim TareaIdVenta(RegistrosExportacionLineaVenta) As Object
-        Dim TareaOrdenTarea(RegistrosExportacionLineaVenta) As Object
         Dim TareaNumeroTarjeta(RegistrosExportacionLineaVenta) As Object
-        Dim TareaIdCliente(RegistrosExportacionLineaVenta) As Object
+        Dim TareaIdVenta(RegistrosExportacionLineaVenta) As Object
+        Dim TareaIdVendedor(RegistrosExportacionLineaVenta) As Object
+        Dim TareaManual(RegistrosExportacionLineaVenta) As Object
+        Dim TareaFecha(RegistrosExportacionLineaVenta) As Object
+        Dim TareaIdLinea(RegistrosExportacionLineaVenta) As Object
         Dim TareaCodigo(RegistrosExportacionLineaVenta) As Object
         Dim TareaDescripcion(RegistrosExportacionLineaVenta) As Object
         Dim TareaCantidad(RegistrosExportacionLineaVenta) As Object
-        Dim TareaPVP(RegistrosExportacionLineaVenta) As Object
+        Dim TareaPvp(RegistrosExportacionLineaVenta) As Object
         Dim TareaImporteBruto(RegistrosExportacionLineaVenta) As Object
-        Dim TareaDescuentoLinea(RegistrosExportacionLineaVenta) As Object
+        Dim TareaDescuento(RegistrosExportacionLineaVenta) As Object
         Dim TareaImporteNeto(RegistrosExportacionLineaVenta) As Object
-        Dim TareaEuros(RegistrosExportacionLineaVenta) As Object
-        Dim TareaEurosxRelacion(RegistrosExportacionLineaVenta) As Object
-        Dim TareaNumeroTratado(RegistrosExportacionLineaVenta) As Object
+        Dim TareaPuntosLinea(RegistrosExportacionLineaVenta) As Object
+        Dim TareaCosteLinea(RegistrosExportacionLineaVenta) As Object
         ReDim TotalAPuntosLinea(RegistrosExportacionLineaVenta)
         ReDim SaldoRestoLineasPuntos(RegistrosExportacionLineaVenta)
         ReDim NumeroTarjetaAplicarRestoLineas(RegistrosExportacionLineaVenta)
         ReDim IdVentaAplicarRestoLineas(RegistrosExportacionLineaVenta)
 
-        Using myconection As New SqlConnection(variables.CadenaLocal)
-            myconection.Open()
+        Using Conexion As New SqlConnection(variables.CadenaLocal)
+            Conexion.Open()
             TarjetasFidelizacionSql = "SELECT Top " & RegistrosExportacionLineaVenta & " "
             TarjetasFidelizacionSql = TarjetasFidelizacionSql + " Venta.IdVenta, "
             TarjetasFidelizacionSql = TarjetasFidelizacionSql + " Venta.XClie_IdCliente, "
@@ -160,13 +157,13 @@ Partial Public Class principal
             ' Lines of one sale come out together and in line order. The sale-change test below
             ' depends on this order.
             TarjetasFidelizacionSql = TarjetasFidelizacionSql + " ORDER BY Venta.IdVenta,LineaVenta.IdNLinea"
-            TarjetasFidelizacion = New SqlCommand(TarjetasFidelizacionSql, myconection)
+            TarjetasFidelizacion = New SqlCommand(TarjetasFidelizacionSql, Conexion)
             TarjetasFidelizacion.Parameters.AddWithValue("@IdUltimaVenta", variables.IdUltimaVenta)
             ' The trailing % makes LIKE a prefix match on the card number field.
             TarjetasFidelizacion.Parameters.AddWithValue("@InicioTarjetas", variables.InicioTarjetas & "%")
             TarjetasFidelizacionReader = TarjetasFidelizacion.ExecuteReader
             IdVentaAnterior = 0
-            TexteNumeroTarjeta = ""
+            NumeroTarjetaCliente = ""
             ClienteValido = 0
             Do While TarjetasFidelizacionReader.Read = True
                 ' A failure on one row is logged and the loop moves on to the next row.
@@ -177,7 +174,7 @@ Partial Public Class principal
                     ' final marker test uses it.
                     i = i + 1
 
-                    ' The API is called once per sale. ClienteValido and TexteNumeroTarjeta carry
+                    ' The API is called once per sale. ClienteValido and NumeroTarjetaCliente carry
                     ' over to the following lines of the same sale. If the call throws,
                     ' IdVentaAnterior is not updated, so the next line of that sale calls the API
                     ' again.
@@ -208,11 +205,11 @@ Partial Public Class principal
                             nodes = doc.SelectNodes("/ApiZalrotor/datos/NumeroTarjeta")
                             ' From here on, the card number used is the one the API returns, not
                             ' the raw FIS_FAX value.
-                            TexteNumeroTarjeta = nodes.Item(0).InnerText
+                            NumeroTarjetaCliente = nodes.Item(0).InnerText
                         Else
                             'Cliente No válido
                             ClienteValido = 0
-                            TexteNumeroTarjeta = ""
+                            NumeroTarjetaCliente = ""
                         End If
                     End If
 
@@ -228,7 +225,7 @@ Partial Public Class principal
                         If My.Forms.MenuTarjeta.CNNoValido(TarjetasFidelizacionReader.Item("Codigo")) = True Then
                             ' Points per euro for this code, date and card, then adjusted for
                             ' extra offers using the quantity.
-                            PuntosLinea = My.Forms.MenuTarjeta.PuntosXEuros(TarjetasFidelizacionReader.Item("Codigo"), FechaVenta, TexteNumeroTarjeta)
+                            PuntosLinea = My.Forms.MenuTarjeta.PuntosXEuros(TarjetasFidelizacionReader.Item("Codigo"), FechaVenta, NumeroTarjetaCliente)
                             PuntosLinea = My.Forms.MenuTarjeta.PuntosXEurosExtras(PuntosLinea, FechaVenta, TarjetasFidelizacionReader.Item("Cantidad"))
                             Dim CalculoAPuntosLinea As Decimal = TarjetasFidelizacionReader.Item("ImporteNeto")
                             If variables.SaldoExtraOfertas > 0 Then
@@ -243,34 +240,31 @@ Partial Public Class principal
                             If variables.AplicarRestoLineas = 1 And PuntosLinea <> 1 Then
                                 TotalAPuntosLinea(NumeroRegistrosActualizarAplicarRestoLineas) = 0
                                 SaldoRestoLineasPuntos(NumeroRegistrosActualizarAplicarRestoLineas) = PuntosLinea
-                                NumeroTarjetaAplicarRestoLineas(NumeroRegistrosActualizarAplicarRestoLineas) = TexteNumeroTarjeta
+                                NumeroTarjetaAplicarRestoLineas(NumeroRegistrosActualizarAplicarRestoLineas) = NumeroTarjetaCliente
                                 IdVentaAplicarRestoLineas(NumeroRegistrosActualizarAplicarRestoLineas) = TarjetasFidelizacionReader.Item("IdVenta")
                                 NumeroRegistrosActualizarAplicarRestoLineas = NumeroRegistrosActualizarAplicarRestoLineas + 1
                             End If
 
-                            ' GrabarLineaVenta reads these arrays by position. Each array holds
-                            ' the value for the argument slot it is passed into, so TareaIdCliente
-                            ' carries the sale date and TareaIdnLinea the card number.
-                            TareaOrdenTarea(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("XVend_IdVendedor") 'Ordentarea 'No existe Ordentarea,'Cajero no actualizado.
+                            TareaIdVendedor(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("XVend_IdVendedor")
                             TareaIdVenta(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("IdVenta") ' IdVenta
-                            TareaNumeroTarjeta(NumeroRegistrosActualizar - 1) = 0 'Parámetro Proc, no existe numerotarjeta.
-                            TareaIdCliente(NumeroRegistrosActualizar - 1) = FechaVenta 'Variable
-                            TareaIdnLinea(NumeroRegistrosActualizar - 1) = TexteNumeroTarjeta 'Parámetro Proc.
-                            TareaCodigo(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("IdNLinea")
-                            TareaDescripcion(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("Codigo")
-                            TareaCantidad(NumeroRegistrosActualizar - 1) = Strings.Left(QuitarSignos(TarjetasFidelizacionReader.Item("Descripcion")), 80)
-                            TareaPVP(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("Cantidad")
+                            TareaManual(NumeroRegistrosActualizar - 1) = 0
+                            TareaFecha(NumeroRegistrosActualizar - 1) = FechaVenta
+                            TareaNumeroTarjeta(NumeroRegistrosActualizar - 1) = NumeroTarjetaCliente
+                            TareaIdLinea(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("IdNLinea")
+                            TareaCodigo(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("Codigo")
+                            TareaDescripcion(NumeroRegistrosActualizar - 1) = Strings.Left(QuitarSignos(TarjetasFidelizacionReader.Item("Descripcion")), 80)
+                            TareaCantidad(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("Cantidad")
                             ' Only the PVP field has its comma replaced by a period. The other
                             ' amounts keep the current culture's decimal separator.
-                            TareaImporteBruto(NumeroRegistrosActualizar - 1) = Replace(FormatNumber(TarjetasFidelizacionReader.Item("PVP"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False), ",", ".")
-                            TareaDescuentoLinea(NumeroRegistrosActualizar - 1) = FormatNumber(TarjetasFidelizacionReader.Item("ImporteBruto"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
-                            TareaImporteNeto(NumeroRegistrosActualizar - 1) = FormatNumber(TarjetasFidelizacionReader.Item("DescuentoLinea"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
-                            TareaEuros(NumeroRegistrosActualizar - 1) = FormatNumber(TarjetasFidelizacionReader.Item("ImporteNeto"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                            TareaPvp(NumeroRegistrosActualizar - 1) = Replace(FormatNumber(TarjetasFidelizacionReader.Item("PVP"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False), ",", ".")
+                            TareaImporteBruto(NumeroRegistrosActualizar - 1) = FormatNumber(TarjetasFidelizacionReader.Item("ImporteBruto"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                            TareaDescuento(NumeroRegistrosActualizar - 1) = FormatNumber(TarjetasFidelizacionReader.Item("DescuentoLinea"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                            TareaImporteNeto(NumeroRegistrosActualizar - 1) = FormatNumber(TarjetasFidelizacionReader.Item("ImporteNeto"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
                             ' Points amount is factor times base, for example 0.5 × 12.40 = 6.20.
-                            TareaEurosxRelacion(NumeroRegistrosActualizar - 1) = FormatNumber(PuntosLinea * CalculoAPuntosLinea, 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                            TareaPuntosLinea(NumeroRegistrosActualizar - 1) = FormatNumber(PuntosLinea * CalculoAPuntosLinea, 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
                             ' The same product kept to 4 decimals, then scaled by
                             ' RelacionPuntosEuros. For example, a relation of 10 gives 62.
-                            TareaNumeroTratado(NumeroRegistrosActualizar - 1) = variables.RelacionPuntosEuros * FormatNumber(PuntosLinea * CalculoAPuntosLinea, 4, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                            TareaCosteLinea(NumeroRegistrosActualizar - 1) = variables.RelacionPuntosEuros * FormatNumber(PuntosLinea * CalculoAPuntosLinea, 4, TriState.UseDefault, TriState.UseDefault, TriState.False)
                             TareaActiva(NumeroRegistrosActualizar - 1) = 1
                         Else
                             ' An automatic redemption is recorded only when the feature is on, the
@@ -279,28 +273,28 @@ Partial Public Class principal
                             If variables.CanjeoAutomatico = 1 And variables.CodigoCanjeoAutomatico = TarjetasFidelizacionReader.Item("codigo") And TarjetasFidelizacionReader.Item("Cantidad") = -1 Then
                                 ' A redemption records no line, so it gives its slot back.
                                 NumeroRegistrosActualizar = NumeroRegistrosActualizar - 1
-                                GrabarCanjeo(variables.IdFarmacia, TarjetasFidelizacionReader.Item("IdVenta"), FormatNumber(TarjetasFidelizacionReader.Item("ImporteNeto"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False), TexteNumeroTarjeta, TarjetasFidelizacionReader.Item("XVend_IdVendedor"))
+                                GrabarCanjeo(variables.IdFarmacia, TarjetasFidelizacionReader.Item("IdVenta"), FormatNumber(TarjetasFidelizacionReader.Item("ImporteNeto"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False), NumeroTarjetaCliente, TarjetasFidelizacionReader.Item("XVend_IdVendedor"))
                             Else
                                 'Hay una linea de venta cuyo PVP vende código que no está contemplado en la tabla articulospuntos:
-                                TareaOrdenTarea(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("XVend_IdVendedor") 'Ordentarea 'No existe Ordentarea,'Cajero no actualizado.
+                                TareaIdVendedor(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("XVend_IdVendedor")
                                 TareaIdVenta(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("IdVenta") ' IdVenta
-                                TareaNumeroTarjeta(NumeroRegistrosActualizar - 1) = 0 'Parámetro Proc, no existe numerotarjeta.
-                                TareaIdCliente(NumeroRegistrosActualizar - 1) = FechaVenta 'Variable
-                                TareaIdnLinea(NumeroRegistrosActualizar - 1) = TexteNumeroTarjeta 'Parámetro Proc.
-                                TareaCodigo(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("IdNLinea")
+                                TareaManual(NumeroRegistrosActualizar - 1) = 0
+                                TareaFecha(NumeroRegistrosActualizar - 1) = FechaVenta
+                                TareaNumeroTarjeta(NumeroRegistrosActualizar - 1) = NumeroTarjetaCliente
+                                TareaIdLinea(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("IdNLinea")
                                 ' Items outside the points table are saved under a generic code
                                 ' and description and earn zero points.
-                                TareaDescripcion(NumeroRegistrosActualizar - 1) = "PRODUC"
-                                TareaCantidad(NumeroRegistrosActualizar - 1) = "OTROS PRODUCTOS"
-                                TareaPVP(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("Cantidad")
-                                TareaImporteBruto(NumeroRegistrosActualizar - 1) = Replace(FormatNumber(TarjetasFidelizacionReader.Item("PVP"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False), ",", ".")
+                                TareaCodigo(NumeroRegistrosActualizar - 1) = "PRODUC"
+                                TareaDescripcion(NumeroRegistrosActualizar - 1) = "OTROS PRODUCTOS"
+                                TareaCantidad(NumeroRegistrosActualizar - 1) = TarjetasFidelizacionReader.Item("Cantidad")
+                                TareaPvp(NumeroRegistrosActualizar - 1) = Replace(FormatNumber(TarjetasFidelizacionReader.Item("PVP"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False), ",", ".")
                                 ' Amount is quantity times unit price, for example 2 × 3.50 =
                                 ' 7.00.
-                                TareaDescuentoLinea(NumeroRegistrosActualizar - 1) = FormatNumber(TarjetasFidelizacionReader.Item("Cantidad") * TarjetasFidelizacionReader.Item("PVP"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
-                                TareaImporteNeto(NumeroRegistrosActualizar - 1) = FormatNumber(0, 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
-                                TareaEuros(NumeroRegistrosActualizar - 1) = FormatNumber(TarjetasFidelizacionReader.Item("Cantidad") * TarjetasFidelizacionReader.Item("PVP"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
-                                TareaEurosxRelacion(NumeroRegistrosActualizar - 1) = FormatNumber(0, 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
-                                TareaNumeroTratado(NumeroRegistrosActualizar - 1) = FormatNumber(0, 4, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                                TareaImporteBruto(NumeroRegistrosActualizar - 1) = FormatNumber(TarjetasFidelizacionReader.Item("Cantidad") * TarjetasFidelizacionReader.Item("PVP"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                                TareaDescuento(NumeroRegistrosActualizar - 1) = FormatNumber(0, 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                                TareaImporteNeto(NumeroRegistrosActualizar - 1) = FormatNumber(TarjetasFidelizacionReader.Item("Cantidad") * TarjetasFidelizacionReader.Item("PVP"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                                TareaPuntosLinea(NumeroRegistrosActualizar - 1) = FormatNumber(0, 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                                TareaCosteLinea(NumeroRegistrosActualizar - 1) = FormatNumber(0, 4, TriState.UseDefault, TriState.UseDefault, TriState.False)
                                 TareaActiva(NumeroRegistrosActualizar - 1) = 1
                             End If
                         End If
@@ -312,10 +306,10 @@ Partial Public Class principal
             ' The reader and connection are closed before any writes. While a reader is open, its
             ' connection cannot run other commands unless multiple active result sets are enabled.
             TarjetasFidelizacionReader.Close()
-            myconection.Close()
+            Conexion.Close()
             For i1 = 0 To NumeroRegistrosActualizar - 1 Step 1
                 'Grabar el resto de campos.
-                GrabarLineaVenta(TareaOrdenTarea(i1), "", TareaIdVenta(i1), TareaNumeroTarjeta(i1), TareaIdCliente(i1), variables.IdFarmacia, TareaIdnLinea(i1), TareaCodigo(i1), TareaDescripcion(i1), TareaCantidad(i1), TareaPVP(i1), TareaImporteBruto(i1), TareaDescuentoLinea(i1), TareaImporteNeto(i1), TareaEuros(i1), TareaEurosxRelacion(i1), TareaNumeroTratado(i1), TareaActiva(i1))
+                GrabarLineaVenta(TareaIdVendedor(i1), "", TareaIdVenta(i1), TareaManual(i1), TareaFecha(i1), variables.IdFarmacia, TareaNumeroTarjeta(i1), TareaIdLinea(i1), TareaCodigo(i1), TareaDescripcion(i1), TareaCantidad(i1), TareaPvp(i1), TareaImporteBruto(i1), TareaDescuento(i1), TareaImporteNeto(i1), TareaPuntosLinea(i1), TareaCosteLinea(i1), TareaActiva(i1))
             Next i1
             For i2 = 0 To NumeroRegistrosActualizarAplicarRestoLineas - 1 Step 1
                 My.Forms.MenuTarjeta.GrabarAplicarRestoLineas(IdVentaAplicarRestoLineas(i2), TotalAPuntosLinea(i2), SaldoRestoLineasPuntos(i2), NumeroTarjetaAplicarRestoLineas(i2))
