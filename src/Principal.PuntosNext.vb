@@ -10,38 +10,38 @@ Partial Public Class principal
 #Region "FUNCIONES DEL PROGRAMA"
     Public Sub ActualizarPuntosNext()
         Dim Cmd As SqlCommand
-        Dim Cadena, Cadena2 As String
+        Dim Cadena As String
 
-        Dim NumeroVentas As Integer = 0
+        Dim FilasLeidas As Integer = 0
         Dim idVentaGrupo, idVentaGrupoAnt As Decimal
         Dim idLineaVentaGrupo As Integer = 0
         Dim NumeroLineasVenta As Integer
         Dim contRestoLineas As Integer = 0
-        Dim ArrayVentasCnNoValido(RegistrosExportacionLineaVenta) As Object
-        Dim ArrayImporteRestoLinea(RegistrosExportacionLineaVenta) As Object
+        Dim ArrayTotalRestoLinea(RegistrosExportacionLineaVenta) As Object
+        Dim ArrayPuntosRestoLinea(RegistrosExportacionLineaVenta) As Object
         Dim ArrayTarjetasRestoLinea(RegistrosExportacionLineaVenta) As Object
         Dim ArrayVentasRestoLinea(RegistrosExportacionLineaVenta) As Object
 
         '----------------------------------------------
         'ALMACENAR VENTAS PARA TODOS LOS GRUPOS *******
         '----------------------------------------------
-        Dim JsonApi As String
-        JsonApi = WebApiZalrotor & "articulos/IdUltimaVenta.asp?Servidor=" & ServidorTarjeta & "&Catalogo=" & CatalogoGestionPro & "&ApiKey=" & ApiKey & ""
+        Dim EnlaceApi As String
+        EnlaceApi = WebApiZalrotor & "articulos/IdUltimaVenta.asp?Servidor=" & ServidorTarjeta & "&Catalogo=" & CatalogoGestionPro & "&ApiKey=" & ApiKey & ""
         Try
             '+++++++DATOS DEVUELTOS POR EL API+++++++++++++++++++++++++++++++++++++++++ 
-            JsonApi = JsonApi & "&IdFarmacia=" & IdFarmacia & ""
-            JsonApi = JsonApi & "&IdSuperGrupo=" & IdSuperGrupo & ""
+            EnlaceApi = EnlaceApi & "&IdFarmacia=" & IdFarmacia & ""
+            EnlaceApi = EnlaceApi & "&IdSuperGrupo=" & IdSuperGrupo & ""
             'COMPROBAR SEGURIDAD
             Dim CadenaSeguridad As String
             ' The security string hashes Servidor, Catalogo, IdFarmacia, IdSuperGrupo and ApiKey
             ' in this exact order. Changing the order or any part changes the hash sent to the
             ' API.
             CadenaSeguridad = getSHA1Hash(ServidorTarjeta & CatalogoGestionPro & IdFarmacia & IdSuperGrupo & ApiKey)
-            JsonApi = JsonApi & "&CadenaSeguridad=" & CadenaSeguridad & ""
-            JsonApi = JsonApi & "&Unycop=NO"
+            EnlaceApi = EnlaceApi & "&CadenaSeguridad=" & CadenaSeguridad & ""
+            EnlaceApi = EnlaceApi & "&Unycop=NO"
             'CARGAMOS LA RESPUESTA DEL API
             Dim DevApi As New XmlDocument
-            DevApi.Load(JsonApi)
+            DevApi.Load(EnlaceApi)
             Dim NodoList As Xml.XmlNodeList
             NodoList = DevApi.SelectNodes("/ApiZalrotor/datos/Resultado")
             If NodoList.Item(0).InnerText = "OK" Then
@@ -80,16 +80,16 @@ Partial Public Class principal
             End If
         Catch ex As Exception
             ' The ApiKey is masked with *** before the link is written to the log.
-            ErrorGeneral("ERROR EXPORTACIONES. BUSCANDO IDULTIMAVENTA.Ex:" + ex.ToString() + ". EnlaceApi:" + Replace(JsonApi, ApiKey, "***"), 1)
+            ErrorGeneral("ERROR EXPORTACIONES. BUSCANDO IDULTIMAVENTA.Ex:" + ex.ToString() + ". EnlaceApi:" + Replace(EnlaceApi, ApiKey, "***"), 1)
         End Try
 
         '----------------------------------------------
         'FIN ALMACENAR VENTAS PARA TODOS LOS GRUPOS ***
         '----------------------------------------------
-        Dim ArrayIdVendedor(RegistrosExportacionLineaVenta), ArrayIdVenta(RegistrosExportacionLineaVenta), ArrayIdCampana(RegistrosExportacionLineaVenta), ArrayCardDateTime(RegistrosExportacionLineaVenta), ArrayCardNumber(RegistrosExportacionLineaVenta), ArrayIdLineaVenta(RegistrosExportacionLineaVenta) As Object
-        Dim ArrayName(RegistrosExportacionLineaVenta), ArrayQuantity(RegistrosExportacionLineaVenta), ArrayRealAmount(RegistrosExportacionLineaVenta), ArrayAccumPoint(RegistrosExportacionLineaVenta) As Object
-        Dim ArrayAccumPoint2(RegistrosExportacionLineaVenta), ArrayOItemPrice(RegistrosExportacionLineaVenta), ArrayNetAmount(RegistrosExportacionLineaVenta), ArrayAccumPoint3(RegistrosExportacionLineaVenta) As Object
-        Dim ArrayPuntosEuros(RegistrosExportacionLineaVenta), ArrayCalculoPuntosEuros(RegistrosExportacionLineaVenta) As Object
+        Dim ArrayIdVendedor(RegistrosExportacionLineaVenta), ArrayIdVenta(RegistrosExportacionLineaVenta), ArrayManual(RegistrosExportacionLineaVenta), ArrayFecha(RegistrosExportacionLineaVenta), ArrayNumeroTarjeta(RegistrosExportacionLineaVenta), ArrayIdLineaVenta(RegistrosExportacionLineaVenta) As Object
+        Dim ArrayCodigo(RegistrosExportacionLineaVenta), ArrayDescripcion(RegistrosExportacionLineaVenta), ArrayCantidad(RegistrosExportacionLineaVenta), ArrayPvp(RegistrosExportacionLineaVenta) As Object
+        Dim ArrayImporteBruto(RegistrosExportacionLineaVenta), ArrayDescuento(RegistrosExportacionLineaVenta), ArrayImporteNeto(RegistrosExportacionLineaVenta), ArrayPuntosLinea(RegistrosExportacionLineaVenta) As Object
+        Dim ArrayCosteLinea(RegistrosExportacionLineaVenta), ArrayActiva(RegistrosExportacionLineaVenta) As Object
 
         '----------------------------------------------
         'ACTUALIZAR PUNTOS ****************************
@@ -126,41 +126,40 @@ Partial Public Class principal
             'EJECUTAMOS LA SENTENCIA SQL
             Cmd = New SqlCommand(Cadena, CNX)
             Cmd.Parameters.AddWithValue("@IdUltimaVenta", IdUltimaVenta)
-            Cmd.Parameters.AddWithValue("@InicioTarjetas", CStr(InicioTarjetas))
+            Cmd.Parameters.AddWithValue("@InicioTarjetas", InicioTarjetas)
 
-            Dim Rs3 As SqlDataReader = Cmd.ExecuteReader()
+            Dim LectorVentas As SqlDataReader = Cmd.ExecuteReader()
 
             '--Bucle para recorrer todas las lineas de venta
-            While Rs3.Read()
+            While LectorVentas.Read()
                 Try
-                    idVentaGrupo = Rs3.Item("IdVenta")
-                    NumeroVentas = NumeroVentas + 1
+                    idVentaGrupo = LectorVentas.Item("IdVenta")
+                    FilasLeidas = FilasLeidas + 1
                     If idVentaGrupoAnt <> idVentaGrupo Then
                         idLineaVentaGrupo = 1
                     Else
                         idLineaVentaGrupo = idLineaVentaGrupo + 1
                     End If
                     idVentaGrupoAnt = idVentaGrupo
-                    Cadena2 = LTrim(RTrim(Rs3.Item("Codigo")))
                     '-----------------------------------------------------------------
                     'COMPROBAMOS SI EL CLIENTE EXISTE USANDO EL API
                     '-----------------------------------------------------------------
-                    JsonApi = WebApiZalrotor & "cliente/EsCliente.asp?Servidor=" & ServidorTarjeta & "&Catalogo=" & CatalogoGestionPro & "&ApiKey=" & ApiKey & ""
-                    JsonApi = JsonApi & "&IdFarmacia=" & IdFarmacia & ""
-                    JsonApi = JsonApi & "&IdSuperGrupo=" & IdSuperGrupo & ""
-                    JsonApi = JsonApi & "&IdGrupo=" & IdGrupo & ""
-                    JsonApi = JsonApi & "&NumeroTarjeta=" & LTrim(RTrim(Rs3.Item("Codigo"))) & ""
+                    EnlaceApi = WebApiZalrotor & "cliente/EsCliente.asp?Servidor=" & ServidorTarjeta & "&Catalogo=" & CatalogoGestionPro & "&ApiKey=" & ApiKey & ""
+                    EnlaceApi = EnlaceApi & "&IdFarmacia=" & IdFarmacia & ""
+                    EnlaceApi = EnlaceApi & "&IdSuperGrupo=" & IdSuperGrupo & ""
+                    EnlaceApi = EnlaceApi & "&IdGrupo=" & IdGrupo & ""
+                    EnlaceApi = EnlaceApi & "&NumeroTarjeta=" & LTrim(RTrim(LectorVentas.Item("Codigo"))) & ""
                     'COMPROBAR SEGURIDAD
                     Dim CadenaSeguridad As String
                     ' This hash concatenates its parts in a different order from the one for
                     ' IdUltimaVenta: ApiKey comes before IdSuperGrupo, then IdGrupo and the
                     ' trimmed card. The order and the trimming must match the NumeroTarjeta sent
                     ' in the link.
-                    CadenaSeguridad = getSHA1Hash(ServidorTarjeta & CatalogoGestionPro & IdFarmacia & ApiKey & IdSuperGrupo & IdGrupo & LTrim(RTrim(Rs3.Item("Codigo"))))
-                    JsonApi = JsonApi & "&CadenaSeguridad=" & CadenaSeguridad & ""
+                    CadenaSeguridad = getSHA1Hash(ServidorTarjeta & CatalogoGestionPro & IdFarmacia & ApiKey & IdSuperGrupo & IdGrupo & LTrim(RTrim(LectorVentas.Item("Codigo"))))
+                    EnlaceApi = EnlaceApi & "&CadenaSeguridad=" & CadenaSeguridad & ""
                     'CARGAMOS LA RESPUESTA DEL API
                     Dim devapi As New XmlDocument
-                    devapi.Load(JsonApi)
+                    devapi.Load(EnlaceApi)
                     Dim NodoList As Xml.XmlNodeList
                     NodoList = devapi.SelectNodes("/ApiZalrotor/datos/Resultado")
                     If NodoList.Item(0).InnerText = "OK" Then
@@ -168,90 +167,87 @@ Partial Public Class principal
                         'EL CLIENTE EXISTE, SE ACTUALIZA LOS PUNTOS DE LAS LINEAS DE VENTAS
                         '-----------------------------------------------------
                         NodoList = devapi.SelectNodes("/ApiZalrotor/datos/NumeroTarjeta")
-                        Dim variables2 As String
-                        Dim CardDateTime2 As DateTime
-                        variables2 = NodoList.Item(0).InnerText
-                        CardDateTime2 = Rs3.Item("Fecha")
-                        Dim ArticleCode2 As String = Ajustar6(Rs3.Item("idArticulo"))
+                        Dim NumeroTarjeta As String
+                        Dim FechaVenta As DateTime
+                        NumeroTarjeta = NodoList.Item(0).InnerText
+                        FechaVenta = LectorVentas.Item("Fecha")
+                        Dim CodigoArticulo As String = Ajustar6(LectorVentas.Item("idArticulo"))
                         ' This counts only rows whose card the API accepted. Each accepted row
                         ' takes slot NumeroLineasVenta - 1 in the parallel arrays.
                         NumeroLineasVenta = NumeroLineasVenta + 1
-                        If MenuTarjeta.CNNoValido(ArticleCode2) Then
-                            Dim puntos As Decimal = MenuTarjeta.PuntosXEuros(ArticleCode2, CardDateTime2, variables2)
-                            puntos = MenuTarjeta.PuntosXEurosExtras(puntos, CardDateTime2, Rs3.Item("Cantidad"))
-                            Dim ImporteLinea As Decimal = Rs3.Item("Importe")
+                        If MenuTarjeta.CNNoValido(CodigoArticulo) Then
+                            Dim puntos As Decimal = MenuTarjeta.PuntosXEuros(CodigoArticulo, FechaVenta, NumeroTarjeta)
+                            puntos = MenuTarjeta.PuntosXEurosExtras(puntos, FechaVenta, LectorVentas.Item("Cantidad"))
+                            Dim ImporteLinea As Decimal = LectorVentas.Item("Importe")
                             'SE UTILIZAN PARA SACAR PUNTOS EN LA LINEA DE VENTAS RESTO AL APLICAR LOS PUNTOS EXTRAS
                             If SaldoExtraOfertas > 0 Then
                                 ' When SaldoExtraOfertas is positive, it replaces the line's
                                 ' Importe as the base for points, rounded to 2 decimals.
-                                ImporteLinea = FormatNumber(SaldoExtraOfertas, 2, 0, 0, 0)
+                                ImporteLinea = FormatNumber(SaldoExtraOfertas, 2, TriState.False, TriState.False, TriState.False)
                             End If
                             If AplicarRestoLineas = 1 And puntos <> 1 Then
                                 'ESTO LO USAMOS PARA RESTAR PUNTOS A OPERACIONES ANTIGUAS APLICANDO RESTOS
-                                ArrayVentasCnNoValido(contRestoLineas) = 0
+                                ArrayTotalRestoLinea(contRestoLineas) = 0
                                 'PASAMOS LOS PUNTOS NEGATIVOS
-                                ArrayImporteRestoLinea(contRestoLineas) = puntos
-                                ArrayTarjetasRestoLinea(contRestoLineas) = variables2
-                                ArrayVentasRestoLinea(contRestoLineas) = Rs3.Item("IdVenta")
+                                ArrayPuntosRestoLinea(contRestoLineas) = puntos
+                                ArrayTarjetasRestoLinea(contRestoLineas) = NumeroTarjeta
+                                ArrayVentasRestoLinea(contRestoLineas) = LectorVentas.Item("IdVenta")
                                 contRestoLineas += 1
                             End If
 
                             'LO USAMOS PARA USAR EN 2017
-                            ArrayIdVendedor(NumeroLineasVenta - 1) = Rs3.Item("IdVendedor")
-                            ArrayIdVenta(NumeroLineasVenta - 1) = Rs3.Item("IdVenta")
-                            ArrayIdCampana(NumeroLineasVenta - 1) = 0
-                            ArrayCardDateTime(NumeroLineasVenta - 1) = CardDateTime2
-                            ArrayCardNumber(NumeroLineasVenta - 1) = variables2
+                            ArrayIdVendedor(NumeroLineasVenta - 1) = LectorVentas.Item("IdVendedor")
+                            ArrayIdVenta(NumeroLineasVenta - 1) = LectorVentas.Item("IdVenta")
+                            ArrayManual(NumeroLineasVenta - 1) = 0
+                            ArrayFecha(NumeroLineasVenta - 1) = FechaVenta
+                            ArrayNumeroTarjeta(NumeroLineasVenta - 1) = NumeroTarjeta
                             ArrayIdLineaVenta(NumeroLineasVenta - 1) = idLineaVentaGrupo
-                            ArrayName(NumeroLineasVenta - 1) = ArticleCode2
-                            ' By position, ArrayQuantity holds the description cut to 80
-                            ' characters and ArrayRealAmount holds the quantity. This matches the
-                            ' argument order of GrabarLineaVenta.
-                            ArrayQuantity(NumeroLineasVenta - 1) = Strings.Left(QuitarSignos(Rs3.Item("Denominacion")), 80)
-                            ArrayRealAmount(NumeroLineasVenta - 1) = Rs3.Item("Cantidad")
+                            ArrayCodigo(NumeroLineasVenta - 1) = CodigoArticulo
+                            ArrayDescripcion(NumeroLineasVenta - 1) = Strings.Left(QuitarSignos(LectorVentas.Item("Denominacion")), 80)
+                            ArrayCantidad(NumeroLineasVenta - 1) = LectorVentas.Item("Cantidad")
                             ' FormatNumber uses the current culture and no digit grouping, so
                             ' 1234.5 becomes "1234,50" on a comma-decimal system. The Replace then
                             ' turns it into "1234.50". Only PVP gets this change; the other
                             ' amounts keep the culture separator.
-                            ArrayAccumPoint(NumeroLineasVenta - 1) = Replace(FormatNumber(Rs3.Item("PVP"), 2, -2, -2, 0), ",", ".")
-                            ArrayAccumPoint2(NumeroLineasVenta - 1) = FormatNumber(Rs3.Item("Importe"), 2, -2, -2, 0)
-                            ArrayOItemPrice(NumeroLineasVenta - 1) = FormatNumber(Rs3.Item("DescLin"), 2, -2, -2, 0)
-                            ArrayNetAmount(NumeroLineasVenta - 1) = FormatNumber(Rs3.Item("Importe") - Rs3.Item("DescLin"), 2, -2, -2, 0)
+                            ArrayPvp(NumeroLineasVenta - 1) = Replace(FormatNumber(LectorVentas.Item("PVP"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False), ",", ".")
+                            ArrayImporteBruto(NumeroLineasVenta - 1) = FormatNumber(LectorVentas.Item("Importe"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                            ArrayDescuento(NumeroLineasVenta - 1) = FormatNumber(LectorVentas.Item("DescLin"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                            ArrayImporteNeto(NumeroLineasVenta - 1) = FormatNumber(LectorVentas.Item("Importe") - LectorVentas.Item("DescLin"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
                             ' Points for the line are the multiplier times the amount, for example
                             ' puntos 2 and ImporteLinea 12.50 give 25.00.
-                            ArrayAccumPoint3(NumeroLineasVenta - 1) = FormatNumber(puntos * ImporteLinea, 2, -2, -2, 0)
+                            ArrayPuntosLinea(NumeroLineasVenta - 1) = FormatNumber(puntos * ImporteLinea, 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
                             ' The same product is rounded to 4 decimals before RelacionPuntosEuros
                             ' is applied.
-                            ArrayPuntosEuros(NumeroLineasVenta - 1) = RelacionPuntosEuros * FormatNumber(puntos * ImporteLinea, 4, -2, -2, 0)
-                            ArrayCalculoPuntosEuros(NumeroLineasVenta - 1) = 1
+                            ArrayCosteLinea(NumeroLineasVenta - 1) = RelacionPuntosEuros * FormatNumber(puntos * ImporteLinea, 4, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                            ArrayActiva(NumeroLineasVenta - 1) = 1
                         Else
                             'PARA COMPROBAR SI ES EL CODIgO DE CANJEO AUTOMATICO
-                            If CanjeoAutomatico = 1 And CodigoCanjeoAutomatico = ArticleCode2 And Rs3.Item("Cantidad") = -1 Then
+                            If CanjeoAutomatico = 1 And CodigoCanjeoAutomatico = CodigoArticulo And LectorVentas.Item("Cantidad") = -1 Then
                                 ' A redemption records no line, so it gives its slot back.
                                 NumeroLineasVenta = NumeroLineasVenta - 1
-                                GrabarCanjeo(IdFarmacia, Rs3.Item("IdVenta"), FormatNumber(Rs3.Item("Importe"), 2, -2, -2, 0), variables2, Rs3.Item("IdVendedor"))
+                                GrabarCanjeo(IdFarmacia, LectorVentas.Item("IdVenta"), FormatNumber(LectorVentas.Item("Importe"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False), NumeroTarjeta, LectorVentas.Item("IdVendedor"))
                             Else
                                 'LO USAMOS PARA USAR EN 2017
-                                ArrayIdVendedor(NumeroLineasVenta - 1) = Rs3.Item("IdVendedor")
-                                ArrayIdVenta(NumeroLineasVenta - 1) = Rs3.Item("IdVenta")
-                                ArrayIdCampana(NumeroLineasVenta - 1) = 0
-                                ArrayCardDateTime(NumeroLineasVenta - 1) = CardDateTime2
-                                ArrayCardNumber(NumeroLineasVenta - 1) = variables2
+                                ArrayIdVendedor(NumeroLineasVenta - 1) = LectorVentas.Item("IdVendedor")
+                                ArrayIdVenta(NumeroLineasVenta - 1) = LectorVentas.Item("IdVenta")
+                                ArrayManual(NumeroLineasVenta - 1) = 0
+                                ArrayFecha(NumeroLineasVenta - 1) = FechaVenta
+                                ArrayNumeroTarjeta(NumeroLineasVenta - 1) = NumeroTarjeta
                                 ArrayIdLineaVenta(NumeroLineasVenta - 1) = idLineaVentaGrupo
                                 ' Every other line is grouped under a generic code with zero
                                 ' points.
-                                ArrayName(NumeroLineasVenta - 1) = "PRODUC"
-                                ArrayQuantity(NumeroLineasVenta - 1) = "OTROS PRODUCTOS"
-                                ArrayRealAmount(NumeroLineasVenta - 1) = Rs3.Item("Cantidad")
-                                ArrayAccumPoint(NumeroLineasVenta - 1) = Replace(FormatNumber(Rs3.Item("PVP"), 2, -2, -2, 0), ",", ".")
+                                ArrayCodigo(NumeroLineasVenta - 1) = "PRODUC"
+                                ArrayDescripcion(NumeroLineasVenta - 1) = "OTROS PRODUCTOS"
+                                ArrayCantidad(NumeroLineasVenta - 1) = LectorVentas.Item("Cantidad")
+                                ArrayPvp(NumeroLineasVenta - 1) = Replace(FormatNumber(LectorVentas.Item("PVP"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False), ",", ".")
                                 ' Here the amount is Cantidad times PVP rather than Importe, for
                                 ' example 2 × 3.50 = 7.00, and the discount is 0.
-                                ArrayAccumPoint2(NumeroLineasVenta - 1) = FormatNumber(Rs3.Item("Cantidad") * Rs3.Item("PVP"), 2, -2, -2, 0)
-                                ArrayOItemPrice(NumeroLineasVenta - 1) = FormatNumber(0, 2, -2, -2, 0)
-                                ArrayNetAmount(NumeroLineasVenta - 1) = FormatNumber(Rs3.Item("Cantidad") * Rs3.Item("PVP"), 2, -2, -2, 0)
-                                ArrayAccumPoint3(NumeroLineasVenta - 1) = FormatNumber(0, 2, -2, -2, 0)
-                                ArrayPuntosEuros(NumeroLineasVenta - 1) = FormatNumber(0, 4, -2, -2, 0)
-                                ArrayCalculoPuntosEuros(NumeroLineasVenta - 1) = 1
+                                ArrayImporteBruto(NumeroLineasVenta - 1) = FormatNumber(LectorVentas.Item("Cantidad") * LectorVentas.Item("PVP"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                                ArrayDescuento(NumeroLineasVenta - 1) = FormatNumber(0, 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                                ArrayImporteNeto(NumeroLineasVenta - 1) = FormatNumber(LectorVentas.Item("Cantidad") * LectorVentas.Item("PVP"), 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                                ArrayPuntosLinea(NumeroLineasVenta - 1) = FormatNumber(0, 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                                ArrayCosteLinea(NumeroLineasVenta - 1) = FormatNumber(0, 4, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                                ArrayActiva(NumeroLineasVenta - 1) = 1
                             End If
                         End If
                     Else
@@ -259,16 +255,16 @@ Partial Public Class principal
                     End If
                 Catch ex As Exception
                     ' An error on one row is logged and the loop goes on with the next row.
-                    ErrorGeneral("ERROR EXPORTACIONES - ACTUALIZAR PUNTOS. CLIENTE EXISTE. " + ex.ToString() + ". ENLACE API:" + Replace(JsonApi, ApiKey, "***"), 1)
+                    ErrorGeneral("ERROR EXPORTACIONES - ACTUALIZAR PUNTOS. CLIENTE EXISTE. " + ex.ToString() + ". ENLACE API:" + Replace(EnlaceApi, ApiKey, "***"), 1)
                 End Try
             End While
             ' Lines are collected in the arrays while the reader is open and are written only
             ' after it is closed.
-            Rs3.Close()
+            LectorVentas.Close()
             CNX.Close()
             ' When the TOP limit ended the read inside a sale that is not the only one read, that
             ' sale's lines are left for the next run, and the marker stays before it.
-            If NumeroVentas = RegistrosExportacionLineaVenta And idLineaVentaGrupo < NumeroVentas Then
+            If FilasLeidas = RegistrosExportacionLineaVenta And idLineaVentaGrupo < FilasLeidas Then
                 Do While NumeroLineasVenta > 0 AndAlso ArrayIdVenta(NumeroLineasVenta - 1) = idVentaGrupo : NumeroLineasVenta -= 1 : Loop
                 Do While contRestoLineas > 0 AndAlso ArrayVentasRestoLinea(contRestoLineas - 1) = idVentaGrupo : contRestoLineas -= 1 : Loop
                 idVentaGrupo = idVentaGrupo - 1
@@ -281,18 +277,18 @@ Partial Public Class principal
             'GRABAR  UNA A UNA LAS LINEAS DE la INSERT *******************
             For i As Integer = 0 To NumeroLineasVenta - 1
 
-                GrabarLineaVenta(ArrayIdVendedor(i), "", ArrayIdVenta(i), ArrayIdCampana(i), ArrayCardDateTime(i), IdFarmacia, ArrayCardNumber(i), ArrayIdLineaVenta(i), ArrayName(i), ArrayQuantity(i), ArrayRealAmount(i), ArrayAccumPoint(i), ArrayAccumPoint2(i), ArrayOItemPrice(i), ArrayNetAmount(i), ArrayAccumPoint3(i), ArrayPuntosEuros(i), ArrayCalculoPuntosEuros(i))
+                GrabarLineaVenta(ArrayIdVendedor(i), "", ArrayIdVenta(i), ArrayManual(i), ArrayFecha(i), IdFarmacia, ArrayNumeroTarjeta(i), ArrayIdLineaVenta(i), ArrayCodigo(i), ArrayDescripcion(i), ArrayCantidad(i), ArrayPvp(i), ArrayImporteBruto(i), ArrayDescuento(i), ArrayImporteNeto(i), ArrayPuntosLinea(i), ArrayCosteLinea(i), ArrayActiva(i))
 
             Next
 
             'GRABAR EL RESTO DE LAS LINEAS DE VENTAS QUE APLICAN AL RESTO *******************
             For i As Integer = 0 To contRestoLineas - 1
-                MenuTarjeta.GrabarAplicarRestoLineas(ArrayVentasRestoLinea(i), ArrayVentasCnNoValido(i), ArrayImporteRestoLinea(i), ArrayTarjetasRestoLinea(i))
+                MenuTarjeta.GrabarAplicarRestoLineas(ArrayVentasRestoLinea(i), ArrayTotalRestoLinea(i), ArrayPuntosRestoLinea(i), ArrayTarjetasRestoLinea(i))
             Next
         End Using
 
         ' No marker is written when the query returned no rows.
-        If NumeroVentas > 0 Then
+        If FilasLeidas > 0 Then
             ' The marker is the IdVenta of the last row read, which the ORDER BY makes the
             ' highest, or the one before it when the TOP limit cut that sale. It is set before the
             ' card check, so sales whose card was rejected or whose row raised an error still move
