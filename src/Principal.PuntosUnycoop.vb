@@ -9,7 +9,7 @@ Partial Public Class principal
         Dim EnlaceApi As String
         Dim FechaHoy As Date = Now
         Dim Ano As Integer = Year(FechaHoy)
-        Dim Pasos As Integer = 0
+        Dim Linea As Integer = 0
         Dim IdVentaTemp As Decimal = 0
         Dim NumMarcadoresVenta As Integer = 0
         Dim ImportePuntos As Decimal
@@ -17,10 +17,10 @@ Partial Public Class principal
         Dim TarjetaTemp As String = ""
         ' These four arrays run in parallel. Index i in each one belongs to the same queued
         ' line.
-        Dim SQLAplicarResto(1000) As Object
-        Dim ValorAplicarResto(1000) As Object
-        Dim TarjetaAplicarResto(1000) As Object
-        Dim IdVentaAplicarResto(1000) As Object
+        Dim TotalAplicarResto(RegistrosExportacionLineaVenta) As Object
+        Dim PuntosAplicarResto(RegistrosExportacionLineaVenta) As Object
+        Dim TarjetaAplicarResto(RegistrosExportacionLineaVenta) As Object
+        Dim IdVentaAplicarResto(RegistrosExportacionLineaVenta) As Object
         Dim contadorIndice As Integer = 0
         EnlaceApi = WebApiZalrotor & "articulos/IdUltimaVenta.asp?Servidor=" & ServidorTarjeta & "&Catalogo=" & CatalogoGestionPro & "&ApiKey=" & ApiKey & ""
         Try
@@ -80,7 +80,7 @@ Partial Public Class principal
             ErrorGeneral("ERROR EXPORTACIONES. BUSCANDO IDULTIMAVENTA. EnlaceApi:" & OcultarApiKey(EnlaceApi), 1)
         End Try
         '--- NUEVO ALGORITMO PARA ENVIAR VENTAS SIN TARJETA  CON SOLO MIRAR NPUEVAS VENTAS 
-        Dim IdVentaTarjetaFechaTempMuestra As Decimal = 0
+        Dim UltimaVentaLeida As Decimal = 0
         Dim TarjetaExiste As Integer = 0
         Dim objConexion As OleDbConnection
         Dim objDatosA As OleDbDataReader
@@ -106,7 +106,7 @@ Partial Public Class principal
         Do While objDatosA.Read
             ' Rows are in ascending Id_Venta order, so after the loop this holds the highest
             ' sale read.
-            IdVentaTarjetaFechaTempMuestra = objDatosA.Item("Id_Venta")
+            UltimaVentaLeida = objDatosA.Item("Id_Venta")
             NumMarcadoresVenta = NumMarcadoresVenta + 1
             ' Rows are ordered by Id_Venta, so the customer and card lookup runs once per sale
             ' and later lines reuse TarjetaExiste and TarjetaTemp.
@@ -184,9 +184,9 @@ Partial Public Class principal
                 End If
                 objDatos2.Close()
                 objConexion2.Close()
-                ' Pasos numbers the recorded lines within one sale. It restarts at 1 for each
+                ' Linea numbers the recorded lines within one sale. It restarts at 1 for each
                 ' sale and is raised only when a line is recorded.
-                Pasos = 1
+                Linea = 1
             End If
             ' Only lines of sales whose card the API confirmed are recorded. The length and
             ' prefix are checked again because the fourth card column is taken unchecked
@@ -212,11 +212,11 @@ Partial Public Class principal
                     ' Only a factor other than the starting value 1 is queued. It is applied
                     ' by GrabarAplicarRestoLineas after every line has been recorded.
                     If AplicarRestoLineas = 1 And Not ImportePuntos = 1 Then
-                        If contadorIndice > UBound(SQLAplicarResto) Then
-                            ReDim Preserve SQLAplicarResto(2 * contadorIndice), ValorAplicarResto(2 * contadorIndice), TarjetaAplicarResto(2 * contadorIndice), IdVentaAplicarResto(2 * contadorIndice)
+                        If contadorIndice > UBound(TotalAplicarResto) Then
+                            ReDim Preserve TotalAplicarResto(2 * contadorIndice), PuntosAplicarResto(2 * contadorIndice), TarjetaAplicarResto(2 * contadorIndice), IdVentaAplicarResto(2 * contadorIndice)
                         End If
-                        SQLAplicarResto(contadorIndice) = 0
-                        ValorAplicarResto(contadorIndice) = ImportePuntos
+                        TotalAplicarResto(contadorIndice) = 0
+                        PuntosAplicarResto(contadorIndice) = ImportePuntos
                         TarjetaAplicarResto(contadorIndice) = TarjetaTemp
                         IdVentaAplicarResto(contadorIndice) = objDatosA.Item("Id_Venta")
                         contadorIndice = contadorIndice + 1
@@ -248,15 +248,13 @@ Partial Public Class principal
                     ' Points are ImportePuntos*ImporteCliente. A factor of 1.5 on 10.00 gives
                     ' 15, which is then rounded to 4 decimals and multiplied by
                     ' RelacionPuntosEuros.
-                    GrabarLineaVenta(objDatosA.Item("Vendedor"), "", objDatosA.Item("Id_Venta"), 0, FechaHoy, IdFarmacia, TarjetaTemp, Pasos, Ajustar6(objDatosA.Item("Id_Farmaco")), Strings.Left(QuitarSignos(DescripcionArticulo), 80), objDatosA.Item("Cantidad"), FormatNumber(objDatosA.Item("PVP") / 100, , , , False), FormatNumber(objDatosA.Item("Importe") / 100, , , , False), FormatNumber(objDatosA.Item("DescLin") / 100, , , , False), FormatNumber((objDatosA.Item("Importe") - objDatosA.Item("DescLin")) / 100, , , , False), FormatNumber(ImportePuntos * ImporteCliente, , , , False), CDbl(RelacionPuntosEuros) * CDbl(FormatNumber(ImportePuntos * ImporteCliente, 4, , , False)), 1)
+                    GrabarLineaVenta(objDatosA.Item("Vendedor"), "", objDatosA.Item("Id_Venta"), 0, FechaHoy, IdFarmacia, TarjetaTemp, Linea, Ajustar6(objDatosA.Item("Id_Farmaco")), Strings.Left(QuitarSignos(DescripcionArticulo), 80), objDatosA.Item("Cantidad"), FormatNumber(objDatosA.Item("PVP") / 100, , , , False), FormatNumber(objDatosA.Item("Importe") / 100, , , , False), FormatNumber(objDatosA.Item("DescLin") / 100, , , , False), FormatNumber((objDatosA.Item("Importe") - objDatosA.Item("DescLin")) / 100, , , , False), FormatNumber(ImportePuntos * ImporteCliente, , , , False), CDbl(RelacionPuntosEuros) * CDbl(FormatNumber(ImportePuntos * ImporteCliente, 4, , , False)), 1)
                 Else
                     Dim CodigoArticulo As String
                     Dim CantidadArticulo As String
-                    Dim FechaVenta As String
 
                     CodigoArticulo = Ajustar6(objDatosA.Item("Id_Farmaco"))
                     CantidadArticulo = objDatosA.Item("Cantidad")
-                    FechaVenta = objDatosA.Item("Id_Venta")
 
                     ' Cantidad is compared as the text "-1". An automatic redemption is a line
                     ' with the configured code and quantity -1. Its amount is
@@ -266,11 +264,11 @@ Partial Public Class principal
                     Else
                         ' Products that don't qualify are recorded under the generic code with
                         ' zero points. Their amount is Cantidad*PVP with no discount.
-                        GrabarLineaVenta(objDatosA.Item("Vendedor"), "", objDatosA.Item("Id_Venta"), 0, FechaHoy, IdFarmacia, TarjetaTemp, Pasos, "PRODUC", "OTROS PRODUCTOS", objDatosA.Item("Cantidad"), FormatNumber(objDatosA.Item("PVP") / 100, , , , False), FormatNumber(((objDatosA.Item("Cantidad") * objDatosA.Item("PVP")) / 100), , , , False), FormatNumber(0, 2, , , False), FormatNumber(((objDatosA.Item("Cantidad") * objDatosA.Item("PVP")) / 100), , , , False), FormatNumber(0), FormatNumber(0, 4, , , False), 1)
+                        GrabarLineaVenta(objDatosA.Item("Vendedor"), "", objDatosA.Item("Id_Venta"), 0, FechaHoy, IdFarmacia, TarjetaTemp, Linea, "PRODUC", "OTROS PRODUCTOS", objDatosA.Item("Cantidad"), FormatNumber(objDatosA.Item("PVP") / 100, , , , False), FormatNumber(((objDatosA.Item("Cantidad") * objDatosA.Item("PVP")) / 100), , , , False), FormatNumber(0, 2, , , False), FormatNumber(((objDatosA.Item("Cantidad") * objDatosA.Item("PVP")) / 100), , , , False), FormatNumber(0), FormatNumber(0, 4, , , False), 1)
                     End If
                 End If
 
-                Pasos = Pasos + 1
+                Linea = Linea + 1
             End If
 
 
@@ -280,13 +278,13 @@ Partial Public Class principal
 
         'AplicarRestoLineas
         For x As Integer = 0 To contadorIndice - 1
-            Call MenuTarjeta.GrabarAplicarRestoLineas(IdVentaAplicarResto(x), CInt(SQLAplicarResto(x)), CDec(ValorAplicarResto(x)), TarjetaAplicarResto(x))
+            Call MenuTarjeta.GrabarAplicarRestoLineas(IdVentaAplicarResto(x), TotalAplicarResto(x), PuntosAplicarResto(x), TarjetaAplicarResto(x))
         Next
 
         'Grabamos marcador
         If NumMarcadoresVenta > 0 Then
-            If IdVentaTarjetaFechaTempMuestra > 0 Then
-                GrabarMarcadorLineaVenta(IdVentaTarjetaFechaTempMuestra, IdFarmacia, 0)
+            If UltimaVentaLeida > 0 Then
+                GrabarMarcadorLineaVenta(UltimaVentaLeida, IdFarmacia, 0)
             End If
         End If
     End Sub
