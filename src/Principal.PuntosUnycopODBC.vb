@@ -5,77 +5,77 @@ Imports System.Data.Odbc
 Partial Public Class principal
     Inherits System.Windows.Forms.Form
     Public Sub ActualizarPuntosUnycopODBC()
-        Dim NumeroTarjeta() As Object
+        Dim IdVendedor() As Object
         Dim IdVenta() As Object
         Dim IdArticulo() As Object
         Dim Cantidad() As Object
+        Dim Manual() As Object
         Dim Descripcion() As Object
-        Dim PrecioVenta() As Object
-        Dim PrecioCompra() As Object
-        Dim DescuentoPorcentaje() As Object
-        Dim DescuentoEuros() As Object
-        Dim Importe() As Object
+        Dim Pvp() As Object
+        Dim ImporteBruto() As Object
+        Dim Descuento() As Object
+        Dim ImporteNeto() As Object
         Dim Fecha() As Object
-        Dim Vendedor() As Object
-        Dim PuntosConseguidos() As Object
-        Dim ClienteValido() As Object
-        Dim LineasValidas() As Object
+        Dim IdLinea() As Object
+        Dim PuntosLinea() As Object
+        Dim CosteLinea() As Object
+        Dim Activa() As Object
 
         Dim SQLOdbcVentas As String
         Dim ConexionOdbc As OdbcConnection
-        Dim DataAdapterOdbc As OdbcDataReader
+        Dim LectorVentas As OdbcDataReader
         Dim ComandoOdbc As OdbcCommand
 
         Dim NumeroTarjetaCliente As String
-        Dim Descripcion2() As Object
+        Dim NumeroTarjeta() As Object
         Dim UltimaVentaGrabar As Decimal
 
         Dim DescripcionArticulo As String
         Dim SQLOdbcClientes As String
         Dim ConexionCliente As OdbcConnection
-        Dim DataAdapterClientes As OdbcDataReader
+        Dim LectorClientes As OdbcDataReader
         Dim ComandoClientes As OdbcCommand
-        Dim FechaVenta As Date = Now
-        Dim AnioVenta As Integer = Year(FechaVenta)
+        Dim FechaHoy As Date = Now
+        Dim AnioVenta As Integer = Year(FechaHoy)
 
         Dim SQLDescripcionArticulo As String
         Dim ConexionArticuloODBC As OdbcConnection
-        Dim DataAdapterArticulo As OdbcDataReader
+        Dim LectorArticulo As OdbcDataReader
         Dim ComandoArticulo As OdbcCommand
-        Dim ArrayRestoUltimoTicket(RegistrosExportacionLineaVenta) As Object
-        Dim ArrayRestoUltimoTicketPuntos(RegistrosExportacionLineaVenta) As Object
-        Dim ArrayRestoUltimoTicketTarjeta(RegistrosExportacionLineaVenta) As Object
-        Dim ArrayRestoUltimoTicketIdDISC(RegistrosExportacionLineaVenta) As Object
-        Dim VentasProcesadas As Integer
-        Dim PuntosConseguidos2 As Decimal
-        Dim FechaVenta2 As Date
+        Dim ArrayRestoTotal(RegistrosExportacionLineaVenta) As Object
+        Dim ArrayRestoPuntos(RegistrosExportacionLineaVenta) As Object
+        Dim ArrayRestoTarjeta(RegistrosExportacionLineaVenta) As Object
+        Dim ArrayRestoIdVenta(RegistrosExportacionLineaVenta) As Object
+        Dim NumeroRestoLineas As Integer
+        Dim Puntos As Decimal
+        Dim FechaVenta As Date
 
-        Dim Counter As Integer
+        Dim Linea As Integer
         Dim CounterExportadas As Integer
-        Dim code As Integer
-        Dim IdVenta2 As Decimal
+        Dim TarjetaValida As Integer
+        Dim IdVentaLeida As Decimal
         Dim PrimeraVenta As Decimal
         Dim CounterProcesadas As Integer
-        Dim EnlaceSql As String
+        Dim EnlaceApi As String
 
-        EnlaceSql = variables.WebApiZalrotor & "articulos/IdUltimaVenta.asp?Servidor=" & variables.ServidorTarjeta & "&Catalogo=" & variables.CatalogoGestionPro & "&ApiKey=" & variables.ApiKey & ""
+        EnlaceApi = variables.WebApiZalrotor & "articulos/IdUltimaVenta.asp?Servidor=" & variables.ServidorTarjeta & "&Catalogo=" & variables.CatalogoGestionPro & "&ApiKey=" & variables.ApiKey & ""
         Try
 
-            EnlaceSql = EnlaceSql & "&IdFarmacia=" & variables.IdFarmacia & ""
-            EnlaceSql = EnlaceSql & "&IdSuperGrupo=" & variables.IdSuperGrupo & ""
-            Dim CadenaEncriptar2 As String = ""
+            EnlaceApi = EnlaceApi & "&IdFarmacia=" & variables.IdFarmacia & ""
+            EnlaceApi = EnlaceApi & "&IdSuperGrupo=" & variables.IdSuperGrupo & ""
+            Dim CadenaSeguridad As String = ""
             ' The hash covers these fields concatenated in this exact order, so reordering them
             ' changes the CadenaSeguridad that is sent.
-            CadenaEncriptar2 = getSHA1Hash(variables.ServidorTarjeta & variables.CatalogoGestionPro & variables.IdFarmacia & variables.IdSuperGrupo & variables.ApiKey)
-            EnlaceSql = EnlaceSql & "&CadenaSeguridad=" & CadenaEncriptar2 & ""
-            EnlaceSql = EnlaceSql & "&Unycop=SI"
-            Dim _HttpWebRequest As XmlDocument = New XmlDocument()
-            _HttpWebRequest.Load(EnlaceSql)
-            Dim _root As XmlNodeList
-            _root = _HttpWebRequest.SelectNodes("/ApiZalrotor/datos/Resultado")
-            If _root.Item(0).InnerText = "OK" Then
-                _root = _HttpWebRequest.SelectNodes("/ApiZalrotor/datos/IdUltimaVenta")
-                variables.IdUltimaVenta = _root.Item(0).InnerText
+            CadenaSeguridad = getSHA1Hash(variables.ServidorTarjeta & variables.CatalogoGestionPro & variables.IdFarmacia & variables.IdSuperGrupo & variables.ApiKey)
+            EnlaceApi = EnlaceApi & "&CadenaSeguridad=" & CadenaSeguridad & ""
+            EnlaceApi = EnlaceApi & "&Unycop=SI"
+            Dim DocXml As XmlDocument = New XmlDocument()
+            DocXml.Load(EnlaceApi)
+            Dim NodeList As XmlNodeList
+            NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/Resultado")
+            If NodeList.Item(0).InnerText = "OK" Then
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/IdUltimaVenta")
+                variables.IdUltimaVenta = NodeList.Item(0).InnerText
             Else
                 Try
                     ' There is no remote marker, so the run starts from the newest sale by date.
@@ -84,14 +84,14 @@ Partial Public Class principal
                     ConexionOdbc = New OdbcConnection(CadenaUnycopODBC("Ventas"))
                     ComandoOdbc = New OdbcCommand(SQLOdbcVentas, ConexionOdbc)
                     ConexionOdbc.Open()
-                    DataAdapterOdbc = ComandoOdbc.ExecuteReader()
-                    If DataAdapterOdbc.Read() Then
-                        variables.IdUltimaVenta = DataAdapterOdbc.Item("Id_Venta")
+                    LectorVentas = ComandoOdbc.ExecuteReader()
+                    If LectorVentas.Read() Then
+                        variables.IdUltimaVenta = LectorVentas.Item("Id_Venta")
                     Else
                         variables.IdUltimaVenta = 0
                     End If
                     ConexionOdbc.Close()
-                    DataAdapterOdbc.Close()
+                    LectorVentas.Close()
                     ComandoOdbc.Dispose()
                     ConexionOdbc.Dispose()
                     Dim FechaMarcador As Date = Now
@@ -100,35 +100,35 @@ Partial Public Class principal
                     GrabarLineaVenta(0, "", variables.IdUltimaVenta, 0, FechaMarcador, variables.IdFarmacia, "ZZZZZZZZZZZZZZZZZZZZZZZZ", 1, "MARCAR", "MARCADOR", 100, 100, 100, 100, 100, 100, 100, 1)
 
                 Catch ex As Exception
-                    ErrorGeneral("ERROR EXPORTACIONES. UNYCOP ODBC GRABANDO PRIMER MARCADOR. EnlaceApi:" & ex.ToString & EnlaceSql, 1)
+                    ErrorGeneral("ERROR EXPORTACIONES. UNYCOP ODBC GRABANDO PRIMER MARCADOR. EnlaceApi:" & ex.ToString & EnlaceApi, 1)
                 End Try
             End If
         Catch ex As Exception
             ' If the web call fails, IdUltimaVenta keeps the value it already had, and the run
             ' still goes on to read sales after it.
-            ErrorGeneral("ERROR EXPORTACIONES. UNYCOP ODBC BUSCANDO IDULTIMAVENTA. EnlaceApi:" & EnlaceSql, 1)
+            ErrorGeneral("ERROR EXPORTACIONES. UNYCOP ODBC BUSCANDO IDULTIMAVENTA. EnlaceApi:" & EnlaceApi, 1)
         End Try
 
         UltimaVentaGrabar = 0
         CounterExportadas = 0
-        Counter = 0
+        Linea = 0
         NumeroTarjetaCliente = ""
-        code = 0
-        ReDim NumeroTarjeta(RegistrosExportacionLineaVenta)
+        TarjetaValida = 0
+        ReDim IdVendedor(RegistrosExportacionLineaVenta)
         ReDim IdVenta(RegistrosExportacionLineaVenta)
-        ReDim Descripcion(RegistrosExportacionLineaVenta)
-        ReDim Descripcion2(RegistrosExportacionLineaVenta)
+        ReDim Manual(RegistrosExportacionLineaVenta)
+        ReDim NumeroTarjeta(RegistrosExportacionLineaVenta)
         ReDim Cantidad(RegistrosExportacionLineaVenta)
-        ReDim PrecioVenta(RegistrosExportacionLineaVenta)
-        ReDim PrecioCompra(RegistrosExportacionLineaVenta)
-        ReDim DescuentoPorcentaje(RegistrosExportacionLineaVenta)
-        ReDim DescuentoEuros(RegistrosExportacionLineaVenta)
-        ReDim Importe(RegistrosExportacionLineaVenta)
+        ReDim Descripcion(RegistrosExportacionLineaVenta)
+        ReDim Pvp(RegistrosExportacionLineaVenta)
+        ReDim ImporteBruto(RegistrosExportacionLineaVenta)
+        ReDim Descuento(RegistrosExportacionLineaVenta)
+        ReDim ImporteNeto(RegistrosExportacionLineaVenta)
         ReDim Fecha(RegistrosExportacionLineaVenta)
-        ReDim Vendedor(RegistrosExportacionLineaVenta)
-        ReDim PuntosConseguidos(RegistrosExportacionLineaVenta)
-        ReDim ClienteValido(RegistrosExportacionLineaVenta)
-        ReDim LineasValidas(RegistrosExportacionLineaVenta)
+        ReDim IdLinea(RegistrosExportacionLineaVenta)
+        ReDim PuntosLinea(RegistrosExportacionLineaVenta)
+        ReDim CosteLinea(RegistrosExportacionLineaVenta)
+        ReDim Activa(RegistrosExportacionLineaVenta)
         ReDim IdArticulo(RegistrosExportacionLineaVenta)
 
         SQLOdbcVentas = "SELECT Top " & RegistrosExportacionLineaVenta & " Ventas.Id_Venta,Id_Farmaco,Vendedor,Cliente,Fecha,Cantidad,PVP,Lineas_Venta.Importe,Lineas_Venta.DescLin "
@@ -149,72 +149,72 @@ Partial Public Class principal
         ' InvariantCulture parses the stored id the same way on any regional setting.
         ComandoOdbc.Parameters.Add("@IdUltimaVenta", OdbcType.Decimal).Value = Convert.ToDecimal(variables.IdUltimaVenta, System.Globalization.CultureInfo.InvariantCulture)
         ConexionOdbc.Open()
-        DataAdapterOdbc = ComandoOdbc.ExecuteReader()
-        While DataAdapterOdbc.Read()
-            IdVenta2 = DataAdapterOdbc.Item("Id_Venta")
+        LectorVentas = ComandoOdbc.ExecuteReader()
+        While LectorVentas.Read()
+            IdVentaLeida = LectorVentas.Item("Id_Venta")
             ' This counts every row read, whether or not the sale had a card.
             CounterProcesadas = CounterProcesadas + 1
-            If CounterProcesadas = 1 Then PrimeraVenta = IdVenta2
+            If CounterProcesadas = 1 Then PrimeraVenta = IdVentaLeida
             ' UltimaVentaGrabar starts at 0 and holds the current sale, so the client and card
             ' lookup runs once per sale rather than once per line.
-            If Not (UltimaVentaGrabar = DataAdapterOdbc.Item("Id_Venta")) Then
-                UltimaVentaGrabar = DataAdapterOdbc.Item("Id_Venta")
+            If Not (UltimaVentaGrabar = LectorVentas.Item("Id_Venta")) Then
+                UltimaVentaGrabar = LectorVentas.Item("Id_Venta")
                 ' These are reset so that one sale's card never carries over to the next sale.
-                code = 0
+                TarjetaValida = 0
                 NumeroTarjetaCliente = ""
 
 
                 'comprobar si el cliente tiene tarjeta
                 'Buscar Si el Cliente es de la Tarjeta 
-                SQLOdbcClientes = "SELECT Top 1 " & variables.CampoTarjetaUnycoop & "," & variables.CampoTarjetaUnycoop2 & "," & variables.CampoTarjetaUnycoop3 & "," & variables.CampoTarjetaUnycoop4 & " FROM Clientes Where (" & variables.CampoTarjetaUnycoop & " Like '" & variables.InicioTarjetas & "%' OR  " & variables.CampoTarjetaUnycoop2 & " Like '" & variables.InicioTarjetas & "%' OR  " & variables.CampoTarjetaUnycoop3 & " Like '" & variables.InicioTarjetas & "%' OR  " & variables.CampoTarjetaUnycoop4 & " Like '" & variables.InicioTarjetas & "%')And Id_Cliente = " & DataAdapterOdbc.Item("Cliente")
+                SQLOdbcClientes = "SELECT Top 1 " & variables.CampoTarjetaUnycoop & "," & variables.CampoTarjetaUnycoop2 & "," & variables.CampoTarjetaUnycoop3 & "," & variables.CampoTarjetaUnycoop4 & " FROM Clientes Where (" & variables.CampoTarjetaUnycoop & " Like '" & variables.InicioTarjetas & "%' OR  " & variables.CampoTarjetaUnycoop2 & " Like '" & variables.InicioTarjetas & "%' OR  " & variables.CampoTarjetaUnycoop3 & " Like '" & variables.InicioTarjetas & "%' OR  " & variables.CampoTarjetaUnycoop4 & " Like '" & variables.InicioTarjetas & "%')And Id_Cliente = " & LectorVentas.Item("Cliente")
                 Try
                     ConexionCliente = New OdbcConnection(CadenaUnycopODBC("Clientes"))
                     ComandoClientes = New OdbcCommand(SQLOdbcClientes, ConexionCliente)
                     ConexionCliente.Open()
-                    DataAdapterClientes = ComandoClientes.ExecuteReader()
-                    If (DataAdapterClientes.Read()) Then
-                        If Len(DataAdapterClientes.Item(variables.CampoTarjetaUnycoop) & "") = variables.LongitudTarjeta AndAlso variables.InicioTarjetas = Strings.Left(DataAdapterClientes.Item(variables.CampoTarjetaUnycoop), Len(variables.InicioTarjetas)) Then
-                            NumeroTarjetaCliente = DataAdapterClientes.Item(variables.CampoTarjetaUnycoop)
-                        ElseIf Len(DataAdapterClientes.Item(variables.CampoTarjetaUnycoop2) & "") = variables.LongitudTarjeta AndAlso variables.InicioTarjetas = Strings.Left(DataAdapterClientes.Item(variables.CampoTarjetaUnycoop2), Len(variables.InicioTarjetas)) Then
-                            NumeroTarjetaCliente = DataAdapterClientes.Item(variables.CampoTarjetaUnycoop2)
-                        ElseIf Len(DataAdapterClientes.Item(variables.CampoTarjetaUnycoop3) & "") = variables.LongitudTarjeta AndAlso variables.InicioTarjetas = Strings.Left(DataAdapterClientes.Item(variables.CampoTarjetaUnycoop3), Len(variables.InicioTarjetas)) Then
-                            NumeroTarjetaCliente = DataAdapterClientes.Item(variables.CampoTarjetaUnycoop3)
+                    LectorClientes = ComandoClientes.ExecuteReader()
+                    If (LectorClientes.Read()) Then
+                        If Len(LectorClientes.Item(variables.CampoTarjetaUnycoop) & "") = variables.LongitudTarjeta AndAlso variables.InicioTarjetas = Strings.Left(LectorClientes.Item(variables.CampoTarjetaUnycoop), Len(variables.InicioTarjetas)) Then
+                            NumeroTarjetaCliente = LectorClientes.Item(variables.CampoTarjetaUnycoop)
+                        ElseIf Len(LectorClientes.Item(variables.CampoTarjetaUnycoop2) & "") = variables.LongitudTarjeta AndAlso variables.InicioTarjetas = Strings.Left(LectorClientes.Item(variables.CampoTarjetaUnycoop2), Len(variables.InicioTarjetas)) Then
+                            NumeroTarjetaCliente = LectorClientes.Item(variables.CampoTarjetaUnycoop2)
+                        ElseIf Len(LectorClientes.Item(variables.CampoTarjetaUnycoop3) & "") = variables.LongitudTarjeta AndAlso variables.InicioTarjetas = Strings.Left(LectorClientes.Item(variables.CampoTarjetaUnycoop3), Len(variables.InicioTarjetas)) Then
+                            NumeroTarjetaCliente = LectorClientes.Item(variables.CampoTarjetaUnycoop3)
                         Else
-                            NumeroTarjetaCliente = DataAdapterClientes.Item(variables.CampoTarjetaUnycoop4)
+                            NumeroTarjetaCliente = LectorClientes.Item(variables.CampoTarjetaUnycoop4)
                         End If
                         Try
-                            EnlaceSql = variables.WebApiZalrotor & "cliente/EsCliente.asp?Servidor=" & variables.ServidorTarjeta & "&Catalogo=" & variables.CatalogoGestionPro & "&ApiKey=" & variables.ApiKey & ""
-                            EnlaceSql = EnlaceSql & "&IdFarmacia=" & variables.IdFarmacia & ""
-                            EnlaceSql = EnlaceSql & "&IdSuperGrupo=" & variables.IdSuperGrupo & ""
-                            EnlaceSql = EnlaceSql & "&IdGrupo=" & variables.IdGrupo & ""
-                            EnlaceSql = EnlaceSql & "&NumeroTarjeta=" & NumeroTarjetaCliente & ""
-                            Dim CadenaEncriptar As String = ""
+                            EnlaceApi = variables.WebApiZalrotor & "cliente/EsCliente.asp?Servidor=" & variables.ServidorTarjeta & "&Catalogo=" & variables.CatalogoGestionPro & "&ApiKey=" & variables.ApiKey & ""
+                            EnlaceApi = EnlaceApi & "&IdFarmacia=" & variables.IdFarmacia & ""
+                            EnlaceApi = EnlaceApi & "&IdSuperGrupo=" & variables.IdSuperGrupo & ""
+                            EnlaceApi = EnlaceApi & "&IdGrupo=" & variables.IdGrupo & ""
+                            EnlaceApi = EnlaceApi & "&NumeroTarjeta=" & NumeroTarjetaCliente & ""
+                            Dim CadenaSeguridad As String = ""
                             ' This hash uses a different field order from the one in the
                             ' IdUltimaVenta call, and it also includes IdGrupo and the card
                             ' number.
-                            CadenaEncriptar = getSHA1Hash(variables.ServidorTarjeta & variables.CatalogoGestionPro & variables.IdFarmacia & variables.ApiKey & variables.IdSuperGrupo & variables.IdGrupo & NumeroTarjetaCliente)
-                            EnlaceSql = EnlaceSql & "&CadenaSeguridad=" & CadenaEncriptar & ""
-                            Dim _HttpWebRequest3 As XmlDocument = New XmlDocument()
-                            _HttpWebRequest3.Load(EnlaceSql)
-                            Dim _root3 As XmlNodeList
-                            _root3 = _HttpWebRequest3.SelectNodes("/ApiZalrotor/datos/Resultado")
-                            ' code becomes 1 only when the service answers OK, and the card number
+                            CadenaSeguridad = getSHA1Hash(variables.ServidorTarjeta & variables.CatalogoGestionPro & variables.IdFarmacia & variables.ApiKey & variables.IdSuperGrupo & variables.IdGrupo & NumeroTarjetaCliente)
+                            EnlaceApi = EnlaceApi & "&CadenaSeguridad=" & CadenaSeguridad & ""
+                            Dim DocXml As XmlDocument = New XmlDocument()
+                            DocXml.Load(EnlaceApi)
+                            Dim NodeList As XmlNodeList
+                            NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/Resultado")
+                            ' TarjetaValida becomes 1 only when the service answers OK, and the card number
                             ' is then replaced by the one the service returns.
-                            If _root3.Item(0).InnerText = "OK" Then
-                                _root3 = _HttpWebRequest3.SelectNodes("/ApiZalrotor/datos/NumeroTarjeta")
-                                code = 1
-                                NumeroTarjetaCliente = _root3.Item(0).InnerText
+                            If NodeList.Item(0).InnerText = "OK" Then
+                                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/NumeroTarjeta")
+                                TarjetaValida = 1
+                                NumeroTarjetaCliente = NodeList.Item(0).InnerText
                             Else
-                                code = 0
+                                TarjetaValida = 0
                             End If
                         Catch ex As Exception
-                            ' On an exception code stays at 0 from the reset above, so no lines of
+                            ' On an exception TarjetaValida stays at 0 from the reset above, so no lines of
                             ' this sale are exported as card lines.
-                            ErrorGeneral("ERROR EXPORTACIONES - ACTUALIZAR PUNTOS. CLIENTE EXISTE. ENLACE API:" & EnlaceSql, 1)
+                            ErrorGeneral("ERROR EXPORTACIONES - ACTUALIZAR PUNTOS. CLIENTE EXISTE. ENLACE API:" & EnlaceApi, 1)
                         End Try
                     End If
                     ConexionCliente.Close()
-                    DataAdapterClientes.Close()
+                    LectorClientes.Close()
                     ComandoClientes.Dispose()
                     ConexionCliente.Dispose()
                 Catch ExC As Exception
@@ -222,24 +222,24 @@ Partial Public Class principal
                 End Try
                 'codigo=0 - No es cliente, No tiene tarjeta
                 'codigo=1 - Si Es cliente, si tiene tarjeta 
-                Counter = 1
+                Linea = 1
             End If
             ' The length and prefix are checked again because the service's number, or the
             ' unchecked fourth field, may not match them.
-            If code = 1 And Len(NumeroTarjetaCliente) = variables.LongitudTarjeta And variables.InicioTarjetas = Strings.Left(NumeroTarjetaCliente, Len(variables.InicioTarjetas)) Then
+            If TarjetaValida = 1 And Len(NumeroTarjetaCliente) = variables.LongitudTarjeta And variables.InicioTarjetas = Strings.Left(NumeroTarjetaCliente, Len(variables.InicioTarjetas)) Then
                 'Es tarjeta de fidelizacion, Actualizar puntos del cliente
                 CounterExportadas = CounterExportadas + 1
                 ' A line keeps the default rate of 1 unless CNNoValido is true, in which case
                 ' PuntosXEuros and then PuntosXEurosExtras set the rate.
-                PuntosConseguidos2 = 1
-                FechaVenta2 = DataAdapterOdbc.Item("Fecha")
-                If MenuTarjeta.CNNoValido(Ajustar6(DataAdapterOdbc.Item("Id_Farmaco"))) Then
-                    PuntosConseguidos2 = MenuTarjeta.PuntosXEuros(Ajustar6(DataAdapterOdbc.Item("Id_Farmaco")), FechaVenta2, NumeroTarjetaCliente)
-                    PuntosConseguidos2 = MenuTarjeta.PuntosXEurosExtras(PuntosConseguidos2, FechaVenta2, DataAdapterOdbc.Item("Cantidad"))
+                Puntos = 1
+                FechaVenta = LectorVentas.Item("Fecha")
+                If MenuTarjeta.CNNoValido(Ajustar6(LectorVentas.Item("Id_Farmaco"))) Then
+                    Puntos = MenuTarjeta.PuntosXEuros(Ajustar6(LectorVentas.Item("Id_Farmaco")), FechaVenta, NumeroTarjetaCliente)
+                    Puntos = MenuTarjeta.PuntosXEurosExtras(Puntos, FechaVenta, LectorVentas.Item("Cantidad"))
                     Dim ImporteTotalLineaEuros As Decimal
                     ' The database stores amounts in cents. For example, Importe 1250 and DescLin
                     ' 250 give (1250 - 250) / 100 = 10 euros for the line.
-                    ImporteTotalLineaEuros = ((DataAdapterOdbc.Item("Importe") - DataAdapterOdbc.Item("DescLin")) / 100)
+                    ImporteTotalLineaEuros = ((LectorVentas.Item("Importe") - LectorVentas.Item("DescLin")) / 100)
                     ' A positive SaldoExtraOfertas replaces the line amount completely, so every
                     ' point-earning line in the run uses that one value.
                     If variables.SaldoExtraOfertas > 0 Then
@@ -247,26 +247,26 @@ Partial Public Class principal
                     End If
                     ' Lines whose rate differs from the default 1 are queued and are only passed
                     ' to GrabarAplicarRestoLineas after all sales have been read.
-                    If variables.AplicarRestoLineas = 1 And PuntosConseguidos2 <> 1 Then
-                        ArrayRestoUltimoTicket(VentasProcesadas) = 0
-                        ArrayRestoUltimoTicketPuntos(VentasProcesadas) = PuntosConseguidos2
-                        ArrayRestoUltimoTicketTarjeta(VentasProcesadas) = NumeroTarjetaCliente
-                        ArrayRestoUltimoTicketIdDISC(VentasProcesadas) = DataAdapterOdbc.Item("Id_Venta")
-                        VentasProcesadas = VentasProcesadas + 1
+                    If variables.AplicarRestoLineas = 1 And Puntos <> 1 Then
+                        ArrayRestoTotal(NumeroRestoLineas) = 0
+                        ArrayRestoPuntos(NumeroRestoLineas) = Puntos
+                        ArrayRestoTarjeta(NumeroRestoLineas) = NumeroTarjetaCliente
+                        ArrayRestoIdVenta(NumeroRestoLineas) = LectorVentas.Item("Id_Venta")
+                        NumeroRestoLineas = NumeroRestoLineas + 1
                     End If
                     DescripcionArticulo = ""
-                    SQLDescripcionArticulo = "SELECT Top 1 Denominacion FROM Farmacos Where Id_Farmaco = " & DataAdapterOdbc.Item("Id_Farmaco")
+                    SQLDescripcionArticulo = "SELECT Top 1 Denominacion FROM Farmacos Where Id_Farmaco = " & LectorVentas.Item("Id_Farmaco")
                     Try
 
                         ConexionArticuloODBC = New OdbcConnection(CadenaUnycopODBC("Farmacos"))
                         ComandoArticulo = New OdbcCommand(SQLDescripcionArticulo, ConexionArticuloODBC)
                         ConexionArticuloODBC.Open()
-                        DataAdapterArticulo = ComandoArticulo.ExecuteReader()
-                        If DataAdapterArticulo.Read Then
-                            DescripcionArticulo = DataAdapterArticulo.Item("Denominacion")
+                        LectorArticulo = ComandoArticulo.ExecuteReader()
+                        If LectorArticulo.Read Then
+                            DescripcionArticulo = LectorArticulo.Item("Denominacion")
                         End If
                         ConexionArticuloODBC.Close()
-                        DataAdapterArticulo.Close()
+                        LectorArticulo.Close()
                         ComandoArticulo.Dispose()
                         ConexionArticuloODBC.Dispose()
                     Catch ext As Exception
@@ -274,97 +274,90 @@ Partial Public Class principal
                     End Try
 
 
-                    ' The arrays are passed to GrabarLineaVenta by position, so their names do not
-                    ' describe their contents. NumeroTarjeta holds the seller, Vendedor holds the
-                    ' line number within the sale, PrecioVenta holds the description, PrecioCompra
-                    ' holds the PVP, DescuentoPorcentaje holds the Importe and DescuentoEuros
-                    ' holds DescLin.
-                    NumeroTarjeta(CounterExportadas - 1) = DataAdapterOdbc.Item("Vendedor")
-                    IdVenta(CounterExportadas - 1) = DataAdapterOdbc.Item("Id_Venta")
-                    Descripcion(CounterExportadas - 1) = 0
-                    Fecha(CounterExportadas - 1) = FechaVenta2
-                    Descripcion2(CounterExportadas - 1) = NumeroTarjetaCliente
-                    Vendedor(CounterExportadas - 1) = Counter
-                    IdArticulo(CounterExportadas - 1) = Ajustar6(DataAdapterOdbc.Item("Id_Farmaco"))
+                    IdVendedor(CounterExportadas - 1) = LectorVentas.Item("Vendedor")
+                    IdVenta(CounterExportadas - 1) = LectorVentas.Item("Id_Venta")
+                    Manual(CounterExportadas - 1) = 0
+                    Fecha(CounterExportadas - 1) = FechaVenta
+                    NumeroTarjeta(CounterExportadas - 1) = NumeroTarjetaCliente
+                    IdLinea(CounterExportadas - 1) = Linea
+                    IdArticulo(CounterExportadas - 1) = Ajustar6(LectorVentas.Item("Id_Farmaco"))
                     ' The description is cut to 80 characters after QuitarSignos.
-                    PrecioVenta(CounterExportadas - 1) = Microsoft.VisualBasic.Left(QuitarSignos(DescripcionArticulo), 80)
-                    Cantidad(CounterExportadas - 1) = DataAdapterOdbc.Item("Cantidad")
+                    Descripcion(CounterExportadas - 1) = Microsoft.VisualBasic.Left(QuitarSignos(DescripcionArticulo), 80)
+                    Cantidad(CounterExportadas - 1) = LectorVentas.Item("Cantidad")
                     ' GroupDigits is off, so the strings carry no thousands separators when they
                     ' are converted back later.
-                    PrecioCompra(CounterExportadas - 1) = FormatNumber(DataAdapterOdbc.Item("PVP") / 100, -1, TriState.UseDefault, TriState.UseDefault, TriState.False)
-                    DescuentoPorcentaje(CounterExportadas - 1) = FormatNumber(DataAdapterOdbc.Item("Importe") / 100, -1, TriState.UseDefault, TriState.UseDefault, TriState.False)
-                    DescuentoEuros(CounterExportadas - 1) = FormatNumber(DataAdapterOdbc.Item("DescLin") / 100, -1, TriState.UseDefault, TriState.UseDefault, TriState.False)
-                    Importe(CounterExportadas - 1) = FormatNumber(((DataAdapterOdbc.Item("Importe") - DataAdapterOdbc.Item("DescLin")) / 100), -1, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                    Pvp(CounterExportadas - 1) = FormatNumber(LectorVentas.Item("PVP") / 100, -1, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                    ImporteBruto(CounterExportadas - 1) = FormatNumber(LectorVentas.Item("Importe") / 100, -1, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                    Descuento(CounterExportadas - 1) = FormatNumber(LectorVentas.Item("DescLin") / 100, -1, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                    ImporteNeto(CounterExportadas - 1) = FormatNumber(((LectorVentas.Item("Importe") - LectorVentas.Item("DescLin")) / 100), -1, TriState.UseDefault, TriState.UseDefault, TriState.False)
                     ' Points are the rate times the line amount in euros. For example, a rate of
-                    ' 1.5 on 10 euros gives 15. ClienteValido scales that value, rounded to four
+                    ' 1.5 on 10 euros gives 15. CosteLinea scales that value, rounded to four
                     ' decimals, by RelacionPuntosEuros.
-                    PuntosConseguidos(CounterExportadas - 1) = FormatNumber(PuntosConseguidos2 * ImporteTotalLineaEuros, -1, TriState.UseDefault, TriState.UseDefault, TriState.False)
-                    ClienteValido(CounterExportadas - 1) = variables.RelacionPuntosEuros * FormatNumber(PuntosConseguidos2 * ImporteTotalLineaEuros, 4, TriState.UseDefault, TriState.UseDefault, TriState.False)
-                    LineasValidas(CounterExportadas - 1) = 1
+                    PuntosLinea(CounterExportadas - 1) = FormatNumber(Puntos * ImporteTotalLineaEuros, -1, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                    CosteLinea(CounterExportadas - 1) = variables.RelacionPuntosEuros * FormatNumber(Puntos * ImporteTotalLineaEuros, 4, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                    Activa(CounterExportadas - 1) = 1
                 Else
                     Dim CodigoAjustado As String
                     Dim CantidadItem As String
-                    Dim VendedorItem As String
-                    CodigoAjustado = Ajustar6(DataAdapterOdbc.Item("Id_Farmaco"))
-                    CantidadItem = DataAdapterOdbc.Item("Cantidad")
-                    VendedorItem = DataAdapterOdbc.Item("Id_Venta")
+                    CodigoAjustado = Ajustar6(LectorVentas.Item("Id_Farmaco"))
+                    CantidadItem = LectorVentas.Item("Cantidad")
                     ' When automatic redemption is on, a line with the configured code and
                     ' quantity -1 is saved as a redemption and not as a sale line. The amount is
                     ' Cantidad × PVP / 100, so -1 × 500 gives -5.
                     If variables.CanjeoAutomatico = 1 And variables.CodigoCanjeoAutomatico = CodigoAjustado And CantidadItem = "-1" Then
                         ' A redemption records no line, so it gives its slot back.
                         CounterExportadas = CounterExportadas - 1
-                        GrabarCanjeo(variables.IdFarmacia, DataAdapterOdbc.Item("Id_Venta"), FormatNumber((DataAdapterOdbc.Item("Cantidad") * DataAdapterOdbc.Item("PVP")) / 100, -1, TriState.UseDefault, TriState.UseDefault, TriState.False), NumeroTarjetaCliente, DataAdapterOdbc.Item("Vendedor"))
+                        GrabarCanjeo(variables.IdFarmacia, LectorVentas.Item("Id_Venta"), FormatNumber((LectorVentas.Item("Cantidad") * LectorVentas.Item("PVP")) / 100, -1, TriState.UseDefault, TriState.UseDefault, TriState.False), NumeroTarjetaCliente, LectorVentas.Item("Vendedor"))
                     Else
-                        NumeroTarjeta(CounterExportadas - 1) = DataAdapterOdbc.Item("Vendedor")
-                        IdVenta(CounterExportadas - 1) = DataAdapterOdbc.Item("Id_Venta")
-                        Descripcion(CounterExportadas - 1) = 0
-                        Fecha(CounterExportadas - 1) = FechaVenta2
-                        Descripcion2(CounterExportadas - 1) = NumeroTarjetaCliente
-                        Vendedor(CounterExportadas - 1) = Counter
+                        IdVendedor(CounterExportadas - 1) = LectorVentas.Item("Vendedor")
+                        IdVenta(CounterExportadas - 1) = LectorVentas.Item("Id_Venta")
+                        Manual(CounterExportadas - 1) = 0
+                        Fecha(CounterExportadas - 1) = FechaVenta
+                        NumeroTarjeta(CounterExportadas - 1) = NumeroTarjetaCliente
+                        IdLinea(CounterExportadas - 1) = Linea
                         ' Lines that earn no points are stored under the generic code PRODUC with
                         ' zero points and no discount. The amount is Cantidad × PVP / 100, so 2 ×
                         ' 350 gives 7.
                         IdArticulo(CounterExportadas - 1) = "PRODUC"
-                        PrecioVenta(CounterExportadas - 1) = "OTROS PRODUCTOS"
-                        Cantidad(CounterExportadas - 1) = DataAdapterOdbc.Item("Cantidad")
-                        PrecioCompra(CounterExportadas - 1) = FormatNumber(DataAdapterOdbc.Item("PVP") / 100, -1, TriState.UseDefault, TriState.UseDefault, TriState.False)
-                        DescuentoPorcentaje(CounterExportadas - 1) = FormatNumber((DataAdapterOdbc.Item("Cantidad") * DataAdapterOdbc.Item("PVP")) / 100, -1, TriState.UseDefault, TriState.UseDefault, TriState.False)
-                        DescuentoEuros(CounterExportadas - 1) = FormatNumber(0, 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
-                        Importe(CounterExportadas - 1) = FormatNumber((DataAdapterOdbc.Item("Cantidad") * DataAdapterOdbc.Item("PVP")) / 100, -1, TriState.UseDefault, TriState.UseDefault, TriState.False)
-                        PuntosConseguidos(CounterExportadas - 1) = FormatNumber(0, -1, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
-                        ClienteValido(CounterExportadas - 1) = FormatNumber(0, 4, TriState.UseDefault, TriState.UseDefault, TriState.False)
-                        LineasValidas(CounterExportadas - 1) = 1
+                        Descripcion(CounterExportadas - 1) = "OTROS PRODUCTOS"
+                        Cantidad(CounterExportadas - 1) = LectorVentas.Item("Cantidad")
+                        Pvp(CounterExportadas - 1) = FormatNumber(LectorVentas.Item("PVP") / 100, -1, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                        ImporteBruto(CounterExportadas - 1) = FormatNumber((LectorVentas.Item("Cantidad") * LectorVentas.Item("PVP")) / 100, -1, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                        Descuento(CounterExportadas - 1) = FormatNumber(0, 2, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                        ImporteNeto(CounterExportadas - 1) = FormatNumber((LectorVentas.Item("Cantidad") * LectorVentas.Item("PVP")) / 100, -1, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                        PuntosLinea(CounterExportadas - 1) = FormatNumber(0, -1, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                        CosteLinea(CounterExportadas - 1) = FormatNumber(0, 4, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                        Activa(CounterExportadas - 1) = 1
                     End If
                 End If
-                Counter = Counter + 1
+                Linea = Linea + 1
             End If
         End While
         ConexionOdbc.Close()
-        DataAdapterOdbc.Close()
+        LectorVentas.Close()
         ComandoOdbc.Dispose()
         ConexionOdbc.Dispose()
         ' When the Top limit ended the read inside a sale that is not the only one read, that
         ' sale's lines are left for the next run, and the marker stays before it.
-        If CounterProcesadas = RegistrosExportacionLineaVenta And IdVenta2 <> PrimeraVenta Then
-            Do While CounterExportadas > 0 AndAlso IdVenta(CounterExportadas - 1) = IdVenta2 : CounterExportadas -= 1 : Loop
-            Do While VentasProcesadas > 0 AndAlso ArrayRestoUltimoTicketIdDISC(VentasProcesadas - 1) = IdVenta2 : VentasProcesadas -= 1 : Loop
-            IdVenta2 = IdVenta2 - 1
+        If CounterProcesadas = RegistrosExportacionLineaVenta And IdVentaLeida <> PrimeraVenta Then
+            Do While CounterExportadas > 0 AndAlso IdVenta(CounterExportadas - 1) = IdVentaLeida : CounterExportadas -= 1 : Loop
+            Do While NumeroRestoLineas > 0 AndAlso ArrayRestoIdVenta(NumeroRestoLineas - 1) = IdVentaLeida : NumeroRestoLineas -= 1 : Loop
+            IdVentaLeida = IdVentaLeida - 1
         End If
         ' All lines are saved after the ODBC reader is closed, in the same order they were read.
         For index = 0 To CounterExportadas - 1
-            GrabarLineaVenta(NumeroTarjeta(index), "", IdVenta(index), Descripcion(index), Fecha(index), variables.IdFarmacia, Descripcion2(index), Vendedor(index), IdArticulo(index), PrecioVenta(index), Cantidad(index), PrecioCompra(index), DescuentoPorcentaje(index), DescuentoEuros(index), Importe(index), PuntosConseguidos(index), ClienteValido(index), LineasValidas(index))
+            GrabarLineaVenta(IdVendedor(index), "", IdVenta(index), Manual(index), Fecha(index), variables.IdFarmacia, NumeroTarjeta(index), IdLinea(index), IdArticulo(index), Descripcion(index), Cantidad(index), Pvp(index), ImporteBruto(index), Descuento(index), ImporteNeto(index), PuntosLinea(index), CosteLinea(index), Activa(index))
         Next
-        For IndexAux = 0 To VentasProcesadas - 1
-            MenuTarjeta.GrabarAplicarRestoLineas(ArrayRestoUltimoTicketIdDISC(IndexAux), ArrayRestoUltimoTicket(IndexAux), ArrayRestoUltimoTicketPuntos(IndexAux), ArrayRestoUltimoTicketTarjeta(IndexAux))
+        For IndexAux = 0 To NumeroRestoLineas - 1
+            MenuTarjeta.GrabarAplicarRestoLineas(ArrayRestoIdVenta(IndexAux), ArrayRestoTotal(IndexAux), ArrayRestoPuntos(IndexAux), ArrayRestoTarjeta(IndexAux))
         Next
         ' The marker moves to the Id_Venta of the last row read (or the one before it when the Top
         ' limit cut that sale), including sales that had no card.
         ' It only moves when at least one row came back, so a run with no new sales leaves it
         ' unchanged.
         If CounterProcesadas > 0 Then
-            If IdVenta2 > 0 Then
-                GrabarMarcadorLineaVenta(IdVenta2, variables.IdFarmacia, 0)
+            If IdVentaLeida > 0 Then
+                GrabarMarcadorLineaVenta(IdVentaLeida, variables.IdFarmacia, 0)
             End If
         End If
 
