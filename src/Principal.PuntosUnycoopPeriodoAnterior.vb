@@ -12,12 +12,12 @@ Partial Public Class principal
         Dim CuentaPuntos As Integer = 0
         Dim IdVentaActual As Decimal = 0
         Dim Contador As Integer
-        ' Parallel arrays filled at the same index, starting with 1001 entries (indices 0 to
-        ' 1000) and growing when full.
-        Dim Vector_NumeroTarjeta(1000)
-        Dim Vector_PuntosCaducan(1000)
-        Dim Vector_PuntosExtras(1000)
-        Dim Vector_IdVenta(1000)
+        ' Parallel arrays filled at the same index, starting with indices 0 to
+        ' RegistrosExportacionLineaVenta and growing when full.
+        Dim Vector_NumeroTarjeta(RegistrosExportacionLineaVenta)
+        Dim Vector_Puntos(RegistrosExportacionLineaVenta)
+        Dim Vector_Total(RegistrosExportacionLineaVenta)
+        Dim Vector_IdVenta(RegistrosExportacionLineaVenta)
         Dim FechaActual As Date
         Dim AnyoActual As Integer
         Dim AnyoAnterior As Integer
@@ -76,7 +76,7 @@ Partial Public Class principal
 
         Dim lectorMDB As OleDb.OleDbDataReader = comandoMdb.ExecuteReader()
 
-        Dim MysqlCadena As String
+        Dim SqlClientes As String
 
         While lectorMDB.Read()
 
@@ -93,8 +93,8 @@ Partial Public Class principal
                 Dim ConexionSQLUnycoop3 As OleDb.OleDbConnection
                 ConexionSQLUnycoop3 = New OleDb.OleDbConnection(CadenaUnycoop("Clientes"))
                 ConexionSQLUnycoop3.Open()
-                MysqlCadena = "SELECT Top 1 " & variables.CampoTarjetaUnycoop & "," & variables.CampoTarjetaUnycoop2 & "," & variables.CampoTarjetaUnycoop3 & "," & variables.CampoTarjetaUnycoop4 & " FROM Clientes Where (" & variables.CampoTarjetaUnycoop & " Like '" & variables.InicioTarjetas & "%' OR  " & variables.CampoTarjetaUnycoop2 & " Like '" & variables.InicioTarjetas & "%' OR  " & variables.CampoTarjetaUnycoop3 & " Like '" & variables.InicioTarjetas & "%' OR  " & variables.CampoTarjetaUnycoop4 & " Like '" & variables.InicioTarjetas & "%')And Id_Cliente = " & lectorMDB("Cliente")
-                Dim comando3 As OleDb.OleDbCommand = New OleDb.OleDbCommand(MysqlCadena, ConexionSQLUnycoop3)
+                SqlClientes = "SELECT Top 1 " & variables.CampoTarjetaUnycoop & "," & variables.CampoTarjetaUnycoop2 & "," & variables.CampoTarjetaUnycoop3 & "," & variables.CampoTarjetaUnycoop4 & " FROM Clientes Where (" & variables.CampoTarjetaUnycoop & " Like '" & variables.InicioTarjetas & "%' OR  " & variables.CampoTarjetaUnycoop2 & " Like '" & variables.InicioTarjetas & "%' OR  " & variables.CampoTarjetaUnycoop3 & " Like '" & variables.InicioTarjetas & "%' OR  " & variables.CampoTarjetaUnycoop4 & " Like '" & variables.InicioTarjetas & "%')And Id_Cliente = " & lectorMDB("Cliente")
+                Dim comando3 As OleDb.OleDbCommand = New OleDb.OleDbCommand(SqlClientes, ConexionSQLUnycoop3)
                 Dim lector3 As OleDb.OleDbDataReader = comando3.ExecuteReader()
                 If lector3.Read() Then
                     If Len(lector3.Item(variables.CampoTarjetaUnycoop) & "") = variables.LongitudTarjeta AndAlso variables.InicioTarjetas = Strings.Left(lector3.Item(variables.CampoTarjetaUnycoop), Len(variables.InicioTarjetas)) Then
@@ -166,19 +166,19 @@ Partial Public Class principal
                     ValorPuntos = MenuTarjeta.PuntosXEurosExtras(ValorPuntos, FechaVenta, lectorMDB("Cantidad"))
                     ' Amounts are stored in cents. For example, Importe 1250 and DescLin 250 give
                     ' 10.00.
-                    Dim cantidadCanjeo As Decimal = (lectorMDB("Importe") - lectorMDB("DescLin")) / 100
+                    Dim ImporteLinea As Decimal = (lectorMDB("Importe") - lectorMDB("DescLin")) / 100
                     ' A positive SaldoExtraOfertas replaces the line amount as the base for the
                     ' points.
                     If variables.SaldoExtraOfertas > 0 Then
-                        cantidadCanjeo = FormatNumber(variables.SaldoExtraOfertas, 2, TriState.False, TriState.False, TriState.False)
+                        ImporteLinea = FormatNumber(variables.SaldoExtraOfertas, 2, TriState.False, TriState.False, TriState.False)
                     End If
                     ' Only lines whose point value is not 1 are queued for leftover-line points.
                     If variables.AplicarRestoLineas = 1 And ValorPuntos <> 1 Then 'variable configurable
-                        If Contador > UBound(Vector_PuntosExtras) Then
-                            ReDim Preserve Vector_NumeroTarjeta(2 * Contador), Vector_PuntosCaducan(2 * Contador), Vector_PuntosExtras(2 * Contador), Vector_IdVenta(2 * Contador)
+                        If Contador > UBound(Vector_Total) Then
+                            ReDim Preserve Vector_NumeroTarjeta(2 * Contador), Vector_Puntos(2 * Contador), Vector_Total(2 * Contador), Vector_IdVenta(2 * Contador)
                         End If
-                        Vector_PuntosExtras(Contador) = 0
-                        Vector_PuntosCaducan(Contador) = ValorPuntos
+                        Vector_Total(Contador) = 0
+                        Vector_Puntos(Contador) = ValorPuntos
                         Vector_NumeroTarjeta(Contador) = NumeroTarjeta
                         Vector_IdVenta(Contador) = lectorMDB("Id_Venta")
                         Contador = Contador + 1
@@ -200,11 +200,10 @@ Partial Public Class principal
                     ' Points are ValorPuntos times the amount, and their euro value is
                     ' RelacionPuntosEuros times those points rounded to 4 decimals. For example, 2
                     ' × 10.00 = 20 points, and with a ratio of 0.01 that is 0.20.
-                    GrabarLineaVenta(lectorMDB("Vendedor"), "", lectorMDB("Id_Venta"), 0, FechaVenta, variables.IdFarmacia, NumeroTarjeta, Linea, Ajustar6(lectorMDB("Id_Farmaco")), Strings.Left(QuitarSignos(DenominacionFarmaco), 80), lectorMDB("Cantidad"), FormatNumber(lectorMDB("PVP") / 100, , , , False), FormatNumber(lectorMDB("Importe") / 100, , , , False), FormatNumber(lectorMDB("DescLin") / 100, , , , False), FormatNumber((lectorMDB("Importe") - lectorMDB("DescLin")) / 100, , , , False), FormatNumber(ValorPuntos * cantidadCanjeo, , , , False), Convert.ToDouble(variables.RelacionPuntosEuros) * FormatNumber(ValorPuntos * cantidadCanjeo, 4, , , False), 1)
+                    GrabarLineaVenta(lectorMDB("Vendedor"), "", lectorMDB("Id_Venta"), 0, FechaVenta, variables.IdFarmacia, NumeroTarjeta, Linea, Ajustar6(lectorMDB("Id_Farmaco")), Strings.Left(QuitarSignos(DenominacionFarmaco), 80), lectorMDB("Cantidad"), FormatNumber(lectorMDB("PVP") / 100, , , , False), FormatNumber(lectorMDB("Importe") / 100, , , , False), FormatNumber(lectorMDB("DescLin") / 100, , , , False), FormatNumber((lectorMDB("Importe") - lectorMDB("DescLin")) / 100, , , , False), FormatNumber(ValorPuntos * ImporteLinea, , , , False), Convert.ToDouble(variables.RelacionPuntosEuros) * FormatNumber(ValorPuntos * ImporteLinea, 4, , , False), 1)
                 Else
                     Dim LineaCodigoComercial As String = Ajustar6(lectorMDB("Id_Farmaco"))
                     Dim Cantidad As String = lectorMDB("Cantidad")
-                    Dim Id_Venta As String = lectorMDB("Id_Venta")
                     ' Cantidad is compared as text. A line carrying the automatic-redemption code
                     ' with quantity -1 is recorded as a redemption, not a sale line.
                     If variables.CanjeoAutomatico = 1 And variables.CodigoCanjeoAutomatico = LineaCodigoComercial And Cantidad = "-1" Then
@@ -224,7 +223,7 @@ Partial Public Class principal
         ' Runs only after the sales reader and the history connection are closed, with one call
         ' per queued line.
         For i = 0 To Contador - 1
-            MenuTarjeta.GrabarAplicarRestoLineas(Vector_IdVenta(i), Vector_PuntosExtras(i), Vector_PuntosCaducan(i), Vector_NumeroTarjeta(i))
+            MenuTarjeta.GrabarAplicarRestoLineas(Vector_IdVenta(i), Vector_Total(i), Vector_Puntos(i), Vector_NumeroTarjeta(i))
         Next
 
     End Sub
