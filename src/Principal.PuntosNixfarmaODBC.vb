@@ -13,40 +13,41 @@ Partial Public Class principal
     ''' </summary>
     Sub ActualizarPuntosNixfarmaODBC()
         Dim Operacion As Decimal
-        Dim NumeroVentas As Integer = 0
+        Dim FilasLeidas As Integer = 0
         Dim Fecha_Venta As Date
         Dim Sql As String
         Dim Total_Linea As Decimal
         Dim Dcto_Total As Decimal
         Dim Puntos As Decimal
         Dim NumeroTarjeta As String
-        Dim WebApi As String
+        Dim EnlaceApi As String
         Dim Xmldoc As Xml.XmlDocument
         Dim XmlNodoList As Xml.XmlNodeList
         Dim CadenaSeguridad As String
-        Dim VentasConTarjeta As Integer
+        Dim SeguirLeyendo As Integer
         Dim LineasTemporal As Integer = 0
-        ' These four arrays run in parallel, starting with indexes 0 to 1000 and growing when
-        ' full. LineasTemporal counts how many entries are filled.
-        Dim ArrayLineasValorAplicarResto(1000) As Object
-        Dim ArrayLineasPuntos(1000) As Object
-        Dim ArrayLineasOperacion(1000) As Object
-        Dim ArrayLineasNumeroTarjeta(1000) As Object
+        ' These four arrays run in parallel, starting with indexes 0 to
+        ' RegistrosExportacionLineaVenta and growing when full. LineasTemporal counts how many
+        ' entries are filled.
+        Dim ArrayLineasTotalAplicarResto(RegistrosExportacionLineaVenta) As Object
+        Dim ArrayLineasPuntos(RegistrosExportacionLineaVenta) As Object
+        Dim ArrayLineasOperacion(RegistrosExportacionLineaVenta) As Object
+        Dim ArrayLineasNumeroTarjeta(RegistrosExportacionLineaVenta) As Object
         Dim PVP As Decimal
         Dim Fecha As DateTime = Now
 
         'NIXFARMAODBC
-        WebApi = variables.WebApiZalrotor & "articulos/IdUltimaVenta.asp?Servidor=" & variables.ServidorTarjeta & "&Catalogo=" & variables.CatalogoGestionPro & "&ApiKey=" & variables.ApiKey & ""
+        EnlaceApi = variables.WebApiZalrotor & "articulos/IdUltimaVenta.asp?Servidor=" & variables.ServidorTarjeta & "&Catalogo=" & variables.CatalogoGestionPro & "&ApiKey=" & variables.ApiKey & ""
         Try
-            WebApi = WebApi & "&IdFarmacia=" & variables.IdFarmacia & ""
-            WebApi = WebApi & "&IdSuperGrupo=" & variables.IdSuperGrupo & ""
+            EnlaceApi = EnlaceApi & "&IdFarmacia=" & variables.IdFarmacia & ""
+            EnlaceApi = EnlaceApi & "&IdSuperGrupo=" & variables.IdSuperGrupo & ""
             ' Changing the order of the fields in this hash changes the hash. The EsCliente hash
             ' below joins its fields in a different order.
             CadenaSeguridad = getSHA1Hash(variables.ServidorTarjeta & variables.CatalogoGestionPro & variables.IdFarmacia & variables.IdSuperGrupo & variables.ApiKey)
-            WebApi = WebApi & "&CadenaSeguridad=" & CadenaSeguridad & ""
-            WebApi = WebApi & "&Unycop=NO"
+            EnlaceApi = EnlaceApi & "&CadenaSeguridad=" & CadenaSeguridad & ""
+            EnlaceApi = EnlaceApi & "&Unycop=NO"
             Xmldoc = New XmlDocument
-            Xmldoc.Load(WebApi)
+            Xmldoc.Load(EnlaceApi)
             XmlNodoList = Xmldoc.SelectNodes("/ApiZalrotor/datos/Resultado")
             ' If the service gives any result other than OK, the highest local OPERACION is used
             ' instead, or 0 if the table is empty. A line is then recorded for that operation.
@@ -77,7 +78,7 @@ Partial Public Class principal
             End If
         Catch ex As Exception
             ' The ApiKey is masked before the link is written to the log.
-            ErrorGeneral("ERROR EXPORTACIONES. BUSCANDO IDULTIMAVENTA. EnlaceApi:" & Replace(WebApi, variables.ApiKey, "****"), 0)
+            ErrorGeneral("ERROR EXPORTACIONES. BUSCANDO IDULTIMAVENTA. EnlaceApi:" & Replace(EnlaceApi, variables.ApiKey, "****"), 0)
         End Try
 
         Sql = "SELECT "
@@ -117,26 +118,26 @@ Partial Public Class principal
             Consulta.Parameters.AddWithValue("@InicioTarjetas", variables.InicioTarjetas & "%")
             Conexion.Open()
             DatosSql = Consulta.ExecuteReader
-            VentasConTarjeta = 1
-            ' After any line throws, VentasConTarjeta becomes 0 and no further rows are read, and
+            SeguirLeyendo = 1
+            ' After any line throws, SeguirLeyendo becomes 0 and no further rows are read, and
             ' the marker stays before the failed sale, so the next run reads it again.
-            While DatosSql.Read() And VentasConTarjeta = 1
+            While DatosSql.Read() And SeguirLeyendo = 1
                 Try
                     Operacion = DatosSql("OPERACION")
-                    NumeroVentas = NumeroVentas + 1
+                    FilasLeidas = FilasLeidas + 1
 
-                    WebApi = variables.WebApiZalrotor & "cliente/EsCliente.asp?Servidor=" & variables.ServidorTarjeta & "&Catalogo=" & variables.CatalogoGestionPro & "&ApiKey=" & variables.ApiKey & ""
-                    WebApi = WebApi & "&IdFarmacia=" & variables.IdFarmacia & ""
-                    WebApi = WebApi & "&IdSuperGrupo=" & variables.IdSuperGrupo & ""
-                    WebApi = WebApi & "&IdGrupo=" & variables.IdGrupo & ""
-                    WebApi = WebApi & "&NumeroTarjeta=" & DatosSql("CODIGO_ID") & ""
+                    EnlaceApi = variables.WebApiZalrotor & "cliente/EsCliente.asp?Servidor=" & variables.ServidorTarjeta & "&Catalogo=" & variables.CatalogoGestionPro & "&ApiKey=" & variables.ApiKey & ""
+                    EnlaceApi = EnlaceApi & "&IdFarmacia=" & variables.IdFarmacia & ""
+                    EnlaceApi = EnlaceApi & "&IdSuperGrupo=" & variables.IdSuperGrupo & ""
+                    EnlaceApi = EnlaceApi & "&IdGrupo=" & variables.IdGrupo & ""
+                    EnlaceApi = EnlaceApi & "&NumeroTarjeta=" & DatosSql("CODIGO_ID") & ""
                     CadenaSeguridad = getSHA1Hash(variables.ServidorTarjeta & variables.CatalogoGestionPro & variables.IdFarmacia & variables.ApiKey & variables.IdSuperGrupo & variables.IdGrupo & DatosSql("CODIGO_ID"))
-                    WebApi = WebApi & "&CadenaSeguridad=" & CadenaSeguridad & ""
+                    EnlaceApi = EnlaceApi & "&CadenaSeguridad=" & CadenaSeguridad & ""
                     Xmldoc = New XmlDocument
-                    Xmldoc.Load(WebApi)
+                    Xmldoc.Load(EnlaceApi)
                     XmlNodoList = Xmldoc.SelectNodes("/ApiZalrotor/datos/Resultado")
                     ' When the card is not confirmed, the line is skipped. It still counts toward
-                    ' NumeroVentas.
+                    ' FilasLeidas.
                     If XmlNodoList.Item(0).InnerText = "OK" Then
                         XmlNodoList = Xmldoc.SelectNodes("/ApiZalrotor/datos/NumeroTarjeta")
                         NumeroTarjeta = XmlNodoList.Item(0).InnerText
@@ -161,39 +162,39 @@ Partial Public Class principal
                             ' A positive SaldoExtraOfertas replaces the computed line total
                             ' outright.
                             If variables.SaldoExtraOfertas > 0 Then
-                                Total_Linea = FormatNumber(variables.SaldoExtraOfertas, 2, 0, 0, 0)
+                                Total_Linea = FormatNumber(variables.SaldoExtraOfertas, 2, TriState.False, TriState.False, TriState.False)
                             End If
                             ' Only lines whose Puntos differ from 1 are queued, each starting with
                             ' a value of 0.
                             If variables.AplicarRestoLineas = 1 And Puntos <> 1 Then
                                 If LineasTemporal > UBound(ArrayLineasPuntos) Then
-                                    ReDim Preserve ArrayLineasValorAplicarResto(2 * LineasTemporal), ArrayLineasPuntos(2 * LineasTemporal), ArrayLineasOperacion(2 * LineasTemporal), ArrayLineasNumeroTarjeta(2 * LineasTemporal)
+                                    ReDim Preserve ArrayLineasTotalAplicarResto(2 * LineasTemporal), ArrayLineasPuntos(2 * LineasTemporal), ArrayLineasOperacion(2 * LineasTemporal), ArrayLineasNumeroTarjeta(2 * LineasTemporal)
                                 End If
-                                ArrayLineasValorAplicarResto(LineasTemporal) = 0
+                                ArrayLineasTotalAplicarResto(LineasTemporal) = 0
                                 ArrayLineasPuntos(LineasTemporal) = Puntos
                                 ArrayLineasNumeroTarjeta(LineasTemporal) = NumeroTarjeta
                                 ArrayLineasOperacion(LineasTemporal) = DatosSql("OPERACION")
                                 LineasTemporal = LineasTemporal + 1
                             End If
                             'Fin Aplicar resto de Linea
-                            GrabarLineaVenta(DatosSql("USR_CODIGO"), "", DatosSql("OPERACION"), 0, Fecha_Venta, variables.IdFarmacia, NumeroTarjeta, DatosSql("LINEA_VENTA"), DatosSql("ART_CODIGO"), Strings.Left(QuitarSignos(DatosSql("DESCRIPCION")), 80), DatosSql("UNIDADES"), Replace(FormatNumber(PVP, 2, , , 0), ",", "."), FormatNumber(DatosSql("UNIDADES") * PVP, 2, , , 0), FormatNumber(Dcto_Total, 2, , , 0), FormatNumber((DatosSql("UNIDADES") * PVP) - Dcto_Total, 2, , , 0), FormatNumber(Total_Linea, 2, , , 0), Convert.ToDouble(variables.RelacionPuntosEuros) * FormatNumber(Puntos * Total_Linea, 4, , , 0), 1)
+                            GrabarLineaVenta(DatosSql("USR_CODIGO"), "", DatosSql("OPERACION"), 0, Fecha_Venta, variables.IdFarmacia, NumeroTarjeta, DatosSql("LINEA_VENTA"), DatosSql("ART_CODIGO"), Strings.Left(QuitarSignos(DatosSql("DESCRIPCION")), 80), DatosSql("UNIDADES"), Replace(FormatNumber(PVP, 2, , , TriState.False), ",", "."), FormatNumber(DatosSql("UNIDADES") * PVP, 2, , , TriState.False), FormatNumber(Dcto_Total, 2, , , TriState.False), FormatNumber((DatosSql("UNIDADES") * PVP) - Dcto_Total, 2, , , TriState.False), FormatNumber(Total_Linea, 2, , , TriState.False), Convert.ToDouble(variables.RelacionPuntosEuros) * FormatNumber(Puntos * Total_Linea, 4, , , TriState.False), 1)
                         Else
                             'Canjeo automatico desde NiXFarma
-                            If variables.CanjeoAutomatico = 1 And variables.CodigoCanjeoAutomatico = CStr(DatosSql("ART_CODIGO")) And CStr(DatosSql("UNIDADES")) = CStr(-1) Then
+                            If variables.CanjeoAutomatico = 1 And variables.CodigoCanjeoAutomatico = CStr(DatosSql("ART_CODIGO")) And CStr(DatosSql("UNIDADES")) = "-1" Then
                                 ' This branch is reached only when automatic redemption is on, the
                                 ' article matches CodigoCanjeoAutomatico and the units are exactly
                                 ' -1.
-                                GrabarCanjeo(variables.IdFarmacia, DatosSql("OPERACION"), FormatNumber((DatosSql("UNIDADES") * PVP) - Dcto_Total, 2, , , 0), NumeroTarjeta, DatosSql("USR_CODIGO"))
+                                GrabarCanjeo(variables.IdFarmacia, DatosSql("OPERACION"), FormatNumber((DatosSql("UNIDADES") * PVP) - Dcto_Total, 2, , , TriState.False), NumeroTarjeta, DatosSql("USR_CODIGO"))
                             Else
                                 ' Any other line is recorded as a generic product with zero
                                 ' discount, zero total for points and zero points.
-                                GrabarLineaVenta(DatosSql("USR_CODIGO"), "", DatosSql("OPERACION"), 0, Fecha_Venta, variables.IdFarmacia, NumeroTarjeta, DatosSql("LINEA_VENTA"), "PRODUC", "OTROS PRODUCTOS", DatosSql("UNIDADES"), Replace(FormatNumber(PVP, 2, , , 0), ",", "."), FormatNumber(DatosSql("UNIDADES") * PVP, 2, , , 0), FormatNumber(0, 2, , , 0), FormatNumber((DatosSql("UNIDADES") * PVP) - Dcto_Total, 2, , , 0), FormatNumber(0, 2, , , 0), FormatNumber(0, 4, , , 0), 1)
+                                GrabarLineaVenta(DatosSql("USR_CODIGO"), "", DatosSql("OPERACION"), 0, Fecha_Venta, variables.IdFarmacia, NumeroTarjeta, DatosSql("LINEA_VENTA"), "PRODUC", "OTROS PRODUCTOS", DatosSql("UNIDADES"), Replace(FormatNumber(PVP, 2, , , TriState.False), ",", "."), FormatNumber(DatosSql("UNIDADES") * PVP, 2, , , TriState.False), FormatNumber(0, 2, , , TriState.False), FormatNumber((DatosSql("UNIDADES") * PVP) - Dcto_Total, 2, , , TriState.False), FormatNumber(0, 2, , , TriState.False), FormatNumber(0, 4, , , TriState.False), 1)
                             End If
                         End If
                     End If
                 Catch ex As Exception
-                    ErrorGeneral("ERROR EXPORTACIONES - ACTUALIZAR PUNTOS. CLIENTE EXISTE. ENLACE API:" & Replace(WebApi, variables.ApiKey, "****"), 0)
-                    VentasConTarjeta = 0
+                    ErrorGeneral("ERROR EXPORTACIONES - ACTUALIZAR PUNTOS. CLIENTE EXISTE. ENLACE API:" & Replace(EnlaceApi, variables.ApiKey, "****"), 0)
+                    SeguirLeyendo = 0
                     Operacion = Operacion - 1
                 End Try
             End While
@@ -206,7 +207,7 @@ Partial Public Class principal
             ' finished without an outer exception. Entries are applied in the order the lines were
             ' read.
             For LineasCreadas = 0 To LineasTemporal - 1
-                MenuTarjeta.GrabarAplicarRestoLineas(ArrayLineasOperacion(LineasCreadas), ArrayLineasValorAplicarResto(LineasCreadas), ArrayLineasPuntos(LineasCreadas), ArrayLineasNumeroTarjeta(LineasCreadas))
+                MenuTarjeta.GrabarAplicarRestoLineas(ArrayLineasOperacion(LineasCreadas), ArrayLineasTotalAplicarResto(LineasCreadas), ArrayLineasPuntos(LineasCreadas), ArrayLineasNumeroTarjeta(LineasCreadas))
             Next
         Catch ex As Exception
             ErrorGeneral("FALLA LA EXPORTACION DESDE NIXFARMA ODBC - ACTUALIZANDO VENTAS CON TARJETA (SQL - " & Sql & ")." & ex.ToString, 0)
@@ -214,7 +215,7 @@ Partial Public Class principal
 
         ' The marker is written even after a failure, as long as at least one row was read and its
         ' operation is positive.
-        If NumeroVentas > 0 Then
+        If FilasLeidas > 0 Then
             If Operacion > 0 Then
                 GrabarMarcadorLineaVenta(Operacion, variables.IdFarmacia, 0)
             End If
