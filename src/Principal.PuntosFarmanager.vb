@@ -15,8 +15,8 @@ Partial Public Class principal
 
 
         'Variables programa
-        Dim TarjetaAnterior, Tarjeta, Empresa, CadenaSeguridad As String
-        Dim TarjetaFarmanager, CodigoProducto As String
+        Dim TarjetaAnterior, Tarjeta, PrefijoArticulo, CadenaSeguridad As String
+        Dim ArticuloFarmanager, CodigoProducto As String
         Dim IdOperacion As Decimal
         Dim fechahora As DateTime
         Dim Importe As Decimal
@@ -29,9 +29,9 @@ Partial Public Class principal
 
         'Operaciones array retorno
         Dim Cont As Integer = 0
-        ' Each array starts with entries 0 to 1000 and grows when full.
-        Dim IdOper(1000), Puntos1(1000), Tarleido(1000)
-        Dim ImporteLinea(1000)
+        ' Each array starts with entries 0 to RegistrosExportacionLineaVenta and grows when full.
+        Dim TotalResto(RegistrosExportacionLineaVenta), PuntosResto(RegistrosExportacionLineaVenta), TarjetaResto(RegistrosExportacionLineaVenta)
+        Dim IdOperacionResto(RegistrosExportacionLineaVenta)
 
         'Buscamos el ultimo IDVENTA exportado
         EnlaceApi = WebApiZalrotor & "articulos/IdUltimaVenta.asp?Servidor=" & ServidorTarjeta & "&Catalogo=" & CatalogoGestionPro & "&ApiKey=" & ApiKey & ""
@@ -87,10 +87,10 @@ Partial Public Class principal
                 End Using
 
                 'Grabamos marcador IdEmpleado IdOperacion
-                Dim f As DateTime = Now()
+                Dim FechaMarcador As DateTime = Now()
                 ' A marker line carrying the id read locally is written only on this fallback
                 ' path.
-                GrabarLineaVenta(0, "", IdUltimaVenta, 0, f, IdFarmacia, "ZZZZZZZZZZZZZZZZZZZZZZZZ", 0, "000000", "", 10, 10, 10, 10, 10, 10, 10, 1)
+                GrabarLineaVenta(0, "", IdUltimaVenta, 0, FechaMarcador, IdFarmacia, "ZZZZZZZZZZZZZZZZZZZZZZZZ", 0, "000000", "", 10, 10, 10, 10, 10, 10, 10, 1)
             End If
         Catch ex As Exception
             ' The API key is masked before logging. The export still runs after this error.
@@ -130,7 +130,7 @@ Partial Public Class principal
                 End If
                 I += 1
 
-                TarjetaAnterior = drLectura(Campotarjetafarmanager)
+                TarjetaAnterior = drLectura(CampoTarjetaFarmanager)
 
                 Try
 
@@ -165,13 +165,13 @@ Partial Public Class principal
 
 
                         CodigoProducto = ""
-                        TarjetaFarmanager = drLectura("carticulo")
+                        ArticuloFarmanager = drLectura("carticulo")
                         ' Only article codes starting with these six digits keep a product code.
                         ' For example, 8470001234567 gives Right 7 = 1234567, then Left 6 =
                         ' 123456.
-                        Empresa = Strings.Left(TarjetaFarmanager, 6)
-                        If Empresa = "847000" Then
-                            CodigoProducto = Strings.Right(TarjetaFarmanager, 7)
+                        PrefijoArticulo = Strings.Left(ArticuloFarmanager, 6)
+                        If PrefijoArticulo = "847000" Then
+                            CodigoProducto = Strings.Right(ArticuloFarmanager, 7)
                             CodigoProducto = Strings.Left(CodigoProducto, 6)
                         Else
                             'Si la tarjeta no es de zalrotor
@@ -198,15 +198,13 @@ Partial Public Class principal
 
                             'Sólo aplicamos puntos de resto de línea si no es una linea cero
                             If (AplicarRestoLineas = 1 And Not Puntos = 1) Then
-                                If Cont > UBound(IdOper) Then
-                                    ReDim Preserve IdOper(2 * Cont), Puntos1(2 * Cont), Tarleido(2 * Cont), ImporteLinea(2 * Cont)
+                                If Cont > UBound(TotalResto) Then
+                                    ReDim Preserve TotalResto(2 * Cont), PuntosResto(2 * Cont), TarjetaResto(2 * Cont), IdOperacionResto(2 * Cont)
                                 End If
-                                IdOper(Cont) = 0
-                                Puntos1(Cont) = Puntos
-                                Tarleido(Cont) = Tarjeta
-                                ' This slot stores the operation id and is passed as the first
-                                ' argument of GrabarAplicarRestoLineas.
-                                ImporteLinea(Cont) = drLectura("idoperacion")
+                                TotalResto(Cont) = 0
+                                PuntosResto(Cont) = Puntos
+                                TarjetaResto(Cont) = Tarjeta
+                                IdOperacionResto(Cont) = drLectura("idoperacion")
                                 Cont += 1
                             End If
                             ' Points are Puntos * Importe rounded to 2 decimals, e.g. 0.05 * 12.40
@@ -249,7 +247,7 @@ Partial Public Class principal
             For H = 0 To Cont - 1
                 'Marcamos líneas de restos
 
-                Call MenuTarjeta.GrabarAplicarRestoLineas(ImporteLinea(H), IdOper(H), Puntos1(H), Tarleido(H))
+                Call MenuTarjeta.GrabarAplicarRestoLineas(IdOperacionResto(H), TotalResto(H), PuntosResto(H), TarjetaResto(H))
             Next
 
         End Using
