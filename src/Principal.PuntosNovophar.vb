@@ -11,11 +11,11 @@ Partial Public Class principal
         Dim EnlaceApi As String
         Dim Sql As String
         Dim LineasGrabadasTotales As Integer = 0
-        Dim TotalVectorLineaTicket As Integer = 0
-        Dim VectorLineaVenta(1000) As Object
-        Dim VectorLineaTicket(1000) As Object
-        Dim VectorTarjeta(1000) As Object
-        Dim VectorPuntosPan(1000) As Object
+        Dim NumeroRestoLineas As Integer = 0
+        Dim VectorIdVenta(RegistrosExportacionLineaVenta) As Object
+        Dim VectorTotal(RegistrosExportacionLineaVenta) As Object
+        Dim VectorTarjeta(RegistrosExportacionLineaVenta) As Object
+        Dim VectorPuntos(RegistrosExportacionLineaVenta) As Object
         EnlaceApi = WebApiZalrotor & "articulos/IdUltimaVenta.asp?Servidor=" & ServidorTarjeta & "&Catalogo=" & CatalogoGestionPro & "&ApiKey=" & ApiKey & ""
         Sql = ""
         Try
@@ -24,15 +24,15 @@ Partial Public Class principal
             Dim CadenaSeguridad As String = getSHA1Hash(ServidorTarjeta & CatalogoGestionPro & IdFarmacia & IdSuperGrupo & ApiKey)
             EnlaceApi = EnlaceApi & "&CadenaSeguridad=" & CadenaSeguridad & ""
             EnlaceApi = EnlaceApi & "&Unycop=NO"
-            Dim DocXmlXML As New Xml.XmlDocument
-            DocXmlXML.Load(EnlaceApi)
-            Dim NodoLecturaXML As Xml.XmlNodeList
-            NodoLecturaXML = DocXmlXML.SelectNodes("/ApiZalrotor/datos/Resultado")
-            If (NodoLecturaXML.Item(0).InnerText = "OK") Then
-                NodoLecturaXML = DocXmlXML.SelectNodes("/ApiZalrotor/datos/IdUltimaVenta")
-                ultimaVenta = NodoLecturaXML.Item(0).InnerText
-                NodoLecturaXML = DocXmlXML.SelectNodes("/ApiZalrotor/datos/FechaUltimaVenta")
-                FechaUltVenta = NodoLecturaXML.Item(0).InnerText
+            Dim DocXml As New Xml.XmlDocument
+            DocXml.Load(EnlaceApi)
+            Dim NodoXml As Xml.XmlNodeList
+            NodoXml = DocXml.SelectNodes("/ApiZalrotor/datos/Resultado")
+            If (NodoXml.Item(0).InnerText = "OK") Then
+                NodoXml = DocXml.SelectNodes("/ApiZalrotor/datos/IdUltimaVenta")
+                ultimaVenta = NodoXml.Item(0).InnerText
+                NodoXml = DocXml.SelectNodes("/ApiZalrotor/datos/FechaUltimaVenta")
+                FechaUltVenta = NodoXml.Item(0).InnerText
             Else
                 ultimaVenta = 0
                 Try
@@ -40,10 +40,8 @@ Partial Public Class principal
                     Dim TablaXml As New Xml.XmlDocument
                     Dim NodoPrincipal As Xml.XmlNodeList
                     Dim NodoLectura As Xml.XmlNodeList
-                    Dim ResultadoApi As String
                     TablaXml.Load(Sql)
                     NodoPrincipal = TablaXml.SelectNodes("/TablaXml/Resultado")
-                    ResultadoApi = NodoPrincipal.Item(0).InnerText
                     If (NodoPrincipal.Item(0).InnerText = "OK") Then
                         NodoLectura = TablaXml.SelectNodes("/TablaXml/Campo1/fechhis")
                         FechaUltVenta = NodoLectura.Item(0).InnerText
@@ -61,19 +59,19 @@ Partial Public Class principal
         End Try
 
         Dim FechaNumerica As String
-        Dim FechaAndas As String
+        Dim Dia As String
         Dim Mes As String
         Dim Año As String
         Dim Hora As String
         Dim Minutos As String
         Dim Segundos As String
-        FechaAndas = FechaUltVenta.Day.ToString
+        Dia = FechaUltVenta.Day.ToString
         Mes = Month(FechaUltVenta)
         Año = Year(FechaUltVenta)
         Hora = Hour(FechaUltVenta)
         Minutos = Minute(FechaUltVenta)
         Segundos = Second(FechaUltVenta)
-        FechaNumerica = Año & "," & Mes & "," & FechaAndas & "," & Hora & "," & Minutos & "," & Segundos
+        FechaNumerica = Año & "," & Mes & "," & Dia & "," & Hora & "," & Minutos & "," & Segundos
         Dim ResultadoHistorico As Integer
         ResultadoHistorico = 0
         Sql = ServidorWebLocal & "?NombreODBC=zalrotor&Sql=SELECT ORDHIS,ARTHIS,FECHHIS,CLIHIS,VENDHIS,CANTHIS,PVPHIS,FIDECLI FROM Historico.dbf INNER JOIN Clientes.dbf ON Historico.CLIHIS = Clientes.CODCLI Where (MODOHIS='V' OR MODOHIS='D') AND FIDECLI >='" & InicioTarjetas & "%' AND FECHHIS > DATETIME(" & FechaNumerica & ") order by FECHHIS"
@@ -86,27 +84,27 @@ Partial Public Class principal
             ResultadoHistorico = NodoPrincipalHistorico.Item(0).InnerText
         End If
         If (ResultadoHistorico > 0) Then
-            For Número1 As Integer = 1 To ResultadoHistorico
-                Dim LineasGrabadas As Integer
+            For Fila As Integer = 1 To ResultadoHistorico
+                Dim ClienteValido As Integer
                 LineasGrabadasTotales = LineasGrabadasTotales + 1
-                Dim CodigoCliente As Integer
-                LineasGrabadas = 0
-                CodigoCliente = TablaXmlHistorico.SelectNodes("/TablaXml/Campo" & Número1 & "/ordhis").Item(0).InnerText
+                Dim OrdenLinea As Integer
+                ClienteValido = 0
+                OrdenLinea = TablaXmlHistorico.SelectNodes("/TablaXml/Campo" & Fila & "/ordhis").Item(0).InnerText
                 Dim Codigo As String
-                Codigo = TablaXmlHistorico.SelectNodes("/TablaXml/Campo" & Número1 & "/arthis").Item(0).InnerText
+                Codigo = TablaXmlHistorico.SelectNodes("/TablaXml/Campo" & Fila & "/arthis").Item(0).InnerText
                 Dim FechaVenta As Date
-                FechaVenta = TablaXmlHistorico.SelectNodes("/TablaXml/Campo" & Número1 & "/fechhis").Item(0).InnerText
+                FechaVenta = TablaXmlHistorico.SelectNodes("/TablaXml/Campo" & Fila & "/fechhis").Item(0).InnerText
                 FechaUltVenta = FechaVenta
                 Dim Cliente As String
-                Cliente = TablaXmlHistorico.SelectNodes("/TablaXml/Campo" & Número1 & "/clihis").Item(0).InnerText
+                Cliente = TablaXmlHistorico.SelectNodes("/TablaXml/Campo" & Fila & "/clihis").Item(0).InnerText
                 Dim Vendedor As String
-                Vendedor = TablaXmlHistorico.SelectNodes("/TablaXml/Campo" & Número1 & "/vendhis").Item(0).InnerText
+                Vendedor = TablaXmlHistorico.SelectNodes("/TablaXml/Campo" & Fila & "/vendhis").Item(0).InnerText
                 Dim Cantidad As Integer
-                Cantidad = TablaXmlHistorico.SelectNodes("/TablaXml/Campo" & Número1 & "/canthis").Item(0).InnerText
+                Cantidad = TablaXmlHistorico.SelectNodes("/TablaXml/Campo" & Fila & "/canthis").Item(0).InnerText
                 Dim Pvp As Decimal
-                Pvp = Replace(TablaXmlHistorico.SelectNodes("/TablaXml/Campo" & Número1 & "/pvphis").Item(0).InnerText, ".", ",")
+                Pvp = Replace(TablaXmlHistorico.SelectNodes("/TablaXml/Campo" & Fila & "/pvphis").Item(0).InnerText, ".", ",")
                 Dim Tarjeta As String
-                Tarjeta = LTrim(RTrim(TablaXmlHistorico.SelectNodes("/TablaXml/Campo" & Número1 & "/fidecli").Item(0).InnerText))
+                Tarjeta = LTrim(RTrim(TablaXmlHistorico.SelectNodes("/TablaXml/Campo" & Fila & "/fidecli").Item(0).InnerText))
                 If (Len(Tarjeta) = LongitudTarjeta) Then
                     If (Strings.Left(Tarjeta, Len(InicioTarjetas)) = InicioTarjetas) Then
                         EnlaceApi = WebApiZalrotor & "cliente/EsCliente.asp?Servidor=" & ServidorTarjeta & "&Catalogo=" & CatalogoGestionPro & "&ApiKey=" & ApiKey & ""
@@ -116,42 +114,42 @@ Partial Public Class principal
                         EnlaceApi = EnlaceApi & "&NumeroTarjeta=" & Tarjeta & ""
                         Dim CadenaSeguridad = getSHA1Hash(ServidorTarjeta & CatalogoGestionPro & IdFarmacia & ApiKey & IdSuperGrupo & IdGrupo & Tarjeta)
                         EnlaceApi = EnlaceApi & "&CadenaSeguridad=" & CadenaSeguridad & ""
-                        Dim DocXmlXML As New Xml.XmlDocument
-                        DocXmlXML.Load(EnlaceApi)
-                        Dim NodoLecturaXML As Xml.XmlNodeList
-                        NodoLecturaXML = DocXmlXML.SelectNodes("/ApiZalrotor/datos/Resultado")
-                        If (NodoLecturaXML.Item(0).InnerText = "OK") Then
-                            NodoLecturaXML = DocXmlXML.SelectNodes("/ApiZalrotor/datos/NumeroTarjeta")
-                            Tarjeta = NodoLecturaXML.Item(0).InnerText
-                            LineasGrabadas = 1
+                        Dim DocXml As New Xml.XmlDocument
+                        DocXml.Load(EnlaceApi)
+                        Dim NodoXml As Xml.XmlNodeList
+                        NodoXml = DocXml.SelectNodes("/ApiZalrotor/datos/Resultado")
+                        If (NodoXml.Item(0).InnerText = "OK") Then
+                            NodoXml = DocXml.SelectNodes("/ApiZalrotor/datos/NumeroTarjeta")
+                            Tarjeta = NodoXml.Item(0).InnerText
+                            ClienteValido = 1
                         End If
                     End If
                 End If
-                If ((LineasGrabadas = 1) And (IsNumeric(Codigo) = True)) Then
+                If ((ClienteValido = 1) And (IsNumeric(Codigo) = True)) Then
                     ultimaVenta = ultimaVenta + 1
                     If MenuTarjeta.CNNoValido(Codigo) = True Then
-                        Dim PuntosPan As Decimal
-                        PuntosPan = MenuTarjeta.PuntosXEuros(Codigo, FechaVenta, Tarjeta)
-                        PuntosPan = MenuTarjeta.PuntosXEurosExtras(PuntosPan, FechaVenta, Cantidad)
+                        Dim Puntos As Decimal
+                        Puntos = MenuTarjeta.PuntosXEuros(Codigo, FechaVenta, Tarjeta)
+                        Puntos = MenuTarjeta.PuntosXEurosExtras(Puntos, FechaVenta, Cantidad)
                         Dim CosteLinea As Decimal
                         CosteLinea = Cantidad * Pvp
                         If (SaldoExtraOfertas > 0) Then
                             CosteLinea = FormatNumber(SaldoExtraOfertas, 2, TriState.False, TriState.False, TriState.False)
                         End If
-                        If (AplicarRestoLineas = 1) And (PuntosPan <> 1) Then
-                            If TotalVectorLineaTicket > UBound(VectorLineaTicket) Then
-                                ReDim Preserve VectorLineaVenta(2 * TotalVectorLineaTicket), VectorLineaTicket(2 * TotalVectorLineaTicket), VectorTarjeta(2 * TotalVectorLineaTicket), VectorPuntosPan(2 * TotalVectorLineaTicket)
+                        If (AplicarRestoLineas = 1) And (Puntos <> 1) Then
+                            If NumeroRestoLineas > UBound(VectorTotal) Then
+                                ReDim Preserve VectorIdVenta(2 * NumeroRestoLineas), VectorTotal(2 * NumeroRestoLineas), VectorTarjeta(2 * NumeroRestoLineas), VectorPuntos(2 * NumeroRestoLineas)
                             End If
-                            VectorLineaTicket(TotalVectorLineaTicket) = 0
-                            VectorPuntosPan(TotalVectorLineaTicket) = PuntosPan
-                            VectorTarjeta(TotalVectorLineaTicket) = Tarjeta
-                            VectorLineaVenta(TotalVectorLineaTicket) = ultimaVenta
-                            TotalVectorLineaTicket = TotalVectorLineaTicket + 1
+                            VectorTotal(NumeroRestoLineas) = 0
+                            VectorPuntos(NumeroRestoLineas) = Puntos
+                            VectorTarjeta(NumeroRestoLineas) = Tarjeta
+                            VectorIdVenta(NumeroRestoLineas) = ultimaVenta
+                            NumeroRestoLineas = NumeroRestoLineas + 1
                         End If
-                        Dim DesArtGrabar As Integer
-                        Dim DesArtGrabarNombre As String
-                        DesArtGrabar = 0
-                        DesArtGrabarNombre = ""
+                        Dim TotalArticulos As Integer
+                        Dim NombreArticulo As String
+                        TotalArticulos = 0
+                        NombreArticulo = ""
                         Sql = ServidorWebLocal & "?NombreODBC=zalrotor&Sql=SELECT NOMBRE FROM Articulos.dbf Where CODIGO ='" & Codigo & "'"
                         Dim TablaXmlDes As New Xml.XmlDocument
                         Dim NodoPrincipalDes As Xml.XmlNodeList
@@ -159,19 +157,19 @@ Partial Public Class principal
                         NodoPrincipalDes = TablaXmlDes.SelectNodes("/TablaXml/Resultado")
                         If (NodoPrincipalDes.Item(0).InnerText = "OK") Then
                             NodoPrincipalDes = TablaXmlDes.SelectNodes("/TablaXml/TotalCampos")
-                            DesArtGrabar = NodoPrincipalDes.Item(0).InnerText
-                            DesArtGrabarNombre = LTrim(RTrim(TablaXmlDes.SelectNodes("/TablaXml/Campo1/nombre").Item(0).InnerText))
+                            TotalArticulos = NodoPrincipalDes.Item(0).InnerText
+                            NombreArticulo = LTrim(RTrim(TablaXmlDes.SelectNodes("/TablaXml/Campo1/nombre").Item(0).InnerText))
                         End If
-                        GrabarLineaVenta(Vendedor, "", ultimaVenta, 0, FechaVenta, IdFarmacia, Tarjeta, CodigoCliente, Codigo, Strings.Left(QuitarSignos(DesArtGrabarNombre), 80), Cantidad, Replace(FormatNumber(Pvp, 2, , , TriState.False), ",", "."), FormatNumber(Cantidad * Pvp, 2, , , TriState.False), FormatNumber(0, 2, , , TriState.False), FormatNumber(Cantidad * Pvp, 2, , , TriState.False), FormatNumber(PuntosPan * CosteLinea, 2, , , TriState.False), RelacionPuntosEuros * FormatNumber(PuntosPan * CosteLinea, 4, , , TriState.False), 1)
+                        GrabarLineaVenta(Vendedor, "", ultimaVenta, 0, FechaVenta, IdFarmacia, Tarjeta, OrdenLinea, Codigo, Strings.Left(QuitarSignos(NombreArticulo), 80), Cantidad, Replace(FormatNumber(Pvp, 2, , , TriState.False), ",", "."), FormatNumber(Cantidad * Pvp, 2, , , TriState.False), FormatNumber(0, 2, , , TriState.False), FormatNumber(Cantidad * Pvp, 2, , , TriState.False), FormatNumber(Puntos * CosteLinea, 2, , , TriState.False), RelacionPuntosEuros * FormatNumber(Puntos * CosteLinea, 4, , , TriState.False), 1)
                     ElseIf (CanjeoAutomatico = 1) And (CodigoCanjeoAutomatico = Codigo) And (Cantidad = -1) Then
                         GrabarCanjeo(IdFarmacia, ultimaVenta, FormatNumber(Cantidad * Pvp, 2, , , TriState.False), Tarjeta, Vendedor)
                     Else
-                        GrabarLineaVenta(Vendedor, "", ultimaVenta, 0, FechaVenta, IdFarmacia, Tarjeta, CodigoCliente, "PRODUC", "OTROS PRODUCTOS", Cantidad, Replace(FormatNumber(Pvp, 2, , , TriState.False), ",", "."), FormatNumber(Cantidad * Pvp, 2, , , TriState.False), FormatNumber(0, 2, , , TriState.False), FormatNumber(Cantidad * Pvp, 2, , , TriState.False), FormatNumber(0, 2, , , TriState.False), FormatNumber(0, 4, , , TriState.False), 1)
+                        GrabarLineaVenta(Vendedor, "", ultimaVenta, 0, FechaVenta, IdFarmacia, Tarjeta, OrdenLinea, "PRODUC", "OTROS PRODUCTOS", Cantidad, Replace(FormatNumber(Pvp, 2, , , TriState.False), ",", "."), FormatNumber(Cantidad * Pvp, 2, , , TriState.False), FormatNumber(0, 2, , , TriState.False), FormatNumber(Cantidad * Pvp, 2, , , TriState.False), FormatNumber(0, 2, , , TriState.False), FormatNumber(0, 4, , , TriState.False), 1)
                     End If
                 End If
             Next
-            For Número = 0 To TotalVectorLineaTicket - 1
-                Call MenuTarjeta.GrabarAplicarRestoLineas(VectorLineaVenta(Número), VectorLineaTicket(Número), VectorPuntosPan(Número), VectorTarjeta(Número))
+            For Indice = 0 To NumeroRestoLineas - 1
+                Call MenuTarjeta.GrabarAplicarRestoLineas(VectorIdVenta(Indice), VectorTotal(Indice), VectorPuntos(Indice), VectorTarjeta(Indice))
             Next
         End If
         If (LineasGrabadasTotales > 0) Then
@@ -206,11 +204,11 @@ Partial Public Class principal
             EnlaceApi = EnlaceApi & "&Activa=" & Activa & ""
             Dim CadenaSeguridad As String = getSHA1Hash(ServidorTarjeta & CatalogoGestionPro & IdFarmacia & IdSuperGrupo & ApiKey)
             EnlaceApi = EnlaceApi & "&CadenaSeguridad=" & CadenaSeguridad & ""
-            Dim DocXmlXML As New Xml.XmlDocument
-            DocXmlXML.Load(EnlaceApi)
-            Dim NodoLecturaXML As Xml.XmlNodeList
-            NodoLecturaXML = DocXmlXML.SelectNodes("/ApiZalrotor/datos/Resultado")
-            If (NodoLecturaXML.Item(0).InnerText <> "OK") Then
+            Dim DocXml As New Xml.XmlDocument
+            DocXml.Load(EnlaceApi)
+            Dim NodoXml As Xml.XmlNodeList
+            NodoXml = DocXml.SelectNodes("/ApiZalrotor/datos/Resultado")
+            If (NodoXml.Item(0).InnerText <> "OK") Then
                 ErrorGeneral("FALLA EXPORTACIONES GRABAR LINEA VENTA. Enlace Api:" & EnlaceApi & "", 1)
             End If
         Catch ex As Exception
