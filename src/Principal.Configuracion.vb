@@ -2,54 +2,54 @@ Partial Public Class principal
     Inherits System.Windows.Forms.Form
 
     Public Sub ConfiguracionInicialFarmacia(TipoError As Integer)
-        Dim Apicomparecolocal As String
-        Dim Ws As System.Xml.XmlNodeList
-        Dim nodos As Xml.XmlDocument
+        Dim EnlaceApi As String
+        Dim NodeList As System.Xml.XmlNodeList
+        Dim DocXml As Xml.XmlDocument
         Dim UltimoCaracter As String
         Dim InstrEstado As Integer
         Dim PuntosTarjeta As Decimal
-        Apicomparecolocal = ""
+        EnlaceApi = ""
         Try
             Dim CadenaSeguridadLocal = getSHA1Hash(variables.IdFarmacia)
-            Apicomparecolocal = variables.WebApiZalrotor & "ConfiguracionInicialFarmacia.asp?" & "IdFarmacia=" & variables.IdFarmacia & "&CadenaSeguridad=" & CadenaSeguridadLocal & ""
-            nodos = New Xml.XmlDocument
-            nodos.Load(Apicomparecolocal)
+            EnlaceApi = variables.WebApiZalrotor & "ConfiguracionInicialFarmacia.asp?" & "IdFarmacia=" & variables.IdFarmacia & "&CadenaSeguridad=" & CadenaSeguridadLocal & ""
+            DocXml = New Xml.XmlDocument
+            DocXml.Load(EnlaceApi)
 
-            Ws = nodos.SelectNodes("/ApiZalrotor/datos/Resultado")
-            If Ws.Item(0).InnerText = "OK" Then
+            NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/Resultado")
+            If NodeList.Item(0).InnerText = "OK" Then
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/NombreFarmacia")
-                variables.NombreFarmacia = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/NombreFarmacia")
+                variables.NombreFarmacia = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/NombreComercial")
-                variables.NombreComercial = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/NombreComercial")
+                variables.NombreComercial = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/NombreComercialLargo")
-                variables.NombreComercialLargo = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/NombreComercialLargo")
+                variables.NombreComercialLargo = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/ProvinciaFarmacia")
-                variables.ProvinciaFarmacia = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/ProvinciaFarmacia")
+                variables.ProvinciaFarmacia = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/IdProvincia")
-                variables.IdProvincia = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/IdProvincia")
+                variables.IdProvincia = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/GpsYFarmacia")
-                variables.GpsYFarmacia = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/GpsYFarmacia")
+                variables.GpsYFarmacia = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/GpsXFarmacia")
-                variables.GpsXFarmacia = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/GpsXFarmacia")
+                variables.GpsXFarmacia = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/NombreCortoFarmacia")
-                variables.NombreCortoFarmacia = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/NombreCortoFarmacia")
+                variables.NombreCortoFarmacia = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/IdGrupo")
-                variables.IdGrupo = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/IdGrupo")
+                variables.IdGrupo = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/IdSuperGrupo")
-                variables.IdSuperGrupo = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/IdSuperGrupo")
+                variables.IdSuperGrupo = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/ServidorApi")
-                variables.ServidorApi = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/ServidorApi")
+                variables.ServidorApi = NodeList.Item(0).InnerText
 
                 UltimoCaracter = Strings.Right(variables.IdFarmacia, 1)
                 InstrEstado = InStr(variables.WebApiZalrotor, "api" & UltimoCaracter, CompareMethod.Binary)
@@ -59,23 +59,23 @@ Partial Public Class principal
                 End If
 
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/ProgramaGestion")
-                variables.ProgramaGestion = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/ProgramaGestion")
+                variables.ProgramaGestion = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/ServidorLocal")
-                variables.ServidorLocal = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/ServidorLocal")
+                variables.ServidorLocal = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/CatalogoLocal")
-                variables.CatalogoLocal = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/CatalogoLocal")
+                variables.CatalogoLocal = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/WebServer")
-                variables.WebServer = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/WebServer")
+                variables.WebServer = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/UsuarioLocal")
-                variables.UsuarioLocal = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/UsuarioLocal")
+                variables.UsuarioLocal = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/PasswordLocal")
-                variables.PasswordLocal = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/PasswordLocal")
+                variables.PasswordLocal = NodeList.Item(0).InnerText
 
                 Select Case variables.ProgramaGestion
                     Case "Farmatic"
@@ -98,139 +98,139 @@ Partial Public Class principal
                     Case "Farmanager"
                         variables.CadenaLocal = "Data Source = " & variables.ServidorLocal & "; initial catalog = " & variables.CatalogoLocal & "; User ID=" & variables.UsuarioLocal & "; Password=" & variables.PasswordLocal & ""
                 End Select
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/Exportacion")
-                Exportacion = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/Exportacion")
+                Exportacion = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/UsoApiWeb")
-                variables.UsoTarjetaVirtual = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/UsoApiWeb")
+                variables.UsoTarjetaVirtual = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/UsoVersionWeb")
-                variables.UsoVersionWeb = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/UsoVersionWeb")
+                variables.UsoVersionWeb = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/RegistrosExportacion")
-                variables.RegistrosExportacion = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/RegistrosExportacion")
+                variables.RegistrosExportacion = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/ExportacionConsejo")
-                ExportacionConsejo = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/ExportacionConsejo")
+                ExportacionConsejo = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/PeriodosExportacion")
-                variables.PeriodosExportacion = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/PeriodosExportacion")
+                variables.PeriodosExportacion = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/HorarioFarmacia")
-                variables.HorarioFarmacia = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/HorarioFarmacia")
+                variables.HorarioFarmacia = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/AppClientes")
-                variables.AppClientes = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/AppClientes")
+                variables.AppClientes = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/RelacionPuntosEurosFarmacia")
-                variables.RelacionPuntosEuros = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/RelacionPuntosEurosFarmacia")
+                variables.RelacionPuntosEuros = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/DiasSinEntregaContratoCliente")
-                variables.DiasSinEntregaContratoCliente = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/DiasSinEntregaContratoCliente")
+                variables.DiasSinEntregaContratoCliente = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/MonoFarmacia")
-                variables.MonoFarmacia = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/MonoFarmacia")
+                variables.MonoFarmacia = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/EnvioMensajesAltaCliente")
-                variables.EnvioMensajesAltaCliente = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/EnvioMensajesAltaCliente")
+                variables.EnvioMensajesAltaCliente = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/EnvioMensajesManual")
-                variables.EnvioMensajesManual = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/EnvioMensajesManual")
+                variables.EnvioMensajesManual = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/MetrosAlcanceFarmacia")
-                variables.MetrosAlcanceFarmacia = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/MetrosAlcanceFarmacia")
+                variables.MetrosAlcanceFarmacia = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/CompraClienteVIPtrimestre")
-                variables.CompraClienteVIPtrimestre = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/CompraClienteVIPtrimestre")
+                variables.CompraClienteVIPtrimestre = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/EnvioMensajesReportePuntosMostrador")
-                variables.EnvioMensajesReportePuntosMostrador = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/EnvioMensajesReportePuntosMostrador")
+                variables.EnvioMensajesReportePuntosMostrador = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/PuntosMinimosCanjeoMensajeMostrador")
-                variables.PuntosMinimosCanjeoMensajeMostrador = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/PuntosMinimosCanjeoMensajeMostrador")
+                variables.PuntosMinimosCanjeoMensajeMostrador = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/NombreGrupo")
-                variables.NombreGrupo = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/NombreGrupo")
+                variables.NombreGrupo = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/ServidorTarjeta")
-                variables.ServidorTarjeta = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/ServidorTarjeta")
+                variables.ServidorTarjeta = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/ServidorWebLocal")
-                variables.ServidorWebLocal = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/ServidorWebLocal")
+                variables.ServidorWebLocal = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/ServidorGestion")
-                variables.ServidorGestion = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/ServidorGestion")
+                variables.ServidorGestion = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/CatalogoGestionPro")
-                variables.CatalogoGestionPro = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/CatalogoGestionPro")
+                variables.CatalogoGestionPro = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/PrecioSmsAlta")
-                variables.CosteSms = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/PrecioSmsAlta")
+                variables.CosteSms = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/PrecioSmsReport")
-                variables.CosteSmsReportePuntosMostrador = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/PrecioSmsReport")
+                variables.CosteSmsReportePuntosMostrador = NodeList.Item(0).InnerText
 
                 PuntosTarjeta = 0
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/RelacionPuntosEuros")
-                PuntosTarjeta = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/RelacionPuntosEuros")
+                PuntosTarjeta = NodeList.Item(0).InnerText
                 If PuntosTarjeta > variables.RelacionPuntosEuros Then
-                    Ws = nodos.SelectNodes("/ApiZalrotor/datos/RelacionPuntosEuros")
-                    variables.RelacionPuntosEuros = Ws.Item(0).InnerText
+                    NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/RelacionPuntosEuros")
+                    variables.RelacionPuntosEuros = NodeList.Item(0).InnerText
                 End If
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/PuntosMinimosRedimir")
-                variables.PuntosMinimosRedimir = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/PuntosMinimosRedimir")
+                variables.PuntosMinimosRedimir = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/DiasValidezPuntos")
-                variables.DiasValidezPuntos = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/DiasValidezPuntos")
+                variables.DiasValidezPuntos = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/MostrarSaldoInicial")
-                variables.MostrarSaldoInicial = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/MostrarSaldoInicial")
+                variables.MostrarSaldoInicial = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/LongitudTarjeta")
-                variables.LongitudTarjeta = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/LongitudTarjeta")
+                variables.LongitudTarjeta = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/InicioTarjetas")
-                variables.InicioTarjetas = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/InicioTarjetas")
+                variables.InicioTarjetas = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/GestionPersonal")
-                variables.GestionPersonal = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/GestionPersonal")
+                variables.GestionPersonal = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/TarjetaFidelizacion")
-                variables.TarjetaFidelizacion = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/TarjetaFidelizacion")
+                variables.TarjetaFidelizacion = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/MesesAtrasPersonal")
-                variables.IntervaloExportacion = CInt(Ws.Item(0).InnerText) * 60 * 1000
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/MesesAtrasPersonal")
+                variables.IntervaloExportacion = CInt(NodeList.Item(0).InnerText) * 60 * 1000
 
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/ApiKey")
-                variables.ApiKey = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/ApiKey")
+                variables.ApiKey = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/CanjeoAutomatico")
-                variables.CanjeoAutomatico = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/CanjeoAutomatico")
+                variables.CanjeoAutomatico = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/CodigoCanjeoAutomatico")
-                variables.CodigoCanjeoAutomatico = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/CodigoCanjeoAutomatico")
+                variables.CodigoCanjeoAutomatico = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/OfertaEntreFechas")
-                variables.OfertaEntreFechas = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/OfertaEntreFechas")
+                variables.OfertaEntreFechas = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/OfertaEntreFechasDesde")
-                variables.OfertaEntreFechasDesde = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/OfertaEntreFechasDesde")
+                variables.OfertaEntreFechasDesde = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/OfertaEntreFechasHasta")
-                variables.OfertaEntreFechasHasta = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/OfertaEntreFechasHasta")
+                variables.OfertaEntreFechasHasta = NodeList.Item(0).InnerText
 
-                Ws = nodos.SelectNodes("/ApiZalrotor/datos/OfertaEntreFechasRelacionPuntosEuros")
-                variables.OfertaEntreFechasRelacionPuntosEuros = Ws.Item(0).InnerText
+                NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/OfertaEntreFechasRelacionPuntosEuros")
+                variables.OfertaEntreFechasRelacionPuntosEuros = NodeList.Item(0).InnerText
 
 
             Else
-                ErrorGeneral("ERROR PRINCIPAL - ERROR CONFIGURACION DE FARMACIA 1. Tipo Error:" & TipoError & " Enlace Api: " & Apicomparecolocal & ".", TipoError)
+                ErrorGeneral("ERROR PRINCIPAL - ERROR CONFIGURACION DE FARMACIA 1. Tipo Error:" & TipoError & " Enlace Api: " & EnlaceApi & ".", TipoError)
             End If
         Catch ex As Exception
-            ErrorGeneral("ERROR PRINCIPAL - ERROR CONFIGURACION DE FARMACIA 2. Tipo Error:" & TipoError & ". Enlace Api: " & Apicomparecolocal & ". " & ex.ToString, TipoError)
+            ErrorGeneral("ERROR PRINCIPAL - ERROR CONFIGURACION DE FARMACIA 2. Tipo Error:" & TipoError & ". Enlace Api: " & EnlaceApi & ". " & ex.ToString, TipoError)
         End Try
         If TipoError = 1 Then
             GrabarRegistroWindows()
@@ -279,8 +279,6 @@ Partial Public Class principal
     Private Sub ButtonExportacion_Click(sender As Object, e As EventArgs) Handles ButtonExportacion.Click, TimerExportacion.Tick
         Dim HoraServidor As Integer
         Dim MinutosServidor As Integer
-        Dim TerminalLocal As Integer
-        Dim ResultadoDivision As Integer
         TimerExportacion.Enabled = False
         TimerExportacion.Interval = variables.IntervaloExportacion
         HoraServidor = Hour(Now)
@@ -296,7 +294,6 @@ Partial Public Class principal
                         ExportarGrupo(10)
                     End If
             End Select
-            TerminalLocal = HoraServidor Mod 2
             If BW_Exportacion.IsBusy <> True Then
                 BW_Exportacion.RunWorkerAsync()
             End If
@@ -329,36 +326,26 @@ Partial Public Class principal
     End Sub
 
     Public Function CadenaUnycoop(Tabla As String)
-        Dim CadenaUnycoopProvisional As String
-        CadenaUnycoopProvisional = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & variables.CadenaLocal & Tabla & ".accdb;Jet OLEDB:Database Password=" & variables.PasswordLocal & ";Mode=Read;"
-        Return CadenaUnycoopProvisional
+        Return "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & variables.CadenaLocal & Tabla & ".accdb;Jet OLEDB:Database Password=" & variables.PasswordLocal & ";Mode=Read;"
 
     End Function
 
     Public Function CadenaUnycopODBC(Tabla As String)
-        Dim CadenaUnycopODBCProvisional
-        CadenaUnycopODBCProvisional = Replace(variables.CadenaLocal, "***NOMBREODBC***", Tabla)
-        Return CadenaUnycopODBCProvisional
+        Return Replace(variables.CadenaLocal, "***NOMBREODBC***", Tabla)
 
     End Function
 
     Public Function NombreTablaNixfarmaODBC(Tabla As String)
-        Dim NombreTablaNixfarmaODBProvisional As String
-        NombreTablaNixfarmaODBProvisional = Chr(34) & variables.PreNombreTablasNixfarmaODBC & Chr(34) & "." & Chr(34) & Tabla & Chr(34)
-        Return NombreTablaNixfarmaODBProvisional
+        Return Chr(34) & variables.PreNombreTablasNixfarmaODBC & Chr(34) & "." & Chr(34) & Tabla & Chr(34)
     End Function
 
     Public Function NombreCampoNixfarmaODBC(Tabla As String, Campo As String)
-        Dim NombreCampoNixfarmaODBCProvisional As String
-        NombreCampoNixfarmaODBCProvisional = Chr(34) & variables.PreNombreTablasNixfarmaODBC & Chr(34) & "." & Chr(34) & Tabla & Chr(34) & "." & Chr(34) & Campo & Chr(34)
-        Return NombreCampoNixfarmaODBCProvisional
+        Return Chr(34) & variables.PreNombreTablasNixfarmaODBC & Chr(34) & "." & Chr(34) & Tabla & Chr(34) & "." & Chr(34) & Campo & Chr(34)
 
     End Function
 
     Public Function DecimalNixfarmaODBC(Dato As String)
-        Dim DecimalNixfarmaODBCProv As String
-        DecimalNixfarmaODBCProv = Replace(Dato, ".", ",")
-        Return DecimalNixfarmaODBCProv
+        Return Replace(Dato, ".", ",")
     End Function
 
 End Class
