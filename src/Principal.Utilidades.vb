@@ -79,7 +79,7 @@ Partial Public Class principal
     Public Function UltimoDiaMes(ByVal Fecha As Date) As Integer
         ' Day 0 of the next month is the last day of this month. Month 13 rolls over into January
         ' of the next year, so Feb 2024 gives 29 and Dec gives 31.
-        Return CInt(DateSerial(Year(Fecha), Month(Fecha) + 1, 0).Day.ToString)
+        Return DateSerial(Year(Fecha), Month(Fecha) + 1, 0).Day
     End Function
 
     Public Sub ErrorGeneral(ByVal Texto As String, ByVal Cerrar As Integer)
@@ -99,7 +99,6 @@ Partial Public Class principal
         End If
 
         Try
-            CadenaApi = ""
             CadenaApi = WebApiZalrotor & "ErrorGeneral.asp?ApiKey=" & ApiKey & ""
             CadenaApi = CadenaApi & "&IdFarmacia=" & variables.IdFarmacia & ""
             CadenaApi = CadenaApi & "&NombreEquipo=" & NombreEquipo & ""
@@ -116,8 +115,6 @@ Partial Public Class principal
             ' Load makes the HTTP request. Any failure is swallowed, so reporting never stops the
             ' error screen from opening.
             objXML.Load(CadenaApi)
-            Dim xmlnode As XmlNodeList
-            xmlnode = objXML.SelectNodes("/ApiZalrotor/datos/Resultado")
         Catch ex As Exception
         End Try
 
@@ -193,31 +190,31 @@ Partial Public Class principal
     ''' GpsY1 are checked first.
     ''' </summary>
     Public Function DistanciaGps(ByVal GpsX1 As String, ByVal GpsY1 As String, ByVal GpsX2 As String, ByVal GpsY2 As String) As String
-        Dim A As New Decimal(999999)
-        Dim D As New Decimal(100000000)
-        Dim E As New Decimal(1060)
+        Dim Distancia As New Decimal(999999)
+        Dim Escala As New Decimal(100000000)
+        Dim Divisor As New Decimal(1060)
         Try
-            Dim X1 As New Decimal(0)
-            Dim Y1 As New Decimal(0)
+            Dim DiferenciaX As New Decimal(0)
+            Dim DiferenciaY As New Decimal(0)
             If IsNumeric(GpsX1) And IsNumeric(GpsY1) Then
                 ' Dots become commas because CDbl parses with the current culture's decimal
                 ' separator.
-                X1 = CDbl(FormatNumber(Replace(GpsX1, ".", ","), 8)) - CDbl(FormatNumber(Replace(GpsX2, ".", ","), 8))
+                DiferenciaX = CDbl(FormatNumber(Replace(GpsX1, ".", ","), 8)) - CDbl(FormatNumber(Replace(GpsX2, ".", ","), 8))
                 ' A difference of 0.0001 becomes 10000 here. With no Y difference, the square root
                 ' is 10000 and the result is about 9.43. Even 180 degrees scaled and squared
                 ' (3.24e20) stays within Decimal range.
-                X1 = X1 * D
-                X1 = X1 * X1
-                Y1 = CDbl(FormatNumber(Replace(GpsY1, ".", ","), 8)) - CDbl(FormatNumber(Replace(GpsY2, ".", ","), 8))
-                Y1 = Y1 * D
-                Y1 = Y1 * Y1
-                A = X1 + Y1
-                A = Math.Sqrt(A)
-                A = A / E
+                DiferenciaX = DiferenciaX * Escala
+                DiferenciaX = DiferenciaX * DiferenciaX
+                DiferenciaY = CDbl(FormatNumber(Replace(GpsY1, ".", ","), 8)) - CDbl(FormatNumber(Replace(GpsY2, ".", ","), 8))
+                DiferenciaY = DiferenciaY * Escala
+                DiferenciaY = DiferenciaY * DiferenciaY
+                Distancia = DiferenciaX + DiferenciaY
+                Distancia = Math.Sqrt(Distancia)
+                Distancia = Distancia / Divisor
             End If
         Catch ex As Exception
         End Try
-        Return A
+        Return Distancia
     End Function
 
 End Class
