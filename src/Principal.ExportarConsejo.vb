@@ -60,8 +60,7 @@ Partial Public Class principal
             Loop
 
             ' Logged once if any attempt failed, including when a later one succeeded.
-            If ErroresApi > 0 Then : Me.ErrorGeneral("ERROR EXPORTACIONES - GRABAR TABLA EXPORTACIONES. EnlaceApi:" & EnlaceParaRegistro(EnlaceApi) & ".", 0)
-            End If
+            If ErroresApi > 0 Then Me.ErrorGeneral("ERROR EXPORTACIONES - GRABAR TABLA EXPORTACIONES. EnlaceApi:" & EnlaceParaRegistro(EnlaceApi) & ".", 0)
         Catch ex As Exception
             Me.ErrorGeneral("ERROR EXPORTACIONES - GRABAR TABLA EXPORTACIONES. " & ex.ToString & ".", 0)
         End Try
@@ -93,37 +92,30 @@ Partial Public Class principal
                 ' whole batch.
                 Do While SqlDatos.Read()
                     Conta = Conta + 1
-                    Dim RespuestaApi As XmlDocument, Elemento As XmlNodeList, A As Integer, ErroresApi As Integer, EnlaceApi As String
+                    Dim RespuestaApi As XmlDocument, Elemento As XmlNodeList, Intentos As Integer, ErroresApi As Integer, EnlaceApi As String
                     ' The cursor advances before the upload. A row whose four attempts all fail is
                     ' not read again by the next batch; it is only logged.
                     UltimoCodigoLabor = SqlDatos("Codigo")
                     ' Completo becomes 1 only on the row that fills the batch. So
                     ' ActualizarExportaciones=1 is sent once per full batch, and never when fewer
                     ' rows than LaborExportar remain.
-                    If Conta = LaborExportar Then : Completo = 1
-                    End If
+                    If Conta = LaborExportar Then Completo = 1
 
                     'Spooler por si hay incidencias de conexion 
                     Dim NombreLabor As String, DireccionLabor As String, CiudadLabor As String, ProvinciaLabor As String, CpLabor As String, TelefonoLabor As String
                     ' DBNull columns are sent as empty values.
                     NombreLabor = "" : DireccionLabor = "" : CiudadLabor = "" : ProvinciaLabor = "" : CpLabor = "" : TelefonoLabor = ""
-                    If IsDBNull(SqlDatos("Nombre")) = False Then : NombreLabor = QuitarSignos(SqlDatos("Nombre"))
-                    End If
-                    If IsDBNull(SqlDatos("Direccion")) = False Then : DireccionLabor = QuitarSignos(SqlDatos("Direccion"))
-                    End If
-                    If IsDBNull(SqlDatos("Ciudad")) = False Then : CiudadLabor = QuitarSignos(SqlDatos("Ciudad"))
-                    End If
-                    If IsDBNull(SqlDatos("Provincia")) = False Then : ProvinciaLabor = QuitarSignos(SqlDatos("Provincia"))
-                    End If
-                    If IsDBNull(SqlDatos("CodigoPostal")) = False Then : CpLabor = QuitarSignos(SqlDatos("CodigoPostal"))
-                    End If
-                    If IsDBNull(SqlDatos("Telefono")) = False Then : TelefonoLabor = QuitarSignos(SqlDatos("Telefono"))
-                    End If
-                    ErroresApi = 0 : A = 0 : EnlaceApi = ""
-                    ' Up to four attempts, with A running from 0 to 3. Setting A to 4 on "OK" ends
-                    ' the loop. A reply without a Resultado node raises, and the Catch then ends
-                    ' the whole batch.
-                    Do While A <= 3
+                    If IsDBNull(SqlDatos("Nombre")) = False Then NombreLabor = QuitarSignos(SqlDatos("Nombre"))
+                    If IsDBNull(SqlDatos("Direccion")) = False Then DireccionLabor = QuitarSignos(SqlDatos("Direccion"))
+                    If IsDBNull(SqlDatos("Ciudad")) = False Then CiudadLabor = QuitarSignos(SqlDatos("Ciudad"))
+                    If IsDBNull(SqlDatos("Provincia")) = False Then ProvinciaLabor = QuitarSignos(SqlDatos("Provincia"))
+                    If IsDBNull(SqlDatos("CodigoPostal")) = False Then CpLabor = QuitarSignos(SqlDatos("CodigoPostal"))
+                    If IsDBNull(SqlDatos("Telefono")) = False Then TelefonoLabor = QuitarSignos(SqlDatos("Telefono"))
+                    ErroresApi = 0 : Intentos = 0 : EnlaceApi = ""
+                    ' Up to four attempts, with Intentos running from 0 to 3. Setting it to 4 on
+                    ' "OK" ends the loop. A reply without a Resultado node raises, and the Catch
+                    ' then ends the whole batch.
+                    Do While Intentos <= 3
                         EnlaceApi = WebApiZalrotor & "ExportarLabor.asp?ApiKey=" & ApiKey & ""
                         EnlaceApi = EnlaceApi & "&IdFarmacia=" & IdFarmacia & ""
                         EnlaceApi = EnlaceApi & "&NombreEquipo=" & NombreEquipo & ""
@@ -141,15 +133,14 @@ Partial Public Class principal
                         RespuestaApi = New XmlDocument : RespuestaApi.Load(EnlaceApi)
                         Elemento = RespuestaApi.SelectNodes("/ApiZalrotor/datos/Resultado")
                         If Elemento.Item(0).InnerText <> "OK" Then
-                            A = A + 1 : ErroresApi = ErroresApi + 1
+                            Intentos = Intentos + 1 : ErroresApi = ErroresApi + 1
                         Else
-                            A = 4
+                            Intentos = 4
                         End If
                     Loop
                     ' Logged once per row if any attempt failed, even when a later attempt
                     ' succeeded.
-                    If ErroresApi > 0 Then : ErrorGeneral("ERROR PRINCIPAL. EXPORTAR LABOR. Enlace Api: " & EnlaceParaRegistro(EnlaceApi) & ". ", 0)
-                    End If
+                    If ErroresApi > 0 Then ErrorGeneral("ERROR PRINCIPAL. EXPORTAR LABOR. Enlace Api: " & EnlaceParaRegistro(EnlaceApi) & ". ", 0)
                 Loop
                 SqlDatos.Close()
                 SqlConnect.Close()
@@ -157,8 +148,7 @@ Partial Public Class principal
 
             ' An empty batch resets the cursor to this value. A partial batch leaves it at the
             ' last code read.
-            If Conta = 0 Then : UltimoCodigoLabor = "AAAAA"
-            End If
+            If Conta = 0 Then UltimoCodigoLabor = "AAAAA"
 
         Catch ex As Exception
             ErrorGeneral("ERROR PRINCIPAL. EXPORTAR LABOR. " & ex.ToString, 0)
@@ -186,36 +176,27 @@ Partial Public Class principal
 
                 Do While SqlDatos.Read()
                     Conta = Conta + 1
-                    Dim RespuestaApi As XmlDocument, Elemento As XmlNodeList, A As Integer, ErroresApi As Integer
+                    Dim RespuestaApi As XmlDocument, Elemento As XmlNodeList, Intentos As Integer, ErroresApi As Integer
                     ' The cursor moves before the upload, as in ExportarLabor, so a row that fails
                     ' every attempt is skipped by the next batch.
                     UltimoCodigoEspepara = SqlDatos("Codigo")
-                    If Conta = EspeparaExportar Then : Completo = 1
-                    End If
+                    If Conta = EspeparaExportar Then Completo = 1
 
                     'Spooler por si hay incidencias de conexion 
                     Dim Nombre As String, Presentacion As String, Laboratorio As String, GrupoTerapeutico As String, Aportacion As String
                     Dim Pactivos As String, Cantidades As String, EFG As String
                     Nombre = "" : Presentacion = "" : Laboratorio = "" : GrupoTerapeutico = "" : Aportacion = "" : Pactivos = "" : Cantidades = "" : EFG = ""
-                    If IsDBNull(SqlDatos("Nombre")) = False Then : Nombre = QuitarSignos(SqlDatos("Nombre"))
-                    End If
-                    If IsDBNull(SqlDatos("Presentacion")) = False Then : Presentacion = QuitarSignos(SqlDatos("Presentacion"))
-                    End If
-                    If IsDBNull(SqlDatos("Laboratorio")) = False Then : Laboratorio = QuitarSignos(SqlDatos("Laboratorio"))
-                    End If
-                    If IsDBNull(SqlDatos("GrupoTerapeutico")) = False Then : GrupoTerapeutico = QuitarSignos(SqlDatos("GrupoTerapeutico"))
-                    End If
-                    If IsDBNull(SqlDatos("Aportacion")) = False Then : Aportacion = QuitarSignos(SqlDatos("Aportacion"))
-                    End If
-                    If IsDBNull(SqlDatos("Pactivos")) = False Then : Pactivos = QuitarSignos(SqlDatos("Pactivos"))
-                    End If
-                    If IsDBNull(SqlDatos("Cantidades")) = False Then : Cantidades = QuitarSignos(SqlDatos("Cantidades"))
-                    End If
+                    If IsDBNull(SqlDatos("Nombre")) = False Then Nombre = QuitarSignos(SqlDatos("Nombre"))
+                    If IsDBNull(SqlDatos("Presentacion")) = False Then Presentacion = QuitarSignos(SqlDatos("Presentacion"))
+                    If IsDBNull(SqlDatos("Laboratorio")) = False Then Laboratorio = QuitarSignos(SqlDatos("Laboratorio"))
+                    If IsDBNull(SqlDatos("GrupoTerapeutico")) = False Then GrupoTerapeutico = QuitarSignos(SqlDatos("GrupoTerapeutico"))
+                    If IsDBNull(SqlDatos("Aportacion")) = False Then Aportacion = QuitarSignos(SqlDatos("Aportacion"))
+                    If IsDBNull(SqlDatos("Pactivos")) = False Then Pactivos = QuitarSignos(SqlDatos("Pactivos"))
+                    If IsDBNull(SqlDatos("Cantidades")) = False Then Cantidades = QuitarSignos(SqlDatos("Cantidades"))
                     ' Any error reading EFG, such as the column not being in the result, leaves
                     ' EFG empty and the row is still sent.
                     Try
-                        If IsDBNull(SqlDatos("EFG")) = False Then : EFG = QuitarSignos(SqlDatos("EFG"))
-                        End If
+                        If IsDBNull(SqlDatos("EFG")) = False Then EFG = QuitarSignos(SqlDatos("EFG"))
                     Catch ex As Exception
 
                     End Try
@@ -223,8 +204,8 @@ Partial Public Class principal
                     Dim EnlaceApi As String
                     Dim CadenaSeguridad As String
 
-                    ErroresApi = 0 : A = 0 : EnlaceApi = ""
-                    Do While A <= 3
+                    ErroresApi = 0 : Intentos = 0 : EnlaceApi = ""
+                    Do While Intentos <= 3
                         EnlaceApi = WebApiZalrotor & "ExportarEspePara.asp?ApiKey=" & ApiKey & ""
                         EnlaceApi = EnlaceApi & "&IdFarmacia=" & IdFarmacia & ""
                         EnlaceApi = EnlaceApi & "&NombreEquipo=" & NombreEquipo & ""
@@ -246,13 +227,12 @@ Partial Public Class principal
                         RespuestaApi = New XmlDocument : RespuestaApi.Load(EnlaceApi)
                         Elemento = RespuestaApi.SelectNodes("/ApiZalrotor/datos/Resultado")
                         If Elemento.Item(0).InnerText <> "OK" Then
-                            A = A + 1 : ErroresApi = ErroresApi + 1
+                            Intentos = Intentos + 1 : ErroresApi = ErroresApi + 1
                         Else
-                            A = 4
+                            Intentos = 4
                         End If
                     Loop
-                    If ErroresApi > 0 Then : ErrorGeneral("ERROR PRINCIPAL. EXPORTAR ESPEPARA. Enlace Api: " & EnlaceParaRegistro(EnlaceApi) & ". ", 0)
-                    End If
+                    If ErroresApi > 0 Then ErrorGeneral("ERROR PRINCIPAL. EXPORTAR ESPEPARA. Enlace Api: " & EnlaceParaRegistro(EnlaceApi) & ". ", 0)
                 Loop
 
                 SqlDatos.Close() : SqlConnect.Close()
@@ -260,8 +240,7 @@ Partial Public Class principal
 
             ' An empty batch resets the cursor to this value; a partial batch keeps the last code
             ' read.
-            If Conta = 0 Then : UltimoCodigoEspepara = "000000"
-            End If
+            If Conta = 0 Then UltimoCodigoEspepara = "000000"
         Catch ex As Exception
             ErrorGeneral("ERROR PRINCIPAL. EXPORTAR ESPEPARA. " & ex.ToString, 0)
         End Try
@@ -287,25 +266,20 @@ Partial Public Class principal
                     ' The cursor moves before the upload, so a row that fails every attempt is
                     ' skipped by the next batch.
                     UltimoCodigoActi = SqlDatos("Codigo")
-                    Dim RespuestaApi As XmlDocument, Elemento As XmlNodeList, A As Integer, ErroresApi As Integer, EnlaceApi As String
-                    If Conta = ActiExportar Then : Completo = 1
-                    End If
+                    Dim RespuestaApi As XmlDocument, Elemento As XmlNodeList, Intentos As Integer, ErroresApi As Integer, EnlaceApi As String
+                    If Conta = ActiExportar Then Completo = 1
 
                     'Spooler por si hay incidencias de conexion
                     Dim Nombre As String, Formula As String, Peso As Decimal, Terato As Integer
                     ' A null Peso or Terato is sent as 0.
                     Nombre = "" : Formula = "" : Peso = 0 : Terato = 0
-                    If IsDBNull(SqlDatos("Nombre")) = False Then : Nombre = QuitarSignos(SqlDatos("Nombre"))
-                    End If
-                    If IsDBNull(SqlDatos("Formula")) = False Then : Formula = QuitarSignos(SqlDatos("Formula"))
-                    End If
-                    If IsDBNull(SqlDatos("Peso")) = False Then : Peso = SqlDatos("Peso")
-                    End If
-                    If IsDBNull(SqlDatos("Terato")) = False Then : Terato = SqlDatos("Terato")
-                    End If
+                    If IsDBNull(SqlDatos("Nombre")) = False Then Nombre = QuitarSignos(SqlDatos("Nombre"))
+                    If IsDBNull(SqlDatos("Formula")) = False Then Formula = QuitarSignos(SqlDatos("Formula"))
+                    If IsDBNull(SqlDatos("Peso")) = False Then Peso = SqlDatos("Peso")
+                    If IsDBNull(SqlDatos("Terato")) = False Then Terato = SqlDatos("Terato")
 
-                    ErroresApi = 0 : A = 0 : EnlaceApi = ""
-                    Do While A <= 3
+                    ErroresApi = 0 : Intentos = 0 : EnlaceApi = ""
+                    Do While Intentos <= 3
                         EnlaceApi = WebApiZalrotor & "ExportarPrincipiosActivos.asp?ApiKey=" & ApiKey & ""
                         EnlaceApi = EnlaceApi & "&IdFarmacia=" & IdFarmacia & ""
                         EnlaceApi = EnlaceApi & "&NombreEquipo=" & NombreEquipo & ""
@@ -325,13 +299,12 @@ Partial Public Class principal
                         RespuestaApi = New XmlDocument : RespuestaApi.Load(EnlaceApi)
                         Elemento = RespuestaApi.SelectNodes("/ApiZalrotor/datos/Resultado")
                         If Elemento.Item(0).InnerText <> "OK" Then
-                            A = A + 1 : ErroresApi = ErroresApi + 1
+                            Intentos = Intentos + 1 : ErroresApi = ErroresApi + 1
                         Else
-                            A = 4
+                            Intentos = 4
                         End If
                     Loop
-                    If ErroresApi > 0 Then : ErrorGeneral("ERROR PRINCIPAL. EXPORTAR ACTI. Enlace Api: " & EnlaceParaRegistro(EnlaceApi) & ". ", 0)
-                    End If
+                    If ErroresApi > 0 Then ErrorGeneral("ERROR PRINCIPAL. EXPORTAR ACTI. Enlace Api: " & EnlaceParaRegistro(EnlaceApi) & ". ", 0)
                 Loop
 
                 SqlDatos.Close()
@@ -339,8 +312,7 @@ Partial Public Class principal
             End Using
 
             ' The numeric cursor goes back to 0 when the batch read nothing.
-            If Conta = 0 Then : UltimoCodigoActi = 0
-            End If
+            If Conta = 0 Then UltimoCodigoActi = 0
 
         Catch ex As Exception
             ErrorGeneral("ERROR PRINCIPAL. EXPORTAR ACTI. " & ex.ToString, 0)
@@ -371,8 +343,7 @@ Partial Public Class principal
                     Conta = Conta + 1 : UltimoCodigoGrupoHomogeneo = SqlDatos("CodigoGrupo")
                     ' GrupoExportar is converted for this comparison. Completo is 1 only on the
                     ' row that fills the batch.
-                    If Conta = GrupoExportar Then : Completo = 1
-                    End If
+                    If Conta = GrupoExportar Then Completo = 1
                     Dim Tipo As String, Descripcion As String
                     Dim CadenaSeguridad As String, ApiRespuesta As XmlDocument
                     Tipo = "" : Descripcion = ""
@@ -380,8 +351,7 @@ Partial Public Class principal
                     ' Tipo has no DBNull check. A null Tipo raises and ends the batch through the
                     ' Catch, with the cursor already on that group.
                     Tipo = SqlDatos("Tipo")
-                    If IsDBNull(SqlDatos("Descripcion")) = False Then : Descripcion = QuitarSignos(SqlDatos("Descripcion"))
-                    End If
+                    If IsDBNull(SqlDatos("Descripcion")) = False Then Descripcion = QuitarSignos(SqlDatos("Descripcion"))
 
                     ' Sent once per group, without the retry loop used by the other exports.
                     EnlaceApi = WebApiZalrotor & "ExportarGrupoHomogeneo.asp?ApiKey=" & ApiKey & ""
@@ -396,14 +366,12 @@ Partial Public Class principal
                     EnlaceApi = EnlaceApi & "&CadenaSeguridad=" & CadenaSeguridad & ""
 
                     ApiRespuesta = New XmlDocument : ApiRespuesta.Load(EnlaceApi) : Elemento = ApiRespuesta.SelectNodes("/ApiZalrotor/datos/Resultado")
-                    If Elemento.Item(0).InnerText <> "OK" Then : ErrorGeneral("ERROR PRINCIPAL. EXPORTAR GRUPO. Enlace Api: " & EnlaceParaRegistro(EnlaceApi) & ". ", 0)
-                    End If
+                    If Elemento.Item(0).InnerText <> "OK" Then ErrorGeneral("ERROR PRINCIPAL. EXPORTAR GRUPO. Enlace Api: " & EnlaceParaRegistro(EnlaceApi) & ". ", 0)
                 Loop
                 SqlDatos.Close()
                 SqlConnect.Close()
             End Using
-            If Conta = 0 Then : UltimoCodigoGrupoHomogeneo = "A"
-            End If
+            If Conta = 0 Then UltimoCodigoGrupoHomogeneo = "A"
         Catch ex As Exception
             ' Logs the query text and the last link built, with the key masked and the hash
             ' removed.
@@ -482,9 +450,7 @@ Partial Public Class principal
     End Function
 
     Function QuitarEspaciosInicio(Texto)
-        Dim CadenaSalida As String
-        CadenaSalida = LTrim(Texto)
-        Return CadenaSalida
+        Return LTrim(Texto)
     End Function
 
     Private Function EnlaceParaRegistro(Enlace As String) As String
