@@ -36,8 +36,8 @@ Partial Public Class principal
         Dim Cont As Integer = 0
 
         Try
-            Using CnnBaseDatos5 As New SqlConnection(CadenaLocal)
-                CnnBaseDatos5.Open()
+            Using CnnVentas As New SqlConnection(CadenaLocal)
+                CnnVentas.Open()
 
                 SqlString = "SELECT Top " & RegistrosExportacionLineaVenta & " Venta.IdVenta,FechaHora,XVend_IdVendedor,Maquina,TotalVenta,IdNLinea,Codigo,StockActual,LineaVenta.Descripcion,"
                 SqlString = SqlString & " Cantidad,LineaVenta.PVP,LineaVenta.DescuentoLinea,LineaVenta.DescuentoOpera,ImporteNeto "
@@ -54,7 +54,7 @@ Partial Public Class principal
                 SqlString = SqlString & " And Not (TipoLinea = 'R' And LineaVenta.RecetaPendiente = 'C' And Cantidad < 0) "
                 SqlString = SqlString & " Order by Venta.IdVenta,LineaVenta.IdNLinea "
 
-                Dim Comando As New SqlCommand(SqlString, CnnBaseDatos5)
+                Dim Comando As New SqlCommand(SqlString, CnnVentas)
                 Dim Resultado As SqlDataReader = Comando.ExecuteReader
 
                 Dim UltimaVenta As Integer = 0
@@ -78,20 +78,20 @@ Partial Public Class principal
                         UltimoIdVentaContador = Resultado.Item("IdVenta")
 
                         'OBTENER EL EAN
-                        Dim SqlSinonimo As String = ""
+                        Dim Sinonimos As String = ""
                         Dim ResultadoSinonimo As SqlDataReader
                         ' A second connection is needed because the main reader is still open on
-                        ' CnnBaseDatos5, and a connection serves one open reader at a time.
-                        Using CnnBaseDatos6 As New SqlConnection(CadenaLocal)
-                            CnnBaseDatos6.Open()
+                        ' CnnVentas, and a connection serves one open reader at a time.
+                        Using CnnSinonimos As New SqlConnection(CadenaLocal)
+                            CnnSinonimos.Open()
                             Dim SqlSelectSinonimo As String = "SELECT Sinonimo FROM Sinonimo Where IdArticu = @IdArticu"
-                            Dim ComandoSinonimo As New SqlCommand(SqlSelectSinonimo, CnnBaseDatos6)
+                            Dim ComandoSinonimo As New SqlCommand(SqlSelectSinonimo, CnnSinonimos)
                             ComandoSinonimo.Parameters.AddWithValue("@IdArticu", Resultado.Item("Codigo"))
                             ResultadoSinonimo = ComandoSinonimo.ExecuteReader
                             Do While ResultadoSinonimo.Read
                                 ' Each barcode gets its own "EAN" prefix: codes A and B give
                                 ' "EANAEANB". With no synonym the field stays empty.
-                                SqlSinonimo = SqlSinonimo & "EAN" & ResultadoSinonimo.Item("sinonimo")
+                                Sinonimos = Sinonimos & "EAN" & ResultadoSinonimo.Item("sinonimo")
                             Loop
                         End Using
                         ResultadoSinonimo.Close()
@@ -119,7 +119,7 @@ Partial Public Class principal
                         LineaVentaCodigo(Cont - 1) = Resultado.Item("Codigo")
                         LineaVentaStockActual(Cont - 1) = Resultado.Item("StockActual")
                         LineaVentaDescripcion(Cont - 1) = Resultado.Item("Descripcion")
-                        LineaVentaCN(Cont - 1) = SqlSinonimo
+                        LineaVentaCN(Cont - 1) = Sinonimos
                         LineaVentaCantidad(Cont - 1) = Resultado.Item("Cantidad")
                         LineaVentaPUnit(Cont - 1) = PUnit
                         LineaVentaImporteNeto(Cont - 1) = Resultado.Item("ImporteNeto")
@@ -127,7 +127,7 @@ Partial Public Class principal
                     End If
                 End While
                 Resultado.Close()
-                CnnBaseDatos5.Close()
+                CnnVentas.Close()
             End Using
         Catch ex As Exception
             ' After an error, the lines already collected (Cont) are still sent by the loop below.
@@ -165,14 +165,14 @@ Partial Public Class principal
         Dim ArticuStockMinimo(RegistrosExportacion) As Integer
         Dim jj As Integer
 
-        Using CnnBaseDatos4 As New SqlConnection(CadenaLocal)
-            CnnBaseDatos4.Open()
+        Using CnnArticulos As New SqlConnection(CadenaLocal)
+            CnnArticulos.Open()
 
             Dim SqlString As String = "SELECT TOP " & RegistrosExportacion & " * "
 
             SqlString = SqlString & " FROM Articu Where " & SqlArticus
 
-            Dim Comando As New SqlCommand(SqlString, CnnBaseDatos4)
+            Dim Comando As New SqlCommand(SqlString, CnnArticulos)
 
             Dim Resultado As SqlDataReader
             Resultado = Comando.ExecuteReader
@@ -184,7 +184,6 @@ Partial Public Class principal
                 UltimoCN = CStr(Resultado.Item("IdArticu"))
 
                 Dim Descripcion As String = ""
-                Dim CN As String = ""
 
                 Dim PVP As Decimal = 0
                 Dim PUC As Decimal = 0
@@ -201,16 +200,16 @@ Partial Public Class principal
                 If Not IsDBNull(Resultado.Item("StockMinimo")) Then StockMinimo = Resultado.Item("StockMinimo")
 
                 'OBTENER EL EAN
-                Dim SqlSinonimo As String = ""
+                Dim Sinonimos As String = ""
                 Dim ResultadoSinonimo As SqlDataReader
-                Using CnnBaseDatos6 As New SqlConnection(CadenaLocal)
-                    CnnBaseDatos6.Open()
+                Using CnnSinonimos As New SqlConnection(CadenaLocal)
+                    CnnSinonimos.Open()
                     Dim SqlSelectSinonimo As String = "SELECT Sinonimo FROM Sinonimo Where IdArticu = @IdArticu"
-                    Dim ComandoSinonimo As New SqlCommand(SqlSelectSinonimo, CnnBaseDatos6)
+                    Dim ComandoSinonimo As New SqlCommand(SqlSelectSinonimo, CnnSinonimos)
                     ComandoSinonimo.Parameters.AddWithValue("@IdArticu", UltimoCN)
                     ResultadoSinonimo = ComandoSinonimo.ExecuteReader
                     Do While ResultadoSinonimo.Read
-                        SqlSinonimo = SqlSinonimo & "EAN" & ResultadoSinonimo.Item("sinonimo")
+                        Sinonimos = Sinonimos & "EAN" & ResultadoSinonimo.Item("sinonimo")
                     Loop
                 End Using
                 ResultadoSinonimo.Close()
@@ -219,7 +218,7 @@ Partial Public Class principal
                 Try
                     ArticuIdArticu(RegistrosExportados - 1) = UltimoCN
                     ArticuDenominacion(RegistrosExportados - 1) = Descripcion
-                    ArticuCN(RegistrosExportados - 1) = SqlSinonimo
+                    ArticuCN(RegistrosExportados - 1) = Sinonimos
                     ArticuPVP(RegistrosExportados - 1) = PVP
                     ArticuPUC(RegistrosExportados - 1) = PUC
                     ArticuStockActual(RegistrosExportados - 1) = StockActual
@@ -230,7 +229,7 @@ Partial Public Class principal
                 End Try
             Loop
             Resultado.Close()
-            CnnBaseDatos4.Close()
+            CnnArticulos.Close()
         End Using
 
         For jj = 0 To RegistrosExportados - 1
@@ -261,8 +260,8 @@ Partial Public Class principal
         ' article.
         Dim UltimoId As Integer = UltimoCN
 
-        Using CnnBaseDatos4 As New SqlConnection(CadenaLocal)
-            CnnBaseDatos4.Open()
+        Using CnnArticulos As New SqlConnection(CadenaLocal)
+            CnnArticulos.Open()
 
             Dim SqlStringArticulos As String = "SELECT TOP " & RegistrosExportacion & " idArticulo,Denominacion,Pvp,PrecioCoste,Existencias,Minimo "
 
@@ -270,7 +269,7 @@ Partial Public Class principal
             ' or unmarked ones with stock, are exported.
             SqlStringArticulos = SqlStringArticulos & " FROM Articulos Where IdArticulo > " & UltimoId & " And (Trabajado = 1 OR (Trabajado = 0 AND existencias > 0)) Order by IdArticulo "
 
-            Dim Comando As New SqlCommand(SqlStringArticulos, CnnBaseDatos4)
+            Dim Comando As New SqlCommand(SqlStringArticulos, CnnArticulos)
 
             Dim Resultado As SqlDataReader
             Resultado = Comando.ExecuteReader
@@ -281,7 +280,6 @@ Partial Public Class principal
                 UltimoId = Resultado.Item("IdArticulo")
 
                 Dim Descripcion As String = ""
-                Dim CN As String = ""
 
                 Dim PVP As Decimal = 0
                 Dim PUC As Decimal = 0
@@ -299,17 +297,17 @@ Partial Public Class principal
 
 
                 'OBTENER EL EAN
-                Dim SqlSinonimo As String = ""
+                Dim Sinonimos As String = ""
                 Dim ResultadoSinonimo As SqlDataReader
-                Using CnnBaseDatos6 As New SqlConnection(CadenaLocal)
-                    CnnBaseDatos6.Open()
+                Using CnnSinonimos As New SqlConnection(CadenaLocal)
+                    CnnSinonimos.Open()
                     ' At most 10 barcodes per article. UltimoId is an Integer, so only digits
                     ' reach the SQL text.
                     Dim SqlSelectSinonimo As String = "SELECT Top 10 CodigoBarrasAuxiliares FROM CodigoBarrasAuxiliares Where IdArticulo = " & UltimoId
-                    Dim ComandoSinonimo As New SqlCommand(SqlSelectSinonimo, CnnBaseDatos6)
+                    Dim ComandoSinonimo As New SqlCommand(SqlSelectSinonimo, CnnSinonimos)
                     ResultadoSinonimo = ComandoSinonimo.ExecuteReader
                     Do While ResultadoSinonimo.Read
-                        SqlSinonimo = SqlSinonimo & "EAN" & ResultadoSinonimo.Item("CodigoBarrasAuxiliares")
+                        Sinonimos = Sinonimos & "EAN" & ResultadoSinonimo.Item("CodigoBarrasAuxiliares")
                     Loop
                 End Using
                 ResultadoSinonimo.Close()
@@ -320,7 +318,7 @@ Partial Public Class principal
                 Try
                     ArticuIdArticu(RegistrosExportados - 1) = UltimoCN
                     ArticuDenominacion(RegistrosExportados - 1) = Descripcion
-                    ArticuCN(RegistrosExportados - 1) = SqlSinonimo
+                    ArticuCN(RegistrosExportados - 1) = Sinonimos
                     ArticuPVP(RegistrosExportados - 1) = PVP
                     ArticuPUC(RegistrosExportados - 1) = PUC
                     ArticuStockActual(RegistrosExportados - 1) = StockActual
@@ -331,7 +329,7 @@ Partial Public Class principal
                 End Try
             Loop
             Resultado.Close()
-            CnnBaseDatos4.Close()
+            CnnArticulos.Close()
         End Using
 
         For jj = 0 To RegistrosExportados - 1
@@ -367,8 +365,8 @@ Partial Public Class principal
         Dim j As Integer
 
         Try
-            Using CnnBaseDatos5 As New SqlConnection(CadenaLocal)
-                CnnBaseDatos5.Open()
+            Using CnnVentas As New SqlConnection(CadenaLocal)
+                CnnVentas.Open()
 
                 SqlString = "SELECT Top " & RegistrosExportacionLineaVenta & " Ventas.IdVenta,Fecha,IdVendedor,NPuesto,LineasVenta.Importe As ImporteLinea,IdArticulo,Existencias,Denominacion,"
                 SqlString = SqlString & " Cantidad,PVP,DescLin,Ventas.Importe As ImporteVentas,Descuento,TotalPvp "
@@ -384,7 +382,7 @@ Partial Public Class principal
                 SqlString = SqlString & " And  (LineasVenta.IdTipoOpVenta = 1 OR LineasVenta.IdTipoOpVenta = 2) "
                 SqlString = SqlString & " Order by Ventas.IdVenta,LineasVenta.IdLineaVenta "
 
-                Dim Comando As New SqlCommand(SqlString, CnnBaseDatos5)
+                Dim Comando As New SqlCommand(SqlString, CnnVentas)
                 Dim Resultado As SqlDataReader = Comando.ExecuteReader
 
                 Dim UltimaVenta As Integer = 0
@@ -409,16 +407,16 @@ Partial Public Class principal
                         UltimoIdVentaContador = Resultado.Item("IdVenta")
 
                         'OBTENER EL EAN
-                        Dim SqlSinonimo As String = ""
+                        Dim Sinonimos As String = ""
                         Dim ResultadoSinonimo As SqlDataReader
-                        Using CnnBaseDatos6 As New SqlConnection(CadenaLocal)
-                            CnnBaseDatos6.Open()
+                        Using CnnSinonimos As New SqlConnection(CadenaLocal)
+                            CnnSinonimos.Open()
                             Dim SqlSelectSinonimo As String = "SELECT Top 10 CodigoBarrasAuxiliares FROM CodigoBarrasAuxiliares Where IdArticulo = @IdArticulo"
-                            Dim ComandoSinonimo As New SqlCommand(SqlSelectSinonimo, CnnBaseDatos6)
+                            Dim ComandoSinonimo As New SqlCommand(SqlSelectSinonimo, CnnSinonimos)
                             ComandoSinonimo.Parameters.AddWithValue("@IdArticulo", Resultado.Item("IdArticulo"))
                             ResultadoSinonimo = ComandoSinonimo.ExecuteReader
                             Do While ResultadoSinonimo.Read
-                                SqlSinonimo = SqlSinonimo & "EAN" & ResultadoSinonimo.Item("CodigoBarrasAuxiliares")
+                                Sinonimos = Sinonimos & "EAN" & ResultadoSinonimo.Item("CodigoBarrasAuxiliares")
                             Loop
                         End Using
                         ResultadoSinonimo.Close()
@@ -455,7 +453,7 @@ Partial Public Class principal
                         LineaVentaCodigo(Cont - 1) = Ajustar6(Resultado.Item("IdArticulo"))
                         LineaVentaStockActual(Cont - 1) = ArtExistencias
                         LineaVentaDescripcion(Cont - 1) = Resultado.Item("Denominacion")
-                        LineaVentaCN(Cont - 1) = SqlSinonimo
+                        LineaVentaCN(Cont - 1) = Sinonimos
                         LineaVentaCantidad(Cont - 1) = Resultado.Item("Cantidad")
                         LineaVentaPUnit(Cont - 1) = PUnit
                         ' The line amount stands in for the net amount that Farmatic reads from
@@ -465,7 +463,7 @@ Partial Public Class principal
                     End If
                 End While
                 Resultado.Close()
-                CnnBaseDatos5.Close()
+                CnnVentas.Close()
             End Using
         Catch ex As Exception
             ' As in ExportarFarmatic, lines read before an error are still sent.
