@@ -8,7 +8,7 @@ Partial Public Class principal
 
     Public Sub ExportarNixfarmaODBC()
 
-        Dim SqlSQL As String
+        Dim Sql As String
         Dim Comando As OdbcCommand
         Dim Conexion As OdbcConnection
 
@@ -20,17 +20,17 @@ Partial Public Class principal
         ' at the end.
         RegistrosExportados = 0
 
-        SqlSQL = " SELECT * FROM ("
-        SqlSQL = SqlSQL & "SELECT CODIGO, DESCRIPCION, (PVP_EUROS * 100) As PVP, ACTUALES, STOCK_MIN, STOCK_MAX, EAN_13 "
-        SqlSQL = SqlSQL & " FROM " & NombreTablaNixfarmaODBC("AB_ARTICULOS") & " INNER JOIN " & NombreTablaNixfarmaODBC("AC_EXISTENCIAS") & " ON "
-        SqlSQL = SqlSQL & " " & NombreCampoNixfarmaODBC("AB_ARTICULOS", "CODIGO") & " = " & NombreCampoNixfarmaODBC("AC_EXISTENCIAS", "ART_CODIGO") & " "
+        Sql = " SELECT * FROM ("
+        Sql = Sql & "SELECT CODIGO, DESCRIPCION, (PVP_EUROS * 100) As PVP, ACTUALES, STOCK_MIN, STOCK_MAX, EAN_13 "
+        Sql = Sql & " FROM " & NombreTablaNixfarmaODBC("AB_ARTICULOS") & " INNER JOIN " & NombreTablaNixfarmaODBC("AC_EXISTENCIAS") & " ON "
+        Sql = Sql & " " & NombreCampoNixfarmaODBC("AB_ARTICULOS", "CODIGO") & " = " & NombreCampoNixfarmaODBC("AC_EXISTENCIAS", "ART_CODIGO") & " "
         ' The ORDER BY sits inside the subquery because rownum is numbered before sorting, so
         ' filtering outside keeps the first rows in code order. The limit counts joined rows, so a
         ' code with several stock rows uses up several of the 1000.
-        SqlSQL = SqlSQL & " Where CODIGO > ? AND CODIGO <='999999' ORDER BY CODIGO,ACTUALES DESC) WHERE rownum <= " & RegistrosExportacionLineaVenta
+        Sql = Sql & " Where CODIGO > ? AND CODIGO <='999999' ORDER BY CODIGO,ACTUALES DESC) WHERE rownum <= " & RegistrosExportacionLineaVenta
 
         Conexion = New OdbcConnection(CadenaLocal)
-        Comando = New OdbcCommand(SqlSQL, Conexion)
+        Comando = New OdbcCommand(Sql, Conexion)
         ' A null cursor becomes "", which sorts below every code, so the scan starts at the first
         ' product.
         Comando.Parameters.AddWithValue("@CODIGO", If(UltimoCN, ""))
@@ -44,8 +44,8 @@ Partial Public Class principal
         Dim StockMaxProducto As Integer
         Dim PvpProducto As Decimal
         Dim PucProducto As Decimal
-        Dim Control As String = ""
-        Dim IdArt As String
+        Dim CodigoAnterior As String = ""
+        Dim SqlPuc As String
 
 
         While dr.Read()
@@ -55,9 +55,9 @@ Partial Public Class principal
             ' Rows come by code, then stock descending, so only the first row of each code, the
             ' one with the highest stock, is exported, and later rows with the same code are
             ' skipped.
-            If UltimoCN <> Control Then
+            If UltimoCN <> CodigoAnterior Then
                 RegistrosExportados += 1
-                Control = UltimoCN
+                CodigoAnterior = UltimoCN
                 StockProducto = 0
                 StockMaxProducto = 0
                 StockMinProducto = 0
@@ -69,15 +69,15 @@ Partial Public Class principal
                 ' exported.
                 Try
                     'Sacamos el precio de Ultima Compra.
-                    IdArt = "SELECT * FROM (SELECT (PUC_EUROS * 100) AS PUC FROM " & NombreTablaNixfarmaODBC("AB_PRECIOS") & " "
-                    IdArt = IdArt & " WHERE ART_CODIGO = ? AND PUC_EUROS IS NOT NULL ORDER BY FECHA DESC) WHERE rownum <= 1"
+                    SqlPuc = "SELECT * FROM (SELECT (PUC_EUROS * 100) AS PUC FROM " & NombreTablaNixfarmaODBC("AB_PRECIOS") & " "
+                    SqlPuc = SqlPuc & " WHERE ART_CODIGO = ? AND PUC_EUROS IS NOT NULL ORDER BY FECHA DESC) WHERE rownum <= 1"
 
                     Dim Comando3 As OdbcCommand
                     Dim Conexion3 As OdbcConnection
                     Dim dr3 As OdbcDataReader
 
                     Conexion3 = New OdbcConnection(CadenaLocal)
-                    Comando3 = New OdbcCommand(IdArt, Conexion3)
+                    Comando3 = New OdbcCommand(SqlPuc, Conexion3)
                     Comando3.Parameters.AddWithValue("@ART_CODIGO", If(UltimoCN, ""))
 
                     Conexion3.Open()
@@ -137,37 +137,37 @@ Partial Public Class principal
         Conexion.Dispose()
 
         UltId = DevolverUltimoIdVenta()
-        SqlSQL = "SELECT "
+        Sql = "SELECT "
 
-        SqlSQL = SqlSQL & " " & NombreCampoNixfarmaODBC("AH_VENTAS", "OPERACION") & ","
-        SqlSQL = SqlSQL & " " & NombreCampoNixfarmaODBC("AH_VENTAS", "FECHA_VENTA") & ","
-        SqlSQL = SqlSQL & " " & NombreCampoNixfarmaODBC("AH_VENTAS", "USR_CODIGO") & ","
-        SqlSQL = SqlSQL & " " & NombreCampoNixfarmaODBC("AH_VENTA_LINEAS", "LINEA_VENTA") & ","
-        SqlSQL = SqlSQL & " " & NombreCampoNixfarmaODBC("AH_VENTA_LINEAS", "ART_CODIGO") & ","
-        SqlSQL = SqlSQL & " " & NombreCampoNixfarmaODBC("AH_VENTA_LINEAS", "DESCRIPCION") & ","
-        SqlSQL = SqlSQL & " " & NombreCampoNixfarmaODBC("AH_VENTA_LINEAS", "UNIDADES") & ","
-        SqlSQL = SqlSQL & " (" & NombreCampoNixfarmaODBC("AH_VENTA_LINEAS", "PVP_ORIGINAL_E") & " * 100) As PVP,"
-        SqlSQL = SqlSQL & " (" & NombreCampoNixfarmaODBC("AH_VENTA_LINEAS", "PVP_APORTACION_E") & " * 100) As PVP_PAGADO,"
-        SqlSQL = SqlSQL & " (" & NombreCampoNixfarmaODBC("AH_VENTAS", "IMPORTE_LINEAS_E") & " * 100) As TotalVenta,"
-        SqlSQL = SqlSQL & " (" & NombreCampoNixfarmaODBC("AH_VENTA_LINEAS", "IMP_DTO_E") & " * 100) As Descuento "
-        SqlSQL = SqlSQL & " FROM " & NombreTablaNixfarmaODBC("AH_VENTAS") & " "
-        SqlSQL = SqlSQL & " INNER JOIN " & NombreTablaNixfarmaODBC("AH_VENTA_LINEAS") & " ON "
-        SqlSQL = SqlSQL & " " & NombreCampoNixfarmaODBC("AH_VENTAS", "OPERACION") & " = " & NombreCampoNixfarmaODBC("AH_VENTA_LINEAS", "VTA_OPERACION") & " "
-        SqlSQL = SqlSQL & " where " & NombreCampoNixfarmaODBC("AH_VENTAS", "OPERACION") & " > " & UltId & " "
+        Sql = Sql & " " & NombreCampoNixfarmaODBC("AH_VENTAS", "OPERACION") & ","
+        Sql = Sql & " " & NombreCampoNixfarmaODBC("AH_VENTAS", "FECHA_VENTA") & ","
+        Sql = Sql & " " & NombreCampoNixfarmaODBC("AH_VENTAS", "USR_CODIGO") & ","
+        Sql = Sql & " " & NombreCampoNixfarmaODBC("AH_VENTA_LINEAS", "LINEA_VENTA") & ","
+        Sql = Sql & " " & NombreCampoNixfarmaODBC("AH_VENTA_LINEAS", "ART_CODIGO") & ","
+        Sql = Sql & " " & NombreCampoNixfarmaODBC("AH_VENTA_LINEAS", "DESCRIPCION") & ","
+        Sql = Sql & " " & NombreCampoNixfarmaODBC("AH_VENTA_LINEAS", "UNIDADES") & ","
+        Sql = Sql & " (" & NombreCampoNixfarmaODBC("AH_VENTA_LINEAS", "PVP_ORIGINAL_E") & " * 100) As PVP,"
+        Sql = Sql & " (" & NombreCampoNixfarmaODBC("AH_VENTA_LINEAS", "PVP_APORTACION_E") & " * 100) As PVP_PAGADO,"
+        Sql = Sql & " (" & NombreCampoNixfarmaODBC("AH_VENTAS", "IMPORTE_LINEAS_E") & " * 100) As TotalVenta,"
+        Sql = Sql & " (" & NombreCampoNixfarmaODBC("AH_VENTA_LINEAS", "IMP_DTO_E") & " * 100) As Descuento "
+        Sql = Sql & " FROM " & NombreTablaNixfarmaODBC("AH_VENTAS") & " "
+        Sql = Sql & " INNER JOIN " & NombreTablaNixfarmaODBC("AH_VENTA_LINEAS") & " ON "
+        Sql = Sql & " " & NombreCampoNixfarmaODBC("AH_VENTAS", "OPERACION") & " = " & NombreCampoNixfarmaODBC("AH_VENTA_LINEAS", "VTA_OPERACION") & " "
+        Sql = Sql & " where " & NombreCampoNixfarmaODBC("AH_VENTAS", "OPERACION") & " > " & UltId & " "
         ' Only sales dated from 1 January of the year two years before the current one are read.
-        SqlSQL = SqlSQL & "AND FECHA_VENTA >='01/01/" & Year(Now()) - 2 & "'"
+        Sql = Sql & "AND FECHA_VENTA >='01/01/" & Year(Now()) - 2 & "'"
 
         ' With UltId 0 there is no upper bound, so the whole date window is read in one pass.
         ' Otherwise a window of RegistrosExportacion operation numbers is read from the first sale
         ' after UltId, e.g. with UltId 5000 and that sale 5003, 5001 to 5003 + RegistrosExportacion.
         If UltId > 0 Then
-            SqlSQL = SqlSQL & " AND " & NombreCampoNixfarmaODBC("AH_VENTAS", "OPERACION") & " <= (SELECT MIN(OPERACION) FROM " & NombreTablaNixfarmaODBC("AH_VENTAS")
-            SqlSQL = SqlSQL & " WHERE OPERACION > ? AND SITUACION Like 'N' AND TIPO_OPERACION Like 'V') + ?"
+            Sql = Sql & " AND " & NombreCampoNixfarmaODBC("AH_VENTAS", "OPERACION") & " <= (SELECT MIN(OPERACION) FROM " & NombreTablaNixfarmaODBC("AH_VENTAS")
+            Sql = Sql & " WHERE OPERACION > ? AND SITUACION Like 'N' AND TIPO_OPERACION Like 'V') + ?"
         End If
         ' Like without wildcards matches the value exactly.
-        SqlSQL = SqlSQL & " AND " & NombreCampoNixfarmaODBC("AH_VENTAS", "SITUACION") & " Like 'N'"
-        SqlSQL = SqlSQL & " AND " & NombreCampoNixfarmaODBC("AH_VENTAS", "TIPO_OPERACION") & " Like 'V'"
-        SqlSQL = SqlSQL & " ORDER BY " & NombreCampoNixfarmaODBC("AH_VENTAS", "OPERACION") & "," & NombreCampoNixfarmaODBC("AH_VENTA_LINEAS", "LINEA_VENTA") & ""
+        Sql = Sql & " AND " & NombreCampoNixfarmaODBC("AH_VENTAS", "SITUACION") & " Like 'N'"
+        Sql = Sql & " AND " & NombreCampoNixfarmaODBC("AH_VENTAS", "TIPO_OPERACION") & " Like 'V'"
+        Sql = Sql & " ORDER BY " & NombreCampoNixfarmaODBC("AH_VENTAS", "OPERACION") & "," & NombreCampoNixfarmaODBC("AH_VENTA_LINEAS", "LINEA_VENTA") & ""
         Try
             Dim Descuento As Decimal
             Dim PvpLinea As Decimal
@@ -180,10 +180,10 @@ Partial Public Class principal
             Dim CodigoBarraProductoLinea As String
             Dim ResultadoLinea As Integer
 
-            Dim IdArt1 As String
+            Dim SqlExistencias As String
 
             Dim conn As New OdbcConnection(CadenaLocal)
-            Dim cmd As New OdbcCommand(SqlSQL, conn)
+            Dim cmd As New OdbcCommand(Sql, conn)
             Dim rd As OdbcDataReader
             If UltId > 0 Then
                 cmd.Parameters.AddWithValue("@UltId", UltId)
@@ -212,7 +212,6 @@ Partial Public Class principal
 
                 If CInt(rd("LINEA_VENTA")) = 1 Then
                     TotalLinea = FormatNumber(rd("TotalVenta") / 100, 2)
-                Else
                 End If
 
                 ' The reduced price is the paid amount minus the discount, e.g. 10.00 paid with a
@@ -224,14 +223,14 @@ Partial Public Class principal
                 CodigoBarraProductoLinea = ""
 
                 'Sacamos las existencias actuales.
-                IdArt1 = " SELECT * FROM ("
-                IdArt1 = IdArt1 & "SELECT ACTUALES, EAN_13 "
-                IdArt1 = IdArt1 & " FROM " & NombreTablaNixfarmaODBC("AB_ARTICULOS") & " INNER JOIN " & NombreTablaNixfarmaODBC("AC_EXISTENCIAS") & " ON "
-                IdArt1 = IdArt1 & " " & NombreCampoNixfarmaODBC("AB_ARTICULOS", "CODIGO") & " = " & NombreCampoNixfarmaODBC("AC_EXISTENCIAS", "ART_CODIGO") & " "
-                IdArt1 = IdArt1 & " Where CODIGO = ? ORDER BY ACTUALES DESC) WHERE rownum <= 1"
+                SqlExistencias = " SELECT * FROM ("
+                SqlExistencias = SqlExistencias & "SELECT ACTUALES, EAN_13 "
+                SqlExistencias = SqlExistencias & " FROM " & NombreTablaNixfarmaODBC("AB_ARTICULOS") & " INNER JOIN " & NombreTablaNixfarmaODBC("AC_EXISTENCIAS") & " ON "
+                SqlExistencias = SqlExistencias & " " & NombreCampoNixfarmaODBC("AB_ARTICULOS", "CODIGO") & " = " & NombreCampoNixfarmaODBC("AC_EXISTENCIAS", "ART_CODIGO") & " "
+                SqlExistencias = SqlExistencias & " Where CODIGO = ? ORDER BY ACTUALES DESC) WHERE rownum <= 1"
 
                 Dim conn1 As New OdbcConnection(CadenaLocal)
-                Dim cmd1 As New OdbcCommand(IdArt1, conn1)
+                Dim cmd1 As New OdbcCommand(SqlExistencias, conn1)
                 Dim rd1 As OdbcDataReader
                 cmd1.Parameters.AddWithValue("@CODIGO", rd("ART_CODIGO"))
 
