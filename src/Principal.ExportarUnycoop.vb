@@ -229,10 +229,10 @@ Partial Public Class principal
         Dim StockArticuloLineaVenta() As Integer
         Dim PvpLineaVenta() As Decimal
         Dim ImporteLineaVenta() As Decimal
-        Dim DescuentoLineaVenta() As Decimal
+        Dim PvpBrutoLineaVenta() As Decimal
         Try
-            ' Each array has RegistrosExportacionLineaVenta + 1 elements. Top 1000 keeps XId_Venta
-            ' at 1000 or less, so the index stays within 0 to 999.
+            ' Each array has RegistrosExportacionLineaVenta + 1 elements. Top 1000 keeps
+            ' XLineasGuardadas at 1000 or less, so the index stays within 0 to 999.
             ReDim IdOrigenLineaVenta(RegistrosExportacionLineaVenta)
             ReDim FechaOrigenLineaVenta(RegistrosExportacionLineaVenta)
             ReDim VendedorOrigenLineaVenta(RegistrosExportacionLineaVenta)
@@ -246,7 +246,7 @@ Partial Public Class principal
             ReDim StockArticuloLineaVenta(RegistrosExportacionLineaVenta)
             ReDim PvpLineaVenta(RegistrosExportacionLineaVenta)
             ReDim ImporteLineaVenta(RegistrosExportacionLineaVenta)
-            ReDim DescuentoLineaVenta(RegistrosExportacionLineaVenta)
+            ReDim PvpBrutoLineaVenta(RegistrosExportacionLineaVenta)
 
             ' The id is a four-character year followed by the sale number in its last six
             ' characters. Sales from an earlier year are read from the table named "Hst" plus that
@@ -259,9 +259,9 @@ Partial Public Class principal
             Dim TablaVentas As String = "Ventas"
             If CInt(IdYear) <> Year(Now) Then TablaVentas = "Hst" & IdYear
 
-            Dim XId_Venta As Integer = 0
+            Dim XLineasGuardadas As Integer = 0
             Dim XIdVentaActual As Decimal = 0
-            Dim XCounts As Integer = 0
+            Dim XLinea As Integer = 0
 
             Dim CadenaVentas As String
             Dim ConexionOrigen5 As New OleDb.OleDbConnection(CadenaUnycoop(TablaVentas))
@@ -289,30 +289,30 @@ Partial Public Class principal
             Dim TotalRegistros As Integer = variables.RegistrosExportacion + 2
             Dim XImporteVenta As Decimal
             Do While DatosLectura5.Read And ContaRegistros < TotalRegistros
-                XCounts = XCounts + 1
+                XLinea = XLinea + 1
                 XImporteVenta = 0
                 ' The sale total is taken only on the first line of each sale and is 0 on the
-                ' rest, so it is counted once per sale. XCounts numbers the lines within a sale,
+                ' rest, so it is counted once per sale. XLinea numbers the lines within a sale,
                 ' starting at 1.
                 If XIdVentaActual <> DatosLectura5.Item("Id_Venta") Then
                     XImporteVenta = DatosLectura5.Item("ImporteVentas") / 100
-                    XCounts = 1
+                    XLinea = 1
                     ContaRegistros = ContaRegistros + 1
                 End If
                 If ContaRegistros < TotalRegistros Then
                     XIdVentaActual = DatosLectura5.Item("Id_Venta")
                     Dim XId_FarmacoCN As String = ""
                     Dim XDescripcion As String = ""
-                    Dim SqlCodSubFam As String = "SELECT Top 1 Denominacion,Existencias FROM Farmacos Where Id_Farmaco = " & DatosLectura5.Item("Id_Farmaco")
+                    Dim SqlDenominacion As String = "SELECT Top 1 Denominacion,Existencias FROM Farmacos Where Id_Farmaco = " & DatosLectura5.Item("Id_Farmaco")
                     Try
                         Dim ConexionOrigen2 As New OleDb.OleDbConnection(CadenaUnycoop("Farmacos"))
                         Dim ComandoOrigen2 As OleDb.OleDbCommand
                         ConexionOrigen2.Open()
-                        ComandoOrigen2 = New OleDb.OleDbCommand(SqlCodSubFam, ConexionOrigen2)
+                        ComandoOrigen2 = New OleDb.OleDbCommand(SqlDenominacion, ConexionOrigen2)
                         Dim DatosLectura2 As OleDb.OleDbDataReader = ComandoOrigen2.ExecuteReader
                         If DatosLectura2.Read Then
                             ' Only a line whose product is found in Farmacos takes a slot.
-                            XId_Venta = XId_Venta + 1
+                            XLineasGuardadas = XLineasGuardadas + 1
                             XId_FarmacoCN = Ajustar6(DatosLectura5.Item("Id_Farmaco"))
                             XDescripcion = DatosLectura2.Item("Denominacion")
                             STOCK = 0
@@ -335,22 +335,22 @@ Partial Public Class principal
                                 ErrorGeneral("ERROR PRINCIPAL - EXPORTAR UNYCOP LINEA VENTA - COD BARRAS." & ex.ToString, 0)
                             End Try
 
-                            IdOrigenLineaVenta(XId_Venta - 1) = IdYear & Ajustar6(DatosLectura5.Item("Id_Venta"))
-                            FechaOrigenLineaVenta(XId_Venta - 1) = DatosLectura5.Item("Fecha")
-                            VendedorOrigenLineaVenta(XId_Venta - 1) = DatosLectura5.Item("Vendedor")
-                            PuestoOrigenLineaVenta(XId_Venta - 1) = DatosLectura5.Item("NPuesto")
-                            ImporteOrigenLineaVenta(XId_Venta - 1) = XImporteVenta
-                            RegistroOrigenLineaVenta(XId_Venta - 1) = XCounts
-                            ArticuloOrigenLineaVenta(XId_Venta - 1) = XId_FarmacoCN
-                            StockArticuloLineaVenta(XId_Venta - 1) = STOCK
-                            DenominacionArticuloLineaVenta(XId_Venta - 1) = XDescripcion
-                            EANarticuloLineaVenta(XId_Venta - 1) = EAN
-                            CantidadVendidaLineaVenta(XId_Venta - 1) = DatosLectura5.Item("Cantidad")
-                            PvpLineaVenta(XId_Venta - 1) = DatosLectura5.Item("PVP") / 100
+                            IdOrigenLineaVenta(XLineasGuardadas - 1) = IdYear & Ajustar6(DatosLectura5.Item("Id_Venta"))
+                            FechaOrigenLineaVenta(XLineasGuardadas - 1) = DatosLectura5.Item("Fecha")
+                            VendedorOrigenLineaVenta(XLineasGuardadas - 1) = DatosLectura5.Item("Vendedor")
+                            PuestoOrigenLineaVenta(XLineasGuardadas - 1) = DatosLectura5.Item("NPuesto")
+                            ImporteOrigenLineaVenta(XLineasGuardadas - 1) = XImporteVenta
+                            RegistroOrigenLineaVenta(XLineasGuardadas - 1) = XLinea
+                            ArticuloOrigenLineaVenta(XLineasGuardadas - 1) = XId_FarmacoCN
+                            StockArticuloLineaVenta(XLineasGuardadas - 1) = STOCK
+                            DenominacionArticuloLineaVenta(XLineasGuardadas - 1) = XDescripcion
+                            EANarticuloLineaVenta(XLineasGuardadas - 1) = EAN
+                            CantidadVendidaLineaVenta(XLineasGuardadas - 1) = DatosLectura5.Item("Cantidad")
+                            PvpLineaVenta(XLineasGuardadas - 1) = DatosLectura5.Item("PVP") / 100
                             ' Amounts are stored in hundredths. The line amount is net of its
                             ' discount, so an Importe of 1500 with a DescLin of 300 gives 12.00.
-                            ImporteLineaVenta(XId_Venta - 1) = (DatosLectura5.Item("ImporteLinea") - DatosLectura5.Item("DescuentoLinea")) / 100
-                            DescuentoLineaVenta(XId_Venta - 1) = DatosLectura5.Item("PVP") / 100
+                            ImporteLineaVenta(XLineasGuardadas - 1) = (DatosLectura5.Item("ImporteLinea") - DatosLectura5.Item("DescuentoLinea")) / 100
+                            PvpBrutoLineaVenta(XLineasGuardadas - 1) = DatosLectura5.Item("PVP") / 100
                         End If
                         DatosLectura2.Close()
                         ConexionOrigen2.Close()
@@ -363,8 +363,8 @@ Partial Public Class principal
             ConexionOrigen5.Close()
             Dim X As Integer
 
-            For X = 0 To XId_Venta - 1
-                ActualizarIdLineaVenta(IdOrigenLineaVenta(X), FechaOrigenLineaVenta(X), VendedorOrigenLineaVenta(X), PuestoOrigenLineaVenta(X), ImporteOrigenLineaVenta(X), RegistroOrigenLineaVenta(X), ArticuloOrigenLineaVenta(X), StockArticuloLineaVenta(X), DenominacionArticuloLineaVenta(X), EANarticuloLineaVenta(X), CantidadVendidaLineaVenta(X), PvpLineaVenta(X), ImporteLineaVenta(X), DescuentoLineaVenta(X))
+            For X = 0 To XLineasGuardadas - 1
+                ActualizarIdLineaVenta(IdOrigenLineaVenta(X), FechaOrigenLineaVenta(X), VendedorOrigenLineaVenta(X), PuestoOrigenLineaVenta(X), ImporteOrigenLineaVenta(X), RegistroOrigenLineaVenta(X), ArticuloOrigenLineaVenta(X), StockArticuloLineaVenta(X), DenominacionArticuloLineaVenta(X), EANarticuloLineaVenta(X), CantidadVendidaLineaVenta(X), PvpLineaVenta(X), ImporteLineaVenta(X), PvpBrutoLineaVenta(X))
             Next
             ' When reading a past year's table returned at most one sale, a marker line with
             ' product "MARCAR" is written. It has the id of the next year plus Ajustar6("1") and
