@@ -13,24 +13,24 @@ Partial Public Class principal
         Dim cm As OleDbCommand
         Dim dr As OleDbDataReader
         Dim UltimoCodigoBarras As String
-        Dim strStockReal As Integer
-        Dim strStockIdeal As Integer = 0
-        Dim Exportacion(variables.RegistrosExportacion) As String
-        Dim UnycoP(variables.RegistrosExportacion) As String
-        Dim UnycoT(variables.RegistrosExportacion) As String
+        Dim StockReal As Integer
+        Dim StockIdeal As Integer = 0
+        Dim ArrCodigo(variables.RegistrosExportacion) As String
+        Dim ArrEan(variables.RegistrosExportacion) As String
+        Dim ArrDescripcion(variables.RegistrosExportacion) As String
         Dim ArrPVP(variables.RegistrosExportacion) As Decimal
         Dim ArrPC(variables.RegistrosExportacion) As Decimal
-        Dim LongStockReal(variables.RegistrosExportacion) As Integer
-        Dim LongStockIdeal(variables.RegistrosExportacion) As Integer
-        Dim Long1 As Integer
+        Dim ArrStockReal(variables.RegistrosExportacion) As Integer
+        Dim ArrStockIdeal(variables.RegistrosExportacion) As Integer
+        Dim UltimoIdFarmaco As Integer
         variables.RegistrosExportados = 0
-        Long1 = variables.UltimoCN
+        UltimoIdFarmaco = variables.UltimoCN
         ' The counter is raised before it is used, so the loop makes at most RegistrosExportacion
         ' + 1 passes and fills at most indexes 0 to RegistrosExportacion, the arrays' upper bound.
         While variables.RegistrosExportados <= variables.RegistrosExportacion
             variables.RegistrosExportados += 1
-            strStockReal = 0
-            strStockIdeal = 0
+            StockReal = 0
+            StockIdeal = 0
             UltimaDescripcion = ""
             Dim decPVP As Decimal = 0
             Dim decPC As Decimal = 0
@@ -39,19 +39,19 @@ Partial Public Class principal
                 cnHelp.Open()
                 sql = "SELECT Top 1 Id_Farmaco,denominacion,existencias,Stock,pvp,pvf,pcmedio,PC_U_Entrada "
                 sql += "FROM Farmacos "
-                ' Each pass fetches only the next product above Long1, so products are walked in
-                ' ID_Farmaco order. Rows with negative stock are skipped.
-                sql += "Where ID_Farmaco > " & Long1
+                ' Each pass fetches only the next product above UltimoIdFarmaco, so products are
+                ' walked in ID_Farmaco order. Rows with negative stock are skipped.
+                sql += "Where ID_Farmaco > " & UltimoIdFarmaco
                 sql += " And stock >= 0"
                 sql += " Order by ID_Farmaco"
                 cm = New OleDbCommand(sql, cnHelp)
                 dr = cm.ExecuteReader
                 If dr.Read() Then
-                    Long1 = dr.Item("Id_Farmaco")
-                    variables.UltimoCN = (Ajustar6(Long1))
+                    UltimoIdFarmaco = dr.Item("Id_Farmaco")
+                    variables.UltimoCN = (Ajustar6(UltimoIdFarmaco))
                     If Not IsDBNull(dr.Item("denominacion")) Then UltimaDescripcion = Strings.Left(QuitarSignos(dr.Item("denominacion")), 45)
-                    If Not IsDBNull(dr.Item("existencias")) Then strStockReal = dr.Item("existencias")
-                    If Not IsDBNull(dr.Item("stock")) Then strStockIdeal = dr.Item("stock")
+                    If Not IsDBNull(dr.Item("existencias")) Then StockReal = dr.Item("existencias")
+                    If Not IsDBNull(dr.Item("stock")) Then StockIdeal = dr.Item("stock")
                     ' Prices are divided by 100 and rounded to two decimals, so 1250 becomes
                     ' 12.50.
                     If Not IsDBNull(dr.Item("pvp")) Then decPVP = FormatNumber(dr.Item("pvp") / 100, 2)
@@ -69,20 +69,20 @@ Partial Public Class principal
                         End If
                     End If
                 Else
-                    ' With no product above Long1, the batch ends without this pass's slot and the
-                    ' next run starts again from the first product.
-                    Long1 = 0
-                    variables.UltimoCN = Ajustar6(Long1)
+                    ' With no product above UltimoIdFarmaco, the batch ends without this pass's slot
+                    ' and the next run starts again from the first product.
+                    UltimoIdFarmaco = 0
+                    variables.UltimoCN = Ajustar6(UltimoIdFarmaco)
                     variables.RegistrosExportados = variables.RegistrosExportados - 1
                 End If
                 dr.Close()
                 cnHelp.Close()
             Catch ex As Exception
-                ErrorGeneral("ERROR PRINCIPAL - EXPORTAR UNYCOP DATOS DEL ARTICULO (" & Ajustar6(Long1) & "). UltimoCN = " & variables.UltimoCN & ". Descripcion = " & UltimaDescripcion & ". Stock= " & strStockReal & ". PVP= " & decPVP & ". PUC= " & decPC & "." & ex.ToString, 0)
+                ErrorGeneral("ERROR PRINCIPAL - EXPORTAR UNYCOP DATOS DEL ARTICULO (" & Ajustar6(UltimoIdFarmaco) & "). UltimoCN = " & variables.UltimoCN & ". Descripcion = " & UltimaDescripcion & ". Stock= " & StockReal & ". PVP= " & decPVP & ". PUC= " & decPC & "." & ex.ToString, 0)
                 variables.RegistrosExportados = variables.RegistrosExportados - 1
                 Exit While
             End Try
-            If Long1 = 0 Then Exit While
+            If UltimoIdFarmaco = 0 Then Exit While
             UltimoCodigoBarras = ""
             Try
                 Dim cnCodBarras As OleDbConnection
@@ -91,7 +91,7 @@ Partial Public Class principal
                 Dim drCodBarras As OleDbDataReader
                 cnCodBarras = New OleDbConnection(CadenaUnycoop("Tablas"))
                 cnCodBarras.Open()
-                sqlCodBarras = "SELECT Cod_Barra  FROM Codigo_Barra where ID_Farmaco = " & Long1
+                sqlCodBarras = "SELECT Cod_Barra  FROM Codigo_Barra where ID_Farmaco = " & UltimoIdFarmaco
                 cmCodBarras = New OleDbCommand(sqlCodBarras, cnCodBarras)
                 drCodBarras = cmCodBarras.ExecuteReader
                 ' When a product has several barcodes, the last non-null one read wins. With none,
@@ -105,41 +105,40 @@ Partial Public Class principal
                 ErrorGeneral("ERROR PRINCIPAL - EXPORTAR UNYCOP - COD BARRAS." & ex.ToString, 0)
             End Try
             Try
-                Exportacion(variables.RegistrosExportados - 1) = variables.UltimoCN
-                UnycoT(variables.RegistrosExportados - 1) = Strings.Left(QuitarSignos(UltimaDescripcion), 200)
-                UnycoP(variables.RegistrosExportados - 1) = UltimoCodigoBarras
+                ArrCodigo(variables.RegistrosExportados - 1) = variables.UltimoCN
+                ArrDescripcion(variables.RegistrosExportados - 1) = Strings.Left(QuitarSignos(UltimaDescripcion), 200)
+                ArrEan(variables.RegistrosExportados - 1) = UltimoCodigoBarras
                 ArrPVP(variables.RegistrosExportados - 1) = decPVP
                 ArrPC(variables.RegistrosExportados - 1) = decPC
-                LongStockReal(variables.RegistrosExportados - 1) = strStockReal
-                LongStockIdeal(variables.RegistrosExportados - 1) = strStockIdeal
+                ArrStockReal(variables.RegistrosExportados - 1) = StockReal
+                ArrStockIdeal(variables.RegistrosExportados - 1) = StockIdeal
             Catch ex As Exception
                 ErrorGeneral("ERROR PRINCIPAL - EXPORTAR UNYCOP - LLENANDO MATRIZ." & ex.ToString, 0)
             End Try
         End While
         'UPDATES
         For i = 0 To variables.RegistrosExportados - 1
-            ActualizarArticu(Exportacion(i), Strings.Left(QuitarSignos(UnycoT(i)), 200), UnycoP(i), ArrPVP(i), ArrPC(i), LongStockReal(i), 0, LongStockIdeal(i))
+            ActualizarArticu(ArrCodigo(i), Strings.Left(QuitarSignos(ArrDescripcion(i)), 200), ArrEan(i), ArrPVP(i), ArrPC(i), ArrStockReal(i), 0, ArrStockIdeal(i))
         Next i
         Try
-            Const num As Integer = 1000
             Dim cnHelp1 As OleDbConnection
             Dim sql1 As String
             Dim cm1 As OleDbCommand
             Dim dr1 As OleDbDataReader
-            Dim IdVenta(num) As String
-            Dim Fecha(num) As Date
-            Dim Vendedor(num) As String
-            Dim TPV(num) As String
-            Dim Importe2(num) As Decimal
-            Dim Linea(num) As Integer
-            Dim IdFarmaco2(num) As String
-            Dim StockReal2(num) As Integer
-            Dim denominacion2(num) As String
-            Dim Ean13b(num) As String
-            Dim cantidad2(num) As Integer
-            Dim PVP2(num) As Decimal
-            Dim importeLinea(num) As Decimal
-            Dim PVPACC(num) As Decimal
+            Dim IdVenta(RegistrosExportacionLineaVenta) As String
+            Dim Fecha(RegistrosExportacionLineaVenta) As Date
+            Dim Vendedor(RegistrosExportacionLineaVenta) As String
+            Dim TPV(RegistrosExportacionLineaVenta) As String
+            Dim Importe2(RegistrosExportacionLineaVenta) As Decimal
+            Dim Linea(RegistrosExportacionLineaVenta) As Integer
+            Dim IdFarmaco2(RegistrosExportacionLineaVenta) As String
+            Dim StockReal2(RegistrosExportacionLineaVenta) As Integer
+            Dim denominacion2(RegistrosExportacionLineaVenta) As String
+            Dim Ean13b(RegistrosExportacionLineaVenta) As String
+            Dim cantidad2(RegistrosExportacionLineaVenta) As Integer
+            Dim PVP2(RegistrosExportacionLineaVenta) As Decimal
+            Dim importeLinea(RegistrosExportacionLineaVenta) As Decimal
+            Dim PVPACC(RegistrosExportacionLineaVenta) As Decimal
             Dim ultimoId1 As String = DevolverUltimoIdVentaUnicop()
             ' The last sale id is four year characters followed by six sale digits, the same
             ' layout built for IdVenta below. If the year part is not numeric, CInt throws and the
@@ -175,13 +174,13 @@ Partial Public Class principal
             ' RegistrosExportacionLineaVenta.
             While (dr1.Read()) And (reg1 < LimiteRegistros)
                 id1 = id1 + 1
-                Dim strLinea As Decimal = 0
+                Dim TotalVenta As Decimal = 0
                 ' UltimoIdVenta1 starts at 0, so the first row read always opens a new sale and
                 ' resets id1 to 1.
                 If UltimoIdVenta1 <> dr1.Item("Id_Venta") Then
                     ' The sale total is set only on the first line of each sale. Its other lines
                     ' carry 0, so the total is counted once.
-                    strLinea = dr1.Item("ImporteVentas") / 100
+                    TotalVenta = dr1.Item("ImporteVentas") / 100
                     id1 = 1
                     reg1 = reg1 + 1
                 End If
@@ -207,8 +206,8 @@ Partial Public Class principal
                             contadorreg = contadorreg + 1
                             IdFarmaco = Ajustar6(dr1.Item("Id_Farmaco"))
                             denominacion = drDenominacion1.Item("Denominacion")
-                            strStockReal = 0
-                            If Not IsDBNull(drDenominacion1.Item("existencias")) Then strStockReal = drDenominacion1.Item("existencias")
+                            StockReal = 0
+                            If Not IsDBNull(drDenominacion1.Item("existencias")) Then StockReal = drDenominacion1.Item("existencias")
                             'EAN13
                             EAN = ""
                             Try
@@ -235,10 +234,10 @@ Partial Public Class principal
                             Fecha(contadorreg - 1) = dr1.Item("Fecha")
                             Vendedor(contadorreg - 1) = dr1.Item("Vendedor")
                             TPV(contadorreg - 1) = dr1.Item("NPuesto")
-                            Importe2(contadorreg - 1) = strLinea
+                            Importe2(contadorreg - 1) = TotalVenta
                             Linea(contadorreg - 1) = id1
                             IdFarmaco2(contadorreg - 1) = IdFarmaco
-                            StockReal2(contadorreg - 1) = strStockReal
+                            StockReal2(contadorreg - 1) = StockReal
                             denominacion2(contadorreg - 1) = denominacion
                             Ean13b(contadorreg - 1) = EAN
                             cantidad2(contadorreg - 1) = dr1.Item("Cantidad")
