@@ -28,10 +28,10 @@ Partial Public Class principal
             Dim ArregloExportarCN(RegistrosExportacion) As String
             Dim ArregloExportarDenominacion(RegistrosExportacion) As String
             Dim ArregloExportarEAN(RegistrosExportacion) As String
-            Dim ArregloPCV(RegistrosExportacion) As Decimal
+            Dim ArregloPVP(RegistrosExportacion) As Decimal
             Dim ArregloPCM(RegistrosExportacion) As Decimal
-            Dim ArregloOstenidos(RegistrosExportacion) As Integer
-            Dim ArregloVendidos(RegistrosExportacion) As Integer
+            Dim ArregloExistencias(RegistrosExportacion) As Integer
+            Dim ArregloStock(RegistrosExportacion) As Integer
             Dim UltimoId As Integer
             ' Reading resumes after the product recorded in UltimoCN.
             UltimoId = UltimoCN
@@ -40,8 +40,8 @@ Partial Public Class principal
             ' are filled, matching the arrays' inclusive upper bound.
             While RegistrosExportados <= RegistrosExportacion
                 RegistrosExportados = RegistrosExportados + 1
-                Dim Obtenidos As Integer
-                Obtenidos = 0
+                Dim Existencias As Integer
+                Existencias = 0
                 Dim PVP As Decimal
                 PVP = 0
                 Dim PCM As Decimal
@@ -68,7 +68,7 @@ Partial Public Class principal
                             Denominacion = Strings.Left(QuitarSignos(reader("denominacion")), 45)
                         End If
                         If Not IsDBNull(reader("existencias")) Then
-                            Obtenidos = reader("existencias")
+                            Existencias = reader("existencias")
                         End If
                         If Not IsDBNull(reader("stock")) Then
                             Stock = reader("stock")
@@ -104,7 +104,7 @@ Partial Public Class principal
                     command.Dispose()
                     connection.Dispose()
                 Catch ex As Exception
-                    ErrorGeneral("ERROR PRINCIPAL - EXPORTAR UNYCOP ODBC DATOS DEL ARTICULO (" & Ajustar6(UltimoId) & "). UltimoCN = " & UltimoCN & ". Descripcion = " & Denominacion & ". Stock= " & Obtenidos & ". PVP= " & PVP & ". PUC= " & PCM & "." & ex.ToString, 0)
+                    ErrorGeneral("ERROR PRINCIPAL - EXPORTAR UNYCOP ODBC DATOS DEL ARTICULO (" & Ajustar6(UltimoId) & "). UltimoCN = " & UltimoCN & ". Descripcion = " & Denominacion & ". Stock= " & Existencias & ". PVP= " & PVP & ". PUC= " & PCM & "." & ex.ToString, 0)
                     RegistrosExportados = RegistrosExportados - 1
                     Exit While
                 End Try
@@ -136,10 +136,10 @@ Partial Public Class principal
                     ArregloExportarCN(RegistrosExportados - 1) = UltimoCN
                     ArregloExportarDenominacion(RegistrosExportados - 1) = Strings.Left(QuitarSignos(Denominacion), 200)
                     ArregloExportarEAN(RegistrosExportados - 1) = CodigoBarra
-                    ArregloPCV(RegistrosExportados - 1) = PVP
+                    ArregloPVP(RegistrosExportados - 1) = PVP
                     ArregloPCM(RegistrosExportados - 1) = PCM
-                    ArregloOstenidos(RegistrosExportados - 1) = Obtenidos
-                    ArregloVendidos(RegistrosExportados - 1) = Stock
+                    ArregloExistencias(RegistrosExportados - 1) = Existencias
+                    ArregloStock(RegistrosExportados - 1) = Stock
                 Catch ex As Exception
                     ErrorGeneral("ERROR PRINCIPAL - EXPORTAR UNYCOP ODBC - LLENANDO MATRIZ." & ex.ToString, 0)
                 End Try
@@ -148,7 +148,7 @@ Partial Public Class principal
             ' Writes start only after all reads are done, so no source connection is open during
             ' ActualizarArticu.
             For i = 0 To RegistrosExportados - 1
-                ActualizarArticu(ArregloExportarCN(i), Strings.Left(QuitarSignos(ArregloExportarDenominacion(i)), 200), ArregloExportarEAN(i), ArregloPCV(i), ArregloPCM(i), ArregloOstenidos(i), 0, ArregloVendidos(i))
+                ActualizarArticu(ArregloExportarCN(i), Strings.Left(QuitarSignos(ArregloExportarDenominacion(i)), 200), ArregloExportarEAN(i), ArregloPVP(i), ArregloPCM(i), ArregloExistencias(i), 0, ArregloStock(i))
             Next
             'LINEA DE VENTA SQL
             Try
@@ -158,9 +158,9 @@ Partial Public Class principal
                 Dim ArregloExportarVendedor(RegistrosExportacionLineaVenta) As String
                 Dim ArregloExportarIdDispensadora(RegistrosExportacionLineaVenta) As String
                 Dim ArregloExportarImporte(RegistrosExportacionLineaVenta) As Decimal
-                Dim ArregloExportarCantidadTotalLineas(RegistrosExportacionLineaVenta) As Integer
+                Dim ArregloExportarIdLinea(RegistrosExportacionLineaVenta) As Integer
                 Dim ArregloExportarCN_SQL(RegistrosExportacionLineaVenta) As String
-                Dim ArregloExportarCN_Obtenidos(RegistrosExportacionLineaVenta) As Integer
+                Dim ArregloExportarStock(RegistrosExportacionLineaVenta) As Integer
                 Dim ArregloExportarDenominacion_SQL(RegistrosExportacionLineaVenta) As String
                 Dim ArregloExportarEAN_SQL(RegistrosExportacionLineaVenta) As String
                 Dim ArregloExportarCantidadLinea(RegistrosExportacionLineaVenta) As Integer
@@ -169,22 +169,22 @@ Partial Public Class principal
                 Dim ArregloExportarPV(RegistrosExportacionLineaVenta) As Decimal
 
                 Dim SqlSelect As String
-                Dim V_UltimoIdLinea As Decimal
-                Dim UltimoIdLinea As String
-                UltimoIdLinea = DevolverUltimoIdVentaUnicop()
-                Dim UltimoAño As String = Strings.Left(UltimoIdLinea, 4)
-                V_UltimoIdLinea = Strings.Right(UltimoIdLinea, 6)
+                Dim UltimoIdVentaNum As Decimal
+                Dim UltimoIdVenta As String
+                UltimoIdVenta = DevolverUltimoIdVentaUnicop()
+                Dim UltimoAño As String = Strings.Left(UltimoIdVenta, 4)
+                UltimoIdVentaNum = Strings.Right(UltimoIdVenta, 6)
                 Dim RegistrosExportados_SQL As Integer
                 RegistrosExportados_SQL = 0
                 Dim UltimaVenta As Decimal
                 UltimaVenta = 0
-                Dim RegistroExportado As Integer
-                RegistroExportado = 0
+                Dim LineaVenta As Integer
+                LineaVenta = 0
                 SqlSelect = "SELECT Top " & RegistrosExportacionLineaVenta & " Ventas.Id_Venta,Fecha,Vendedor,NPuesto,Ventas.Importe as ImporteVentas,ID_Farmaco,Cantidad,PVP,LIneas_Venta.Importe As ImporteLinea "
                 SqlSelect = SqlSelect & " FROM Ventas INNER JOIN Lineas_Venta "
                 SqlSelect = SqlSelect & " ON Ventas.Id_Venta = Lineas_Venta.Id_Venta "
                 SqlSelect = SqlSelect & " where (Tipo = 1 OR Tipo = 2 OR Tipo = 3) "
-                SqlSelect = SqlSelect & " And  Ventas.Id_Venta > " & V_UltimoIdLinea & " "
+                SqlSelect = SqlSelect & " And  Ventas.Id_Venta > " & UltimoIdVentaNum & " "
                 ' Only sales dated inside the stored year are read. The # date literals bound the
                 ' range from the first day of that year up to, but not including, the first day of
                 ' the next.
@@ -205,37 +205,37 @@ Partial Public Class principal
                 ' And does not short-circuit, so Read is called even on the pass where the sale
                 ' cap ends the loop.
                 While reader.Read() And NumeroVentas < TopeRegistros
-                    RegistroExportado = RegistroExportado + 1
+                    LineaVenta = LineaVenta + 1
                     Dim ImporteVenta As Decimal
                     ImporteVenta = 0
                     ' Lines arrive grouped by sale, so a change of Id_Venta marks the first line
                     ' of a new sale. Only that line carries the sale total; the other lines keep
-                    ' 0, so the total is counted once. RegistroExportado restarts at 1 and gives
+                    ' 0, so the total is counted once. LineaVenta restarts at 1 and gives
                     ' each line's position inside its sale.
                     If UltimaVenta <> reader("Id_Venta") Then
                         ' The amount comes in cents and is converted to units.
                         ImporteVenta = reader("ImporteVentas") / 100
-                        RegistroExportado = 1
+                        LineaVenta = 1
                         NumeroVentas = NumeroVentas + 1
                     End If
                     If NumeroVentas < TopeRegistros Then
                         UltimaVenta = reader("Id_Venta")
-                        Dim CN_Obtenidos As String = ""
+                        Dim CodigoArticulo As String = ""
                         Dim Denominacion_SQL As String = ""
-                        Dim Mostrar2 As String
+                        Dim SqlDenominacion As String
                         ' Product details come through a separate connection while the sales
                         ' reader stays open.
-                        Mostrar2 = "SELECT Top 1 Denominacion,Existencias FROM Farmacos Where Id_Farmaco = " & reader("Id_Farmaco")
+                        SqlDenominacion = "SELECT Top 1 Denominacion,Existencias FROM Farmacos Where Id_Farmaco = " & reader("Id_Farmaco")
                         Try
                             Dim connection1 As New OdbcConnection(CadenaUnycopODBC("Farmacos"))
-                            Dim command1 As New OdbcCommand(Mostrar2, connection1)
+                            Dim command1 As New OdbcCommand(SqlDenominacion, connection1)
                             connection1.Open()
                             Dim reader1 As OdbcDataReader = command1.ExecuteReader()
                             ' A line whose product is not found in Farmacos is not stored and takes
                             ' no slot.
                             If reader1.Read() Then
                                 RegistrosExportados_SQL = RegistrosExportados_SQL + 1
-                                CN_Obtenidos = Ajustar6(reader("Id_Farmaco"))
+                                CodigoArticulo = Ajustar6(reader("Id_Farmaco"))
                                 Denominacion_SQL = reader1("Denominacion")
                                 Dim Stock As Integer
                                 Stock = 0
@@ -269,9 +269,9 @@ Partial Public Class principal
                                 ArregloExportarVendedor(RegistrosExportados_SQL - 1) = reader("Vendedor")
                                 ArregloExportarIdDispensadora(RegistrosExportados_SQL - 1) = reader("NPuesto")
                                 ArregloExportarImporte(RegistrosExportados_SQL - 1) = ImporteVenta
-                                ArregloExportarCantidadTotalLineas(RegistrosExportados_SQL - 1) = RegistroExportado
-                                ArregloExportarCN_SQL(RegistrosExportados_SQL - 1) = CN_Obtenidos
-                                ArregloExportarCN_Obtenidos(RegistrosExportados_SQL - 1) = Stock
+                                ArregloExportarIdLinea(RegistrosExportados_SQL - 1) = LineaVenta
+                                ArregloExportarCN_SQL(RegistrosExportados_SQL - 1) = CodigoArticulo
+                                ArregloExportarStock(RegistrosExportados_SQL - 1) = Stock
                                 ArregloExportarDenominacion_SQL(RegistrosExportados_SQL - 1) = Denominacion_SQL
                                 ArregloExportarEAN_SQL(RegistrosExportados_SQL - 1) = CodigoBarra_SQL
                                 ArregloExportarCantidadLinea(RegistrosExportados_SQL - 1) = reader("Cantidad")
@@ -284,7 +284,7 @@ Partial Public Class principal
                             command1.Dispose()
                             connection1.Dispose()
                         Catch ex As Exception
-                            ErrorGeneral("FALLA EXPORTACIONES ACTUALIZAR PUNTOS UNYCOP ODBC -  DENOMINACION. SQL=" & Mostrar2 & "" & ex.ToString, 0)
+                            ErrorGeneral("FALLA EXPORTACIONES ACTUALIZAR PUNTOS UNYCOP ODBC -  DENOMINACION. SQL=" & SqlDenominacion & "" & ex.ToString, 0)
                         End Try
                     End If
                 End While
@@ -294,8 +294,8 @@ Partial Public Class principal
                 connection.Dispose()
                 Dim k As Integer
                 For k = 0 To RegistrosExportados_SQL - 1
-                    ActualizarIdLineaVenta(ArregloExportarIdLineaVenta(k), ArregloExportarFecha(k), ArregloExportarVendedor(k), ArregloExportarIdDispensadora(k), ArregloExportarImporte(k), ArregloExportarCantidadTotalLineas(k), ArregloExportarCN_SQL(k),
-                     ArregloExportarCN_Obtenidos(k), ArregloExportarDenominacion_SQL(k), ArregloExportarEAN_SQL(k), ArregloExportarCantidadLinea(k), ArregloExportarImporteUnitario(k),
+                    ActualizarIdLineaVenta(ArregloExportarIdLineaVenta(k), ArregloExportarFecha(k), ArregloExportarVendedor(k), ArregloExportarIdDispensadora(k), ArregloExportarImporte(k), ArregloExportarIdLinea(k), ArregloExportarCN_SQL(k),
+                     ArregloExportarStock(k), ArregloExportarDenominacion_SQL(k), ArregloExportarEAN_SQL(k), ArregloExportarCantidadLinea(k), ArregloExportarImporteUnitario(k),
                      ArregloExportarImporteLinea(k), ArregloExportarPV(k))
                 Next
             Catch ex As Exception
