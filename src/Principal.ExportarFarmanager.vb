@@ -12,12 +12,12 @@ Partial Public Class principal
     Public Sub ExportarFarmanager()
         Try
 
-            Dim UltimoCN As Decimal
+            Dim UltimoId As Decimal
             Dim sSql As String
             Dim CodigoArti As String
 
-            Dim Articulo As String
-            Dim PUC As Decimal
+            Dim Eans As String
+            Dim PVP As Decimal
 
             Dim objReaderLocal As MySqlDataReader
             Dim objCommandLocal As MySqlCommand
@@ -25,7 +25,7 @@ Partial Public Class principal
 
             ' The stored cursor must be numeric, or CLng throws and the whole export is skipped.
             ' Only articles with a greater idarticulo are read.
-            UltimoCN = CLng(variables.UltimoCN)
+            UltimoId = CLng(variables.UltimoCN)
             variables.RegistrosExportados = 0
 
             objConnectionLocal = New MySqlConnection(variables.CadenaLocal)
@@ -40,7 +40,7 @@ Partial Public Class principal
                 sSql = sSql & " ORDER BY ges101.idarticulo LIMIT " & RegistrosExportacionLineaVenta & ""
 
                 objCommandLocal = New MySqlCommand(sSql, objConnectionLocal)
-                objCommandLocal.Parameters.AddWithValue("@UltimoCN", UltimoCN)
+                objCommandLocal.Parameters.AddWithValue("@UltimoCN", UltimoId)
 
                 ' This reader keeps objConnectionLocal busy until it is closed. MySqlConnection
                 ' allows only one open reader per connection, so each nested lookup below opens
@@ -52,16 +52,16 @@ Partial Public Class principal
 
                     variables.RegistrosExportados += 1
 
-                    UltimoCN = CLng(objReaderLocal.Item("idarticulo"))
+                    UltimoId = CLng(objReaderLocal.Item("idarticulo"))
                     ' The first nonzero of bpvp1 to bpvp4 is used. If all four are 0, the price
                     ' sent is 0.
-                    PUC = objReaderLocal.Item("bpvp1")
-                    If PUC = 0 Then
-                        PUC = objReaderLocal.Item("bpvp2")
-                        If PUC = 0 Then
-                            PUC = objReaderLocal.Item("bpvp3")
-                            If PUC = 0 Then
-                                PUC = objReaderLocal.Item("bpvp4")
+                    PVP = objReaderLocal.Item("bpvp1")
+                    If PVP = 0 Then
+                        PVP = objReaderLocal.Item("bpvp2")
+                        If PVP = 0 Then
+                            PVP = objReaderLocal.Item("bpvp3")
+                            If PVP = 0 Then
+                                PVP = objReaderLocal.Item("bpvp4")
                             End If
                         End If
                     End If
@@ -75,7 +75,7 @@ Partial Public Class principal
                         CodigoArti = Strings.Left(CodigoArti, 6)
                     End If
 
-                    Articulo = "EAN" & objReaderLocal.Item("ccodigo")
+                    Eans = "EAN" & objReaderLocal.Item("ccodigo")
                     ' variables.UltimoCN briefly holds the six-character article code so it can be
                     ' passed to ActualizarArticu. It gets the numeric id cursor back after the
                     ' loop.
@@ -85,37 +85,36 @@ Partial Public Class principal
                     ' Only 13-character codes look for extra barcodes. Up to 35 other 13-character
                     ' codes that differ from the main one are appended as "EAN<code>".
                     If Len(objReaderLocal.Item("ccodigo")) = 13 Then
-                        Dim objConnectionLineas As New MySqlConnection(variables.CadenaLocal)
+                        Dim objConnectionEans As New MySqlConnection(variables.CadenaLocal)
                         Try
-                            objConnectionLineas.Open()
-                            Dim sQueryLineas As String
-                            Dim objCommandLineasVenta As MySqlCommand
-                            Dim objReaderLineasVenta As MySqlDataReader
-                            sQueryLineas = "SELECT ccodigo FROM ges103 WHERE idarticulo = @idarticulo LIMIT 35 "
-                            objCommandLineasVenta = New MySqlCommand(sQueryLineas, objConnectionLineas)
-                            objCommandLineasVenta.Parameters.AddWithValue("@idarticulo", UltimoCN)
-                            objReaderLineasVenta = objCommandLineasVenta.ExecuteReader
-                            Do While objReaderLineasVenta.Read
-                                If Len(objReaderLineasVenta.Item("ccodigo")) = 13 Then
-                                    If CStr(objReaderLocal.Item("ccodigo")) <> CStr(objReaderLineasVenta.Item("ccodigo")) Then
-                                        Articulo = Articulo & "EAN" & objReaderLineasVenta.Item("ccodigo")
+                            objConnectionEans.Open()
+                            Dim sQueryEans As String
+                            Dim objCommandEans As MySqlCommand
+                            Dim objReaderEans As MySqlDataReader
+                            sQueryEans = "SELECT ccodigo FROM ges103 WHERE idarticulo = @idarticulo LIMIT 35 "
+                            objCommandEans = New MySqlCommand(sQueryEans, objConnectionEans)
+                            objCommandEans.Parameters.AddWithValue("@idarticulo", UltimoId)
+                            objReaderEans = objCommandEans.ExecuteReader
+                            Do While objReaderEans.Read
+                                If Len(objReaderEans.Item("ccodigo")) = 13 Then
+                                    If CStr(objReaderLocal.Item("ccodigo")) <> CStr(objReaderEans.Item("ccodigo")) Then
+                                        Eans = Eans & "EAN" & objReaderEans.Item("ccodigo")
                                     End If
                                 End If
                             Loop
-                            objReaderLineasVenta.Close()
-                            objConnectionLineas.Close()
+                            objReaderEans.Close()
+                            objConnectionEans.Close()
                         Finally
-                            If Not objConnectionLineas Is Nothing Then objConnectionLineas.Dispose()
+                            If Not objConnectionEans Is Nothing Then objConnectionEans.Dispose()
                         End Try
                     End If
 
-                    ' The local PUC holds the retail price and is passed as PVP, while bpmf is
-                    ' passed as PUC. Minimum and maximum stock are always sent as 0.
+                    ' bpmf is passed as PUC. Minimum and maximum stock are always sent as 0.
                     ActualizarArticu(
                         variables.UltimoCN,
                         Strings.Left(QuitarSignos(objReaderLocal.Item("cnombre")), 200),
-                        Articulo,
-                        PUC,
+                        Eans,
+                        PVP,
                         objReaderLocal.Item("bpmf"),
                         objReaderLocal.Item("istock"),
                         0, 0
@@ -134,7 +133,7 @@ Partial Public Class principal
 
             ' The cursor saved for the next run is the last idarticulo read. If no rows were read,
             ' it stays at the starting value.
-            variables.UltimoCN = Ajustar6(UltimoCN)
+            variables.UltimoCN = Ajustar6(UltimoId)
 
             ' This call sits outside the inner Try, so if it throws, the outer Catch takes over
             ' and both the sales export and GrabarTablaExportaciones are skipped. If the reply is
@@ -170,11 +169,11 @@ Partial Public Class principal
                     ' contadorVenta counts distinct sales, not lines. A line is sent only while
                     ' the counter is below this limit, so RegistrosExportacion + 1 sales are sent
                     ' at most. For example, 10 gives a limit of 12, and sales 1 to 11 are sent.
-                    Dim RegistrosEXportarLineaVenta As Integer = variables.RegistrosExportacion + 2
+                    Dim RegistrosExportarLineaVenta As Integer = variables.RegistrosExportacion + 2
 
                     Dim IdLinea As Integer = 0
 
-                    Do While readerLineaVenta.Read And contadorVenta < RegistrosEXportarLineaVenta
+                    Do While readerLineaVenta.Read And contadorVenta < RegistrosExportarLineaVenta
                         Dim TotalVenta As Decimal = 0
                         ' Only the first line of each sale carries TotalVenta; later lines of the
                         ' same sale send 0. IdLinea restarts at 1 for each new idoperacion.
@@ -185,7 +184,7 @@ Partial Public Class principal
                         End If
 
 
-                        If contadorVenta < RegistrosEXportarLineaVenta Then
+                        If contadorVenta < RegistrosExportarLineaVenta Then
                             IdLinea = IdLinea + 1
                             UltimoIdVentaLineaExportado = readerLineaVenta.Item("idoperacion")
 
@@ -249,24 +248,22 @@ Partial Public Class principal
                                 ErrorGeneral("ERROR PRINCIPAL - EXPORTAR FARMANAGER: NOMBRE Y STOCK. " & ex.ToString, 0)
                             End Try
 
-                            Dim ImporteNetoLinea As Decimal = 0
+                            Dim PvpNeto As Decimal = 0
                             Dim PvpBruto As Decimal = 0
                             ' Net price per unit is computed as (units × pvp − line discount) /
                             ' units. For example, 3 units at 10.00 with a discount of 3.00 give
                             ' 9.00. Zero units would divide by zero, so both prices stay 0.
                             If readerLineaVenta.Item("iunidades") <> 0 Then
-                                ImporteNetoLinea = ((readerLineaVenta.Item("iunidades") * readerLineaVenta.Item("bpvp")) - readerLineaVenta.Item("bdtolinea"))
-                                ImporteNetoLinea = (ImporteNetoLinea / readerLineaVenta.Item("iunidades"))
+                                PvpNeto = ((readerLineaVenta.Item("iunidades") * readerLineaVenta.Item("bpvp")) - readerLineaVenta.Item("bdtolinea"))
+                                PvpNeto = (PvpNeto / readerLineaVenta.Item("iunidades"))
                                 PvpBruto = readerLineaVenta.Item("bpvp")
                             Else
-                                ImporteNetoLinea = 0
+                                PvpNeto = 0
                             End If
 
-                            ' The arguments are not in the same order as the parameter names. The
-                            ' per-unit net price goes in as PVP, and TotalLinea goes in as
-                            ' ImporteNetoLinea. Maquina is always empty, and the 0 or 1 result is
-                            ' ignored.
-                            ActualizarIdLineaVenta(readerLineaVenta.Item("idoperacion"), readerLineaVenta.Item("tfechahora"), readerLineaVenta.Item("idempleado"), "", TotalVenta, IdLinea, CodigoArticulo, StockArticulo, DescripcionArticulo, EansArticulo, readerLineaVenta.Item("iunidades"), ImporteNetoLinea, readerLineaVenta.Item("TotalLinea"), PvpBruto)
+                            ' TotalLinea goes in as ImporteNetoLinea. Maquina is always empty, and
+                            ' the 0 or 1 result is ignored.
+                            ActualizarIdLineaVenta(readerLineaVenta.Item("idoperacion"), readerLineaVenta.Item("tfechahora"), readerLineaVenta.Item("idempleado"), "", TotalVenta, IdLinea, CodigoArticulo, StockArticulo, DescripcionArticulo, EansArticulo, readerLineaVenta.Item("iunidades"), PvpNeto, readerLineaVenta.Item("TotalLinea"), PvpBruto)
 
                         End If
 
@@ -480,7 +477,6 @@ Partial Public Class principal
             Dim xmlDoc As XmlDocument
             Dim xmlNode As XmlNodeList
 
-            UrlApi = ""
             UrlApi = variables.WebApiZalrotor & "articulos/ArticulosMenosActualizados.asp?ApiKey=" & variables.ApiKey & ""
             UrlApi = UrlApi & "&Servidor=" & variables.ServidorGestion & ""
             UrlApi = UrlApi & "&Catalogo=" & variables.CatalogoGestionPro & ""
