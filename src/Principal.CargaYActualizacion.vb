@@ -90,7 +90,6 @@ Partial Public Class principal
 
     Private Sub GrabarRegistroWindows()
 
-        Dim NombreAplicacion As String = NombreAplicacionRegistro
         Try
 
             Dim Reg As Microsoft.Win32.RegistryKey
@@ -98,7 +97,7 @@ Partial Public Class principal
             With Reg
                 .OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
                 Dim Ruta As String = System.IO.Directory.GetCurrentDirectory() & "\TarjetaFidelizacion.exe"
-                .SetValue(NombreAplicacion, Ruta)
+                .SetValue(NombreAplicacionRegistro, Ruta)
             End With
 
         Catch ex As Exception
@@ -132,10 +131,8 @@ Partial Public Class principal
 
         Dim myUtf8JsonData As Byte() = System.Text.Encoding.UTF8.GetBytes(SqlTexto)
         Dim responseText As String
-        Dim DominioWebApiResultado As String = UrlApiRequest
-        Dim DominioWebApi As New System.Uri(DominioWebApiResultado)
 
-        responseText = SendRequest(DominioWebApi, myUtf8JsonData, "application/json", MetodoRequest)
+        responseText = SendRequest(New System.Uri(UrlApiRequest), myUtf8JsonData, "application/json", MetodoRequest)
         If Microsoft.VisualBasic.Left(responseText, 1) = "[" Then
             responseText = Microsoft.VisualBasic.Right(responseText, Len(responseText) - 1)
             responseText = Microsoft.VisualBasic.Left(responseText, Len(responseText) - 1)
@@ -385,7 +382,7 @@ Partial Public Class principal
 
                     If ActualizarPeriodoAnteriorUnicop = 1 Then
                         ActualizarPeriodoAnteriorUnicop = 0
-                        If Month(Now) = 1 And CInt(Now.Day.ToString) < 15 Then
+                        If Month(Now) = 1 And Now.Day < 15 Then
                             ActualizarPuntosUnycoopPeriodoAnterior()
                         End If
                     End If
