@@ -9,8 +9,8 @@ Public Class Inicio
         ' Any nonzero value closes without asking.
         If Me.ForzarCerradoAplicacion = 0 Then
             pResp = MsgBox("¿Desea cerrar '" & "Tarjeta de Fidelización " & variables.NombreGrupo & "'?", vbOKCancel)
-            ' MsgBox returns 2 for Cancel, which keeps the window open.
-            If pResp = 2 Then
+            ' Cancel keeps the window open.
+            If pResp = MsgBoxResult.Cancel Then
                 variables.CerrarAplicacion = 0
                 e.Cancel = True
             End If

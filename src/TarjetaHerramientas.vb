@@ -126,7 +126,7 @@ Public Class TarjetaHerramientas
     ' ###################################################################################################################
     Private Sub TextBoxNuevaTarjeta_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles TextBoxNuevaTarjeta.TextChanged
 
-        Dim _NumeroTarjeta As Integer = 0
+        Dim _TarjetaValida As Integer = 0
 
         ' Assigning Text raises TextChanged again when a "$" is removed, so this handler re-enters
         ' and runs its checks on the cleaned text.
@@ -146,7 +146,7 @@ Public Class TarjetaHerramientas
             ' typing cannot go past it.
             If Len(TextBoxNuevaTarjeta.Text) = LongitudTarjeta Then
                 If Microsoft.VisualBasic.Left(TextBoxNuevaTarjeta.Text, Len(InicioTarjetas)) = InicioTarjetas Then
-                    _NumeroTarjeta = 1
+                    _TarjetaValida = 1
                 End If
             End If
         End If
@@ -161,9 +161,9 @@ Public Class TarjetaHerramientas
             Exit Sub
         End If
 
-        If _NumeroTarjeta = 1 Then
+        If _TarjetaValida = 1 Then
 
-            Dim _Fichero As String = ""
+            Dim _Mensaje As String = ""
             Dim _EnlaceApi As String = ""
             Dim _Resultado As Integer = 0
 
@@ -180,9 +180,9 @@ Public Class TarjetaHerramientas
             End Try
 
             If _Resultado = 1 Then
-                _Fichero = "YA EXISTE UN CLIENTE CON ESTE NUMERO DE TARJETA. POR FAVOR, ASEGURESE DE QUE LA NUEVA TARJETA NO ESTA SIENDO YA UTILIZADA."
-                MsgBox(_Fichero, MsgBoxStyle.Critical)
-                _NumeroTarjeta = 0
+                _Mensaje = "YA EXISTE UN CLIENTE CON ESTE NUMERO DE TARJETA. POR FAVOR, ASEGURESE DE QUE LA NUEVA TARJETA NO ESTA SIENDO YA UTILIZADA."
+                MsgBox(_Mensaje, MsgBoxStyle.Critical)
+                _TarjetaValida = 0
                 ' Clearing the text raises TextChanged, which hides the button because the text is
                 ' now empty.
                 TextBoxNuevaTarjeta.Text = ""

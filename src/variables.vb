@@ -215,7 +215,7 @@ Module variables
     Public ColorTextoTituloDataGrid As Color = ColorTexto
     Public ColorFondoNormalDataGrid As Color = Color.FromArgb(241, 220, 240)
     Public ColorTextoNormalDataGrid As Color = ColorTexto
-    Public ColorFondolternativoDataGrid As Color = Color.FromArgb(255, 255, 255)
+    Public ColorFondoAlternativoDataGrid As Color = Color.FromArgb(255, 255, 255)
     Public ColorTextoAlternativoDataGrid As Color = ColorTexto
     Public ColorFondoTituloDataGridRegalo As Color = ColorFondo
     Public ColorTextoTituloDataGridRegalo As Color = ColorTexto
@@ -225,7 +225,7 @@ Module variables
     ''' </summary>
     Public ColorFondoNormalDataGridRegalo As Color = ColorFondoNormalDataGrid
     Public ColorTextoNormalDataGridRegalo As Color = ColorTextoNormalDataGrid
-    Public ColorFondoAlternativoDataGridRegalo As Color = ColorFondolternativoDataGrid
+    Public ColorFondoAlternativoDataGridRegalo As Color = ColorFondoAlternativoDataGrid
     Public ColorTextoAlternativoDataGridRegalo As Color = ColorTextoAlternativoDataGrid
 
     Public VecesConsultaRapidaAbierta As Decimal = 0
