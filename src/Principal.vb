@@ -288,9 +288,9 @@ Partial Public Class principal
 
                     ' CadenaSeguridad is built from the same values sent in the query, plus the
                     ' phone, in this order. Changing the values or their order changes the hash.
-                    Dim Origen As String = getSHA1Hash(variables.ServidorTarjeta & variables.CatalogoGestionPro & variables.IdFarmacia & variables.IdSuperGrupo & variables.ApiKey & CStr(variables.LongitudTarjeta) & Telefono)
+                    Dim CadenaSeguridad As String = getSHA1Hash(variables.ServidorTarjeta & variables.CatalogoGestionPro & variables.IdFarmacia & variables.IdSuperGrupo & variables.ApiKey & variables.LongitudTarjeta & Telefono)
 
-                    Enlace = variables.WebApiZalrotor & "sms/EnvioSMS.asp?IdFarmacia=" & variables.IdFarmacia & "&CadenaSeguridad=" & Origen & ""
+                    Enlace = variables.WebApiZalrotor & "sms/EnvioSMS.asp?IdFarmacia=" & variables.IdFarmacia & "&CadenaSeguridad=" & CadenaSeguridad & ""
                     Enlace = Enlace & "&Servidor=" & variables.ServidorTarjeta
                     Enlace = Enlace & "&Catalogo=" & variables.CatalogoGestionPro
                     Enlace = Enlace & "&IdSuperGrupo=" & variables.IdSuperGrupo
