@@ -12,7 +12,6 @@ Module ApiUnycop
             ModificarFicheroXml()
             Dim jsonInput As String
             Dim jsonOutput As String
-            Dim stpw As Stopwatch = Stopwatch.StartNew
             Dim extractor As UnycopDataExtractor.UDataExtractor = New UnycopDataExtractor.UDataExtractor
 
             'Lectura de parámetros de entrada
@@ -33,8 +32,6 @@ Module ApiUnycop
             'Llamada a la librería para la extracción de datos
 
             jsonOutput = extractor.ExtractData(jsonInput)
-
-            stpw.Stop()
 
             'Deserialización de la respuesta
 
