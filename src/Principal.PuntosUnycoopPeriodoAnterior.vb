@@ -9,8 +9,6 @@ Partial Public Class principal
 
     Public Sub ActualizarPuntosUnycoopPeriodoAnterior()
 
-        Dim CuentaPuntos As Integer = 0
-        Dim IdVentaActual As Decimal = 0
         Dim Contador As Integer
         ' Parallel arrays filled at the same index, starting with indices 0 to
         ' RegistrosExportacionLineaVenta and growing when full.
@@ -79,9 +77,6 @@ Partial Public Class principal
         Dim SqlClientes As String
 
         While lectorMDB.Read()
-
-            IdVentaActual = lectorMDB("Id_Venta")
-            CuentaPuntos = CuentaPuntos + 1
 
             If Not IdVenta = lectorMDB("Id_Venta") Then
                 'Nueva venta. Buscamos tarjeta
