@@ -198,8 +198,8 @@ Partial Public Class principal
                             DocXml.Load(EnlaceApi)
                             Dim NodeList As XmlNodeList
                             NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/Resultado")
-                            ' TarjetaValida becomes 1 only when the service answers OK, and the card number
-                            ' is then replaced by the one the service returns.
+                            ' TarjetaValida becomes 1 only when the service answers OK, and the
+                            ' card number is then replaced by the one the service returns.
                             If NodeList.Item(0).InnerText = "OK" Then
                                 NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/NumeroTarjeta")
                                 TarjetaValida = 1
@@ -208,8 +208,8 @@ Partial Public Class principal
                                 TarjetaValida = 0
                             End If
                         Catch ex As Exception
-                            ' On an exception TarjetaValida stays at 0 from the reset above, so no lines of
-                            ' this sale are exported as card lines.
+                            ' On an exception TarjetaValida stays at 0 from the reset above, so no
+                            ' lines of this sale are exported as card lines.
                             ErrorGeneral("ERROR EXPORTACIONES - ACTUALIZAR PUNTOS. CLIENTE EXISTE. ENLACE API:" & EnlaceApi, 1)
                         End Try
                     End If
