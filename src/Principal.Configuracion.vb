@@ -175,7 +175,6 @@ Partial Public Class principal
                 NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/RelacionPuntosEuros")
                 PuntosTarjeta = NodeList.Item(0).InnerText
                 If PuntosTarjeta > variables.RelacionPuntosEuros Then
-                    NodeList = DocXml.SelectNodes("/ApiZalrotor/datos/RelacionPuntosEuros")
                     variables.RelacionPuntosEuros = NodeList.Item(0).InnerText
                 End If
 
